@@ -1,0 +1,1 @@
+<%@ Application Language="vb" Inherits="iProject.Global_asax" %>

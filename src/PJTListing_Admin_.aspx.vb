@@ -83,7 +83,7 @@ Partial Class PJTListing_Admin
         If NZInt(ViewState("LID")) > 0 Then strJoin = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND " + GenerateRolecipientString2(ViewState("LID"), "R.RoleID")
 
         If NZInt(ViewState("LID")) <> GetCurrentLoginID() Then
-            strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " + SQLQuotes("iProject", DBType.DBStringN) + " AND Permission = " & CInt(Permission.Read) & " AND " + GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
+            strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " + SQLQuotes("iProject", DBType.DBStringN) + " AND Permission = " & CInt(Permission.View) & " AND " + GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
                 " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND " + GetRolecipientString2("MyRole.RoleID")
             strMyROle = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
         Else
@@ -141,7 +141,7 @@ Partial Class PJTListing_Admin
             strJoin = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job" & strMyRole
         End If
         If NZInt(ViewState("LID")) <> GetCurrentLoginID() Then
-            strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " + SQLQuotes("iProject", DBType.DBStringN) + " AND Permission = " & CInt(Permission.Read) & " AND " + GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
+            strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " + SQLQuotes("iProject", DBType.DBStringN) + " AND Permission = " & CInt(Permission.View) & " AND " + GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
                 " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND " + GetRolecipientString2("MyRole.RoleID")
             strMyRoles = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
         End If

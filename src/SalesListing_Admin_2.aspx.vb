@@ -10,6 +10,7 @@ Imports ClosedXML.Excel
 Imports BizCubeMain.modMainTblCol
 Imports BizCubeMain.modMainSpread
 Imports iControls.iDropDownList
+Imports IGWebAppSecure.Main
 Partial Public Class SalesListing_Admin_2
     Inherits System.Web.UI.Page
     ''' <summary>
@@ -25,7 +26,7 @@ Partial Public Class SalesListing_Admin_2
         If Len(hRefresh.Value) > 0 Or Not Page.IsPostBack Then
             ' Removing item 1 shifts every later item down one index, so Items(1) below then names
             ' a different entry.
-            If CheckTeamPermission() = PermissionLevel.NoTeams Then rblViewType.Items.RemoveAt(1) 'No team support and no admin user setup, then remove list item 'Admins'
+            If CheckTeamPermission = PermissionLevel.NoTeams Then rblViewType.Items.RemoveAt(1) 'No team support and no admin user setup, then remove list item 'Admins'
             If IsProjectAdmin(GetCurrentLoginID) = True Then
                 rblViewType.SelectedValue = ListingType.Admin
                 'Enable all listing types
@@ -33,7 +34,7 @@ Partial Public Class SalesListing_Admin_2
                     Item.Enabled = True
                 Next
             Else
-                If CheckTeamPermission() = PermissionLevel.TeamNoAdmin Then 'Team support but no admin defined, then allow users who have DefPJT template show rights only
+                If CheckTeamPermission = PermissionLevel.TeamNoAdmin Then 'Team support but no admin defined, then allow users who have DefPJT template show rights only
                     If HaveTemplatePermission("Tmpl:DefaultPJT", Permission.View) = True Then 'allow only users that have template permission. 
                         rblViewType.Items(1).Enabled = True
                         rblViewType.SelectedValue = ListingType.ProjectTeam

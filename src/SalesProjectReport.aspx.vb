@@ -71,4 +71,31 @@ Partial Class SalesProjectReport
             SendHTML(dt, "SPExport.xls")
         End If
     End Sub
+
+    ''' <summary>
+    ''' The report's SELECT from the filters: ID and title, sales (stages below 0) and/or projects (0 and
+    ''' above; both or neither give all), a person holding a role on it, and its stage date within the dates.
+    ''' </summary>
+    Private Function GenSQLQuery() As String
+        Dim strWhere As String = ""
+
+        If Len(txtID.Text) > 0 Then strWhere &= " AND P.ProjectID LIKE " & SQLQuotes(txtID.Text & "%", DBType.DBStringN)
+        If Len(txtTitle.Text) > 0 Then strWhere &= " AND P.Title LIKE " & SQLQuotes("%" & txtTitle.Text & "%", DBType.DBStringN)
+        If chkSales.Checked <> chkProjects.Checked Then strWhere &= IIf(chkSales.Checked, " AND LKPS.DispOrder < 0", " AND LKPS.DispOrder >= 0")
+        If Len(ddlPersons.SelectedValue) > 0 Then
+            strWhere &= " AND EXISTS (SELECT 1 FROM tblPJTProjectRoles PR INNER JOIN tblCtcRoles R ON R.RoleID = PR.RoleID" & _
+                " INNER JOIN tblCtcPersons PER ON PER.PersonID = R.PersonID WHERE PR.ProjectID = P.ProjectID" & _
+                " AND PER.DisplayName = " & SQLQuotes(ddlPersons.SelectedValue, DBType.DBStringN) & ")"
+        End If
+        If dteFrom.SelectedDate.HasValue Then strWhere &= " AND P.StatusDate >= " & SQLQuotes(dteFrom.SelectedDate, DBType.DBDate)
+        If dteTo.SelectedDate.HasValue Then strWhere &= " AND P.StatusDate < " & SQLQuotes(dteTo.SelectedDate.Value.AddDays(1), DBType.DBDate)
+
+        Return "SELECT P.ProjectID, P.Title, P.Client, LKPT.Description AS Type, LKPS.Description AS Status, P.StatusDate, " & _
+            "P.EstValue, P.DragOnSales, P.EstSaleClosure, P.EstSaleConfidence " & _
+            "FROM tblPJTProjects P " & _
+            "INNER JOIN tblPJTProjectJobs J ON J.ProjectID = P.ProjectID AND J.Job = '' " & _
+            "LEFT OUTER JOIN tblPJTLookup LKPT ON LKPT.LookupCat = 'ProjectType' AND LKPT.LookupKey = J.Type " & _
+            "INNER JOIN tblPJTLookup LKPS ON LKPS.LookupCat = 'Status' AND LKPS.LookupKey = P.Status " & _
+            "WHERE 1 = 1" & strWhere & " ORDER BY P.ProjectID"
+    End Function
 End Class

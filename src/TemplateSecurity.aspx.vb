@@ -51,7 +51,7 @@ Public Class TemplateSecurity
         ' above zero for an Admin row of the selected template that matches the session's
         ' recipient filter.
         btnSaveTemplate.Visible = GetNextNo("COUNT(TemplateID)", "tblPJTTemplateSecurity", _
-                                               "WHERE TemplateID = " & SQLQuotes(ddlSecTemplate.SelectedValue, DBType.DBStringN) & " AND Permission = " & CInt(Permission.Admin) & " AND " & Session("recipientstring"), 240) - 1 > 0
+                                               "WHERE TemplateID = " & SQLQuotes(ddlSecTemplate.SelectedValue, DBType.DBStringN) & " AND Permission = " & CInt(Permission.Security) & " AND " & Session("recipientstring"), 240) - 1 > 0
         btnSaveAsTemplate.Visible = btnSaveTemplate.Visible
     End Sub
 
@@ -86,7 +86,7 @@ Public Class TemplateSecurity
                 .Enabled = GetNextNo("COUNT(TemplateID)", "tblPJTTemplateSecurity", _
                         "WHERE TemplateID = " & SQLQuotes(ddlSecTemplate.SelectedValue, DBType.DBStringN) & _
                         " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN) & _
-                        " AND Permission = " & CInt(Permission.Admin) & " AND " & _
+                        " AND Permission = " & CInt(Permission.Security) & " AND " & _
                         Session("recipientstring"), 240) - 1 = 1
                 .DataSource = dtSqlDR
                 .DataBind()

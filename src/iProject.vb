@@ -27,6 +27,26 @@ Public Module iProject
         Productions = 3
     End Enum
 
+    '##Enum FieldType: tblPJTFieldNames.FieldType codes the listings format by
+    Public Enum FieldType
+        FTDate = 1
+        FTNumber = 2
+        FTCurrency = 3
+    End Enum
+
+    '##Enum PermissionLevel: the SalesAndProject/CheckTeamPermission setting
+    Public Enum PermissionLevel
+        NoTeams = 0
+        TeamNoAdmin = 1
+    End Enum
+
+    '##Enum ListingType: the listing scopes, as fnPJT_GetPJTStatusCount takes them
+    Public Enum ListingType
+        Admin = 1
+        ProjectTeam = 2
+        MyProjects = 3
+    End Enum
+
     'Add permissions Support
     Friend CheckTeamPermission as Integer
     'version 2.0 supports permissions
@@ -557,7 +577,7 @@ ErrHandler:
     ' For logging debug info within dll that can be used to monitor and debug bugs etc. that only occur during certain runtime situations.
     ' To turn this logging ON or OFF simply change the DebugLevel within tblPJTLookup: WHERE LookupCat = 'AppSettings' AND LookupKey = 'DebugLevel'
 
-    Friend Function FileLog2(ByVal strData As String, ByVal LogIfUnderOrEqualDebugLvl As Integer) As Boolean
+    Friend Function FileLog2(ByVal strData As String, Optional ByVal LogIfUnderOrEqualDebugLvl As Integer = 0) As Boolean
         On Error Resume Next
         If LogIfUnderOrEqualDebugLvl <= DebugLevel Then    ' Only log it IF messsage to log is under or equal to DebugLevel setting in the database
             Dim PathNameDate As String = modLogging.LogDir & "\" & "iPJTLog_" & Format(Today, "yyyyMMdd") & ".txt"
@@ -568,7 +588,7 @@ ErrHandler:
 
     End Function
 
-    Friend Function FileLog2(ByVal Provider As String, ByVal Method As String, ByVal strData As String, ByVal LogIfUnderOrEqualDebugLvl As Integer) As Boolean
+    Friend Function FileLog2(ByVal Provider As String, ByVal Method As String, ByVal strData As String, Optional ByVal LogIfUnderOrEqualDebugLvl As Integer = 0) As Boolean
         On Error Resume Next
         If LogIfUnderOrEqualDebugLvl <= DebugLevel Then    ' Only log it IF messsage to log is under or equal to DebugLevel setting in the database
             Dim PathNameDate As String = modLogging.LogDir & "\" & "iPJTLog_" & Format(Today, "yyyyMMdd") & ".txt"

@@ -201,6 +201,15 @@ CREATE TABLE tblPJTTasks (
 );
 
 -- mail that the notification procedures would send (no mail server)
+-- The project's log (modLogging.Log)
+CREATE TABLE tblMainLog (
+    LogID       serial PRIMARY KEY,
+    ModuleName  citext,
+    Data        citext,
+    Severity    int,
+    CreatedDate timestamp NOT NULL DEFAULT now()
+);
+
 CREATE TABLE tblMailOutbox (
     MailID      serial PRIMARY KEY,
     ToAddr      citext,

@@ -25,7 +25,7 @@ Partial Public Class OtherModules
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrOMPage As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrOMPage As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''hRoleID control.

@@ -56,7 +56,7 @@ Partial Public Class PJTFilesMgmt
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifrmViewFolders As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifrmViewFolders As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''hLoaded control.

@@ -92,7 +92,7 @@ Partial Public Class Prjhome
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifSF As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifSF As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''lbnMainNew control.

@@ -92,5 +92,5 @@ Partial Public Class SalesHome
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifSF As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifSF As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 End Class

@@ -16,7 +16,7 @@ Partial Public Class Search
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents frmTop As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents frmTop As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''frmBottom control.
@@ -25,5 +25,5 @@ Partial Public Class Search
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents frmBottom As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents frmBottom As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 End Class

@@ -125,7 +125,7 @@ Namespace IGWebAppSecure
             Return Tokens
         End Function
 
-        Friend Function RecipientPredicate(ByVal Tokens As List(Of String), ByVal FieldName As String) As String
+        Private Function RecipientPredicate(ByVal Tokens As List(Of String), ByVal FieldName As String) As String
             If Tokens Is Nothing OrElse Tokens.Count = 0 Then Return "(1=0)"
             Dim Parts As New List(Of String)
             For Each t As String In Tokens

@@ -215,13 +215,10 @@ Public Class Batch
             If head.Count = 1 AndAlso String.Equals(head(0).Text, target, StringComparison.OrdinalIgnoreCase) Then
                 plan.Add((GetVar(target), 1))                       ' @v + x
                 cols.Add(rest)
-            ElseIf head.Count > 3 AndAlso (head(0).IsWord("COALESCE") OrElse head(0).IsWord("ISNULL")) AndAlso CloseOf(head, 1) = head.Count - 1 Then
-                Dim args = SplitTop(head.GetRange(2, head.Count - 3), ",")
-                Dim inner = SplitTop(args(0), "+")
-                If args.Count <> 2 OrElse inner.Count < 2 OrElse inner(0).Count <> 1 OrElse
-                   Not String.Equals(inner(0)(0).Text, target, StringComparison.OrdinalIgnoreCase) Then Throw New NotSupportedException("unsupported assignment to " & target)
+            ElseIf SelfCoalesce(head, target) IsNot Nothing Then
+                Dim args = SelfCoalesce(head, target)
                 plan.Add((GetVar(target), 2))                       ' COALESCE(@v + s, d) + x
-                cols.Add(JoinTop(inner.Skip(1), "+")) : cols.Add(args(1)) : cols.Add(rest)
+                cols.Add(JoinTop(SplitTop(args(0), "+").Skip(1), "+")) : cols.Add(args(1)) : cols.Add(rest)
             Else
                 plan.Add((GetVar(target), 0))                       ' plain value
                 cols.Add(expr)
@@ -245,6 +242,15 @@ Public Class Batch
             End While
         End Using
     End Sub
+
+    ' The two arguments of "COALESCE(@v + s, d)" (or ISNULL), or Nothing when head is not of that shape.
+    Private Shared Function SelfCoalesce(head As List(Of Tok), target As String) As List(Of List(Of Tok))
+        If head.Count < 4 OrElse Not (head(0).IsWord("COALESCE") OrElse head(0).IsWord("ISNULL")) OrElse CloseOf(head, 1) <> head.Count - 1 Then Return Nothing
+        Dim args = SplitTop(head.GetRange(2, head.Count - 3), ",")
+        Dim inner = SplitTop(args(0), "+")
+        If args.Count <> 2 OrElse inner.Count < 2 OrElse inner(0).Count <> 1 OrElse Not String.Equals(inner(0)(0).Text, target, StringComparison.OrdinalIgnoreCase) Then Return Nothing
+        Return args
+    End Function
 
     ' String + under SQL Server: NULL if either side is NULL.
     Private Shared Function Cat(a As Object, b As Object) As Object

@@ -40,8 +40,8 @@ Public Class TdsSession
                         Out.Flush(True)
                 End Select
             Loop
-        Catch ex As IOException
-        Catch ex As SocketException
+        Catch ex As Exception       ' the client went away, or a malformed request: drop this connection only
+            If Not TypeOf ex Is IOException AndAlso Not TypeOf ex Is SocketException Then Console.Error.WriteLine("error: connection closed: " & ex.Message)
         Finally
             Pg?.Dispose()
             Client.Close()

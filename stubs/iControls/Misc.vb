@@ -9,18 +9,20 @@ Namespace iControls
     End Class
 
     Public Class DataField
-        ' Codes of tblPJTFieldNames.FieldType; 0 (category rows, unknown codes) is plain text.
+        ' Codes of tblPJTFieldNames.FieldType, the same as IGWebAppSecure.FldType where both name a kind
+        ' (1 DateOnly, 2 Number, 3 Currency, 4 DateTime, 5 LookupValue, 6 LongText, 7 CapsOnly = NRIC);
+        ' 0 (category rows, unknown codes) is plain text.
         Public Enum FieldType
             ftDate = 1
             ftNum = 2
             ftCur = 3
-            ftNRIC = 4
-            ftFIN = 5
-            ftListValue = 6
-            ftLongText = 7
-            ftPickLookup = 8
-            ftLink = 9
-            ftDateTime = 10
+            ftDateTime = 4
+            ftListValue = 5
+            ftLongText = 6
+            ftNRIC = 7
+            ftFIN = 8
+            ftPickLookup = 9
+            ftLink = 10
         End Enum
     End Class
 

@@ -88,7 +88,7 @@
       <Columns>
         <asp:TemplateColumn HeaderText="Role">
           <ItemTemplate>
-            <asp:Label ID="lblRoleType" runat="server" Text='<%# Eval("RoleType") %>' /><%# IIf(NZStr(Eval("FieldType"), "") = "REQ", " *", "") %>
+            <asp:Label ID="lblRoleType" runat="server" Text='<%# Eval("RoleType") %>' /><%# If(NZStr(Eval("FieldType"), "") = "REQ", " *", "") %>
             <input type="hidden" id="hFT" runat="server" value='<%# Eval("FieldType") %>' />
           </ItemTemplate>
         </asp:TemplateColumn>
@@ -104,20 +104,20 @@
     <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName">
       <Columns>
         <asp:TemplateColumn HeaderText="Field">
-          <ItemTemplate><%# IIf(IsDBNull(Eval("FullFieldName")), "<b>" & Server.HtmlEncode(NZStr(Eval("FieldName"), "")) & "</b>", Server.HtmlEncode(NZStr(Eval("FieldName"), ""))) %></ItemTemplate>
+          <ItemTemplate><%# If(Convert.IsDBNull(Eval("FullFieldName")), "<b>" & Server.HtmlEncode(NZStr(Eval("FieldName"), "")) & "</b>", Server.HtmlEncode(NZStr(Eval("FieldName"), ""))) %></ItemTemplate>
         </asp:TemplateColumn>
         <asp:TemplateColumn HeaderText="Value">
           <ItemTemplate>
             <asp:TextBox ID="txtTxt" runat="server"
-              Visible='<%# Not IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.DateOnly AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.DateTime AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.LookupValue AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.LongText %>' />
+              Visible='<%# Not Convert.IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.DateOnly AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.DateTime AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.LookupValue AndAlso NZInt(Eval("FieldType"), 0) <> Global.IGWebAppSecure.FldType.LongText %>' />
             <asp:TextBox ID="txtLongTxt" runat="server" TextMode="MultiLine" Rows="3" Columns="40"
-              Visible='<%# Not IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.LongText %>' />
+              Visible='<%# Not Convert.IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.LongText %>' />
             <asp:DropDownList ID="ddllv" runat="server"
-              Visible='<%# Not IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.LookupValue %>' />
+              Visible='<%# Not Convert.IsDBNull(DataBinder.Eval(Container.DataItem, "FullFieldName")) AndAlso NZInt(DataBinder.Eval(Container.DataItem, "FieldType"), 0) = Global.IGWebAppSecure.FldType.LookupValue %>' />
             <telerik:RadDatePicker ID="txtDte" runat="server"
-              Visible='<%# Not IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.DateOnly %>' />
+              Visible='<%# Not Convert.IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.DateOnly %>' />
             <telerik:RadDateTimePicker ID="txtDteTime" runat="server"
-              Visible='<%# Not IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.DateTime %>' />
+              Visible='<%# Not Convert.IsDBNull(Eval("FullFieldName")) AndAlso NZInt(Eval("FieldType"), 0) = Global.IGWebAppSecure.FldType.DateTime %>' />
           </ItemTemplate>
         </asp:TemplateColumn>
         <asp:BoundColumn DataField="FieldType" Visible="False" />

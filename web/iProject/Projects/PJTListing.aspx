@@ -93,8 +93,8 @@
                   <asp:Literal ID="litOD" runat="server" />
                   <td><asp:Literal ID="litMyRole" runat="server" /></td>
                   <td>
-                    <asp:LinkButton ID="lbnDuplicate" runat="server" Text="Duplicate" CommandName="Duplicate" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# Len(Eval("CanEdit") & "") > 0 %>' />
-                    <asp:LinkButton ID="lbnDelete" runat="server" Text="Delete" CommandName="Delete" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# Len(Eval("CanSec") & "") > 0 %>' OnClientClick="return confirm('Delete this project?');" />
+                    <asp:LinkButton ID="lbnDuplicate" runat="server" Text="Duplicate" CommandName="Duplicate" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# (Eval("CanEdit") & "") <> "" %>' />
+                    <asp:LinkButton ID="lbnDelete" runat="server" Text="Delete" CommandName="Delete" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# (Eval("CanSec") & "") <> "" %>' OnClientClick="return confirm('Delete this project?');" />
                   </td>
                 </tr>
             </ItemTemplate>

@@ -72,7 +72,7 @@
     <asp:DataGrid ID="dgField" runat="server" AutoGenerateColumns="False" DataKeyField="FullFieldName" ShowFooter="True">
       <Columns>
         <asp:TemplateColumn HeaderText="Field">
-          <ItemTemplate><%# IIf(NZInt(Eval("SlashPos"), 0) = -1, "<b>" & Server.HtmlEncode(NZStr(Eval("FieldName"), "")) & "</b>", Server.HtmlEncode(NZStr(Eval("FieldName"), ""))) %></ItemTemplate>
+          <ItemTemplate><%# If(NZInt(Eval("SlashPos"), 0) = -1, "<b>" & Server.HtmlEncode(NZStr(Eval("FieldName"), "")) & "</b>", Server.HtmlEncode(NZStr(Eval("FieldName"), ""))) %></ItemTemplate>
         </asp:TemplateColumn>
         <asp:TemplateColumn HeaderText="Value">
           <ItemTemplate>
@@ -82,7 +82,7 @@
             <asp:TextBox ID="txtLongTxt" runat="server" TextMode="MultiLine" Rows="3" Columns="40"
               Visible='<%# NZStr(Eval("CanEdit"), "") <> "" AndAlso NZInt(Eval("FieldType"), 0) = Global.iControls.DataField.FieldType.ftLongText %>' />
             <asp:DropDownList ID="ddllv" runat="server"
-              Visible='<%# NZStr(Eval("CanEdit"), "") <> "" AndAlso NZInt(Eval("FieldType"), 0) = Global.iControls.DataField.FieldType.ftListValue %>' />
+              Visible='<%# NZStr(DataBinder.Eval(Container.DataItem, "CanEdit"), "") <> "" AndAlso NZInt(DataBinder.Eval(Container.DataItem, "FieldType"), 0) = Global.iControls.DataField.FieldType.ftListValue %>' />
             <telerik:RadDatePicker ID="txtDte" runat="server"
               Visible='<%# NZStr(Eval("CanEdit"), "") <> "" AndAlso NZInt(Eval("FieldType"), 0) = Global.iControls.DataField.FieldType.ftDate %>' />
             <telerik:RadDateTimePicker ID="txtDteTime" runat="server"

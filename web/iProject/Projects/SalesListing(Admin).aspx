@@ -90,9 +90,9 @@
                   <td><%# Server.HtmlEncode(Eval("Client") & "") %></td>
                   <td><%# Server.HtmlEncode(Eval("PType") & "") %></td>
                   <td><%# Server.HtmlEncode(Eval("PStatus") & "") %></td>
-                  <td align="right"><%# If(IsNumeric(Eval("EstValue")), Format(Eval("EstValue"), "$#,##0.00"), "") %></td>
-                  <td align="right"><%# If(IsNumeric(Eval("DragOnSales")), Format(Eval("DragOnSales"), "$#,##0.00"), "") %></td>
-                  <td><%# If(IsDate(Eval("EstSaleClosure")), Format(Eval("EstSaleClosure"), "d MMM yyyy"), "") %></td>
+                  <td align="right"><%# Eval("EstValue", "{0:$#,##0.00}") %></td>
+                  <td align="right"><%# Eval("DragOnSales", "{0:$#,##0.00}") %></td>
+                  <td><%# Eval("EstSaleClosure", "{0:d MMM yyyy}") %></td>
                   <td><%# Server.HtmlEncode(Eval("EstSalesConfidence") & "") %></td>
                   <td><%# Server.HtmlEncode(Eval("Source") & "") %></td>
                   <td><igw:RedirectLinkButton ID="lbnOD" runat="server" Text="0" URL='<%# "PJTViewer.htm?PID=" & Server.UrlEncode(Eval("ProjectID") & "") %>' IsPopup="True" PWidth="800" PHeight="650" /><igw:RedirectLinkButton ID="lbnAT" runat="server" Text="/0" URL='<%# "PJTViewer.htm?PID=" & Server.UrlEncode(Eval("ProjectID") & "") %>' IsPopup="True" PWidth="800" PHeight="650" /></td>
@@ -100,8 +100,8 @@
                   <asp:Literal ID="litOD" runat="server" />
                   <td><asp:Literal ID="litSalesPersons" runat="server" /></td>
                   <td>
-                    <asp:LinkButton ID="lbnDuplicate" runat="server" Text="Duplicate" CommandName="Duplicate" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# Len(Eval("CanEdit") & "") > 0 %>' />
-                    <asp:LinkButton ID="lbnDelete" runat="server" Text="Delete" CommandName="Delete" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# Len(Eval("CanSec") & "") > 0 %>' OnClientClick="return confirm('Delete this sale?');" />
+                    <asp:LinkButton ID="lbnDuplicate" runat="server" Text="Duplicate" CommandName="Duplicate" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# (Eval("CanEdit") & "") <> "" %>' />
+                    <asp:LinkButton ID="lbnDelete" runat="server" Text="Delete" CommandName="Delete" CommandArgument='<%# Eval("ProjectID") %>' Visible='<%# (Eval("CanSec") & "") <> "" %>' OnClientClick="return confirm('Delete this sale?');" />
                   </td>
                 </tr>
             </ItemTemplate>

@@ -24,7 +24,7 @@
       <tr>
         <th class="cellOutLine">Month</th>
         <asp:Repeater ID="rptMthName" runat="server">
-          <ItemTemplate><th class="cellOutLine"><%# Format(Eval("Mth"), "MMM yyyy") %></th></ItemTemplate>
+          <ItemTemplate><th class="cellOutLine"><%# Eval("Mth", "{0:MMM yyyy}") %></th></ItemTemplate>
         </asp:Repeater>
       </tr>
       <tr>

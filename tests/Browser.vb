@@ -78,3 +78,10 @@ Public Class Browser
         Return WebUtility.HtmlDecode(m.Groups(2).Value & m.Groups(3).Value)
     End Function
 End Class
+
+' Test helper: counts rows through modData, as the app reads them.
+Public Module InProcess
+    Public Function Count(ByVal SQL As String) As Integer
+        Return NZInt(ExecSQLScalar("SELECT COUNT(*) FROM " & SQL))
+    End Function
+End Module

@@ -7,7 +7,7 @@
 <body>
   <form id="Form1" method="post" runat="server">
     <h3>Project pickers</h3>
-    <p>Autocomplete picker: <ipj:iProjectPickerACTB ID="test" runat="server" /></p>
+    <p>Autocomplete picker: <ipj:iProjectPickerACTB ID="test" runat="server" Type="PickAllActive" /></p>
     <p>
       Picker text box (type a title and press Enter, or click the search image):
       <asp:TextBox ID="txtxt" runat="server" />

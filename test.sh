@@ -5,7 +5,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 bash start.sh --fresh
 trap 'bash start.sh --stop' EXIT
-PGPASSWORD=iproject psql -h 127.0.0.1 -U iproject -v ON_ERROR_STOP=1 -q -d iproject -f tests/fixture.sql
+PGPASSWORD=iproject psql -h 127.0.0.1 -U iproject -v ON_ERROR_STOP=1 -q -d "${PGDB:-iproject}" -f tests/fixture.sql
 dotnet build tests/iProject.Tests.vbproj -nologo -v q -clp:ErrorsOnly
 PKGS=$(dotnet nuget locals global-packages --list | sed 's/^[^:]*: *//')
 set +e

@@ -4,7 +4,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 Public Class Browser
-    Public Const BaseUrl As String = "http://127.0.0.1:8080"
+    Public Shared ReadOnly BaseUrl As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("PORT"), "8080")
     Private ReadOnly Cookies As New CookieContainer
     Public Html As String
     Public Url As String

@@ -49,7 +49,7 @@ Public Class NewProject
 
 #End Region
 
-    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load, Me.Load
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         lblError.Text = ""
         If Not IsPostBack Then
             If Request.QueryString("PType") = "Sales" Then

@@ -198,9 +198,9 @@ Public Module Rewrite
         Return r
     End Function
 
-    ' a + b -> a || b: the app's SQL has no numeric +, every + joins strings.
+    ' a + b -> a || b: the app's SQL adds only numbers written as such (x+1); every other + joins strings.
     Private Function Concat(t As List(Of Tok)) As List(Of Tok)
-        Return t.Select(Function(x) If(x.IsSym("+"), New Tok(TK.Sym, "||", x.Sp), x)).ToList()
+        Return t.Select(Function(x, i) If(x.IsSym("+") AndAlso Not (i + 1 < t.Count AndAlso t(i + 1).Kind = TK.Num), New Tok(TK.Sym, "||", x.Sp), x)).ToList()
     End Function
 
     ' Function calls PostgreSQL lacks or spells differently; arguments are rewritten first.

@@ -44,52 +44,12 @@ Namespace IGWebAppSecure
                 ViewState("URL") = Value
             End Set
         End Property
-        Public Property Redirect As Boolean
-            Get
-                Return GetFlag(ViewState, "Redirect", True)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Redirect") = Value
-            End Set
-        End Property
-        Public Property AutoPostBack As Boolean
-            Get
-                Return GetFlag(ViewState, "AutoPostBack", False)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("AutoPostBack") = Value
-            End Set
-        End Property
         Public Property IsPopup As Boolean
             Get
                 Return GetFlag(ViewState, "IsPopup", False)
             End Get
             Set(ByVal Value As Boolean)
                 ViewState("IsPopup") = Value
-            End Set
-        End Property
-        Public Property Resizable As Boolean
-            Get
-                Return GetFlag(ViewState, "Resizable", True)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Resizable") = Value
-            End Set
-        End Property
-        Public Property Scrollable As Boolean
-            Get
-                Return GetFlag(ViewState, "Scrollable", True)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Scrollable") = Value
-            End Set
-        End Property
-        Public Property Statusbar As Boolean
-            Get
-                Return GetFlag(ViewState, "Statusbar", False)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Statusbar") = Value
             End Set
         End Property
         Public Property PWidth As Integer
@@ -127,71 +87,6 @@ Namespace IGWebAppSecure
                 ViewState("URL") = Value
             End Set
         End Property
-        Public Property Redirect As Boolean
-            Get
-                Return GetFlag(ViewState, "Redirect", True)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Redirect") = Value
-            End Set
-        End Property
-        Public Property AutoPostBack As Boolean
-            Get
-                Return GetFlag(ViewState, "AutoPostBack", False)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("AutoPostBack") = Value
-            End Set
-        End Property
-        Public Property IsPopup As Boolean
-            Get
-                Return GetFlag(ViewState, "IsPopup", False)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("IsPopup") = Value
-            End Set
-        End Property
-        Public Property Resizable As Boolean
-            Get
-                Return GetFlag(ViewState, "Resizable", True)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Resizable") = Value
-            End Set
-        End Property
-        Public Property Scrollable As Boolean
-            Get
-                Return GetFlag(ViewState, "Scrollable", True)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Scrollable") = Value
-            End Set
-        End Property
-        Public Property Statusbar As Boolean
-            Get
-                Return GetFlag(ViewState, "Statusbar", False)
-            End Get
-            Set(ByVal Value As Boolean)
-                ViewState("Statusbar") = Value
-            End Set
-        End Property
-        Public Property PWidth As Integer
-            Get
-                Return CInt(ViewState("PWidth"))
-            End Get
-            Set(ByVal Value As Integer)
-                ViewState("PWidth") = Value
-            End Set
-        End Property
-        Public Property PHeight As Integer
-            Get
-                Return CInt(ViewState("PHeight"))
-            End Get
-            Set(ByVal Value As Integer)
-                ViewState("PHeight") = Value
-            End Set
-        End Property
-
         Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
             If IsClientRedirect(ViewState) Then OnClientClick = ClickScript(Me, ViewState)
             MyBase.Render(writer)

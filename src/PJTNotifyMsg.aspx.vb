@@ -78,6 +78,12 @@ Public Class PJTNotifyMsg
     Private Sub LoadData()
         On Error GoTo L0
 
+        ' The subject and message name the project and the stage it is now at.
+        Dim Title As String = NZStr(ExecSQLScalar("SELECT Title FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN), 240, False, ""), "")
+        Dim StatusTxt As String = NZStr(Request.QueryString("CurStatusTxt"), "")
+        txtSubject.Text = "Notification for " & Title & " (" & ProjectID & ") - " & StatusTxt
+        txtMsg.Text = "Project " & Title & " (" & ProjectID & ") is now at stage " & StatusTxt & "."
+
         Exit Sub
 L0:
         FileLog2("PJTNotifyMsg.aspx LoadData() Err " & Err.Number & ": " & Err.Description, 0)
@@ -85,12 +91,78 @@ L0:
 
 
     Protected Sub cfmEmailClient_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cfmEmailClient.Click
+        SendEmail(False)
     End Sub
 
     Protected Sub btnEmailMe_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnEmailMe.Click
+        SendEmail(True)
     End Sub
 
-    Private Sub SendEmail()
+    Private Sub SendEmail(ToMeOnly As Boolean)
+        On Error GoTo L0
+        lblStatus.Text = ""
+
+        If Len(txtSubject.Text) <= 0 Then
+            lblStatus.Text = "Please specify a subject before sending."
+            Exit Sub
+        End If
+
+        ' The sender is the current user's personal role (no organisation), who also gets a Bcc.
+        Dim MyEmail As String = NZStr(ExecSQLScalar("SELECT TOP 1 ISNULL(Email1,Email2) FROM vwCtcPRoles WHERE LoginID=" & IGWebAppSecure.Main.GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0", 240, False, ""), "")
+        If Len(MyEmail) <= 0 Then
+            lblStatus.Text = "You have no email address to send from (check your Email records)."
+            Exit Sub
+        End If
+
+        If ToMeOnly Then
+            If iContact.iContact.SendEmailFromTemplateFilesAndContent(txtSubject.Text, New String() {"Content:" & txtMsg.Text}, Nothing, Nothing, MyEmail, MyEmail, "", "", -1, lblStatus.Text) Then
+                If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent to you only."
+            End If
+            Exit Sub
+        End If
+
+        Dim ToList As String = GetRoleEmails(chkPjtRolesTo)
+        Dim CcList As String = GetRoleEmails(chkPjtRolesCc)
+        If Len(Trim(txtCc.Text)) > 0 Then CcList &= ";" & Trim(txtCc.Text)
+        If Len(ToList) <= 0 Then
+            lblStatus.Text = "Please tick at least 1 role with an email address to send to."
+            Exit Sub
+        End If
+
+        ' The mail is logged against the project's primary contact.
+        Dim CRoleID As Integer = NZInt(ExecSQLScalar("SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN), 240, False, ""), -1)
+        If iContact.iContact.SendEmailFromTemplateFilesAndContent(txtSubject.Text, New String() {"Content:" & txtMsg.Text}, Nothing, Nothing, MyEmail, ToList, CcList, MyEmail, CRoleID, lblStatus.Text) Then
+            If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent! (Bcc to " & MyEmail & ")"
+        End If
+
+        Exit Sub
+L0:
+        FileLog2("PJTNotifyMsg.aspx SendEmail() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
+
+    ' The distinct email addresses of the ticked rows, joined with ";": every role of a ticked role type
+    ' on the project, and the project's primary contact for the primary contact row.
+    Private Function GetRoleEmails(ByVal cbl As CheckBoxList) As String
+        Dim Cond As String = "1=0"
+        For Each li As ListItem In cbl.Items
+            If li.Selected Then
+                If li.Value = PrimaryCtcRT Then
+                    Cond &= " OR RoleID IN (SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN) & ")"
+                Else
+                    Cond &= " OR RoleID IN (SELECT RoleID FROM tblPJTProjectRoles WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN) & " AND RoleType=" & SQLQuotes(li.Value, DBType.DBStringN) & ")"
+                End If
+            End If
+        Next
+
+        Dim DT As DataTable = Nothing
+        Dim Emails As String = ""
+        ExecSQLDR("SELECT DISTINCT Email1 FROM vwCtcPRoles WHERE LEN(ISNULL(Email1,''))>0 AND (" & Cond & ")", DT, 240, False, "")
+        If DT IsNot Nothing Then
+            For Each dr As DataRow In DT.Rows
+                Emails &= IIf(Len(Emails) > 0, ";", "") & NZStr(dr("Email1"), "")
+            Next
+        End If
+        Return Emails
+    End Function
 
 End Class

@@ -71,7 +71,7 @@ Public Class PJTRoles
 
                 tmpName = IIf(tmpOrg = "", tmpContact, tmpOrg)
 
-                iProject.UpdateProject5(NZStr(Request.QueryString("PID"), ""), Nothing, CType(Nothing, Integer?), tmpName, RoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, lblError.Text)
+                iProject.UpdateProject5(NZStr(Request.QueryString("PID"), ""), Nothing, Nothing, tmpName, RoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, lblError.Text)
         End Select
 
         LoadData()

@@ -18,7 +18,7 @@
   <form id="Form1" method="post" runat="server">
     <h3>Security templates</h3>
     <input type="hidden" id="hNewTemplateName" runat="server" />
-    <asp:Label ID="lblError" runat="server" ForeColor="Red" />
+    <asp:Label ID="lblError" runat="server" ForeColor="Red" EnableViewState="False" />
     <p>
       Template
       <ic:iDropDownList ID="ddlSecTemplate" runat="server"

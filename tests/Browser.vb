@@ -85,3 +85,43 @@ Public Module InProcess
         Return NZInt(ExecSQLScalar("SELECT COUNT(*) FROM " & SQL))
     End Function
 End Module
+
+' ---- Issue 11 addition: posting the last page's form as multipart/form-data with one file, as a browser does
+' for a file upload control. Same fields as PostBack (inputs only; the pages it serves have no lists).
+Partial Public Class Browser
+    Public Function PostFile(ByVal FileField As String, ByVal FileName As String, ByVal Content As String, ByVal ParamArray Fields() As String) As String
+        Dim form As New Dictionary(Of String, String)
+        For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
+            Dim strType As String = LCase(Attr(m.Value, "type"))
+            If Attr(m.Value, "name") Is Nothing OrElse strType = "submit" OrElse strType = "file" OrElse strType = "button" Then Continue For
+            If strType = "checkbox" And Not Regex.IsMatch(m.Value, "\bchecked\b", RegexOptions.IgnoreCase) Then Continue For
+            form(Attr(m.Value, "name")) = If(Attr(m.Value, "value"), "")
+        Next
+        For i As Integer = 0 To Fields.Length - 2 Step 2
+            form(Fields(i)) = Fields(i + 1)
+        Next
+        Dim strBound As String = "----iProjectTest" & Guid.NewGuid().ToString("N")
+        Dim sb As New Text.StringBuilder
+        For Each kv In form
+            sb.Append("--" & strBound & vbCrLf & "Content-Disposition: form-data; name=""" & kv.Key & """" & vbCrLf & vbCrLf & kv.Value & vbCrLf)
+        Next
+        sb.Append("--" & strBound & vbCrLf & "Content-Disposition: form-data; name=""" & FileField & """; filename=""" & FileName & """" & vbCrLf &
+                  "Content-Type: text/plain" & vbCrLf & vbCrLf & Content & vbCrLf & "--" & strBound & "--" & vbCrLf)
+        Dim action As String = Attr(Regex.Match(Html, "<form\b[^>]*>", RegexOptions.IgnoreCase).Value, "action")
+        Dim req As HttpWebRequest = CType(WebRequest.Create(New Uri(New Uri(Url), If(action, Url))), HttpWebRequest)
+        req.CookieContainer = Cookies
+        req.Method = "POST"
+        req.ContentType = "multipart/form-data; boundary=" & strBound
+        Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(sb.ToString())
+        Using s As IO.Stream = req.GetRequestStream()
+            s.Write(bytes, 0, bytes.Length)
+        End Using
+        Using resp As HttpWebResponse = CType(req.GetResponse(), HttpWebResponse), ms As New IO.MemoryStream
+            resp.GetResponseStream().CopyTo(ms)
+            Body = ms.ToArray()
+            Url = resp.ResponseUri.ToString()
+        End Using
+        Html = Text.Encoding.UTF8.GetString(Body)
+        Return Html
+    End Function
+End Class

@@ -26,3 +26,40 @@ INSERT INTO tblPJTFieldNames (FieldName, FieldType, DispOrder) VALUES ('Info\Bud
 INSERT INTO tblPJTTypeFieldNames (ProjectType, FieldName) VALUES ('GEN', 'Info\Budget');
 INSERT INTO tblPJTFieldNamesSecurity (FieldName, TagName, Permission) VALUES ('Info\Budget', 'Sales', 2), ('Info\Budget', 'Sales', 4);
 INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES ('9001', '', 'Info\Budget', '$1,500.00', 1);
+
+-- Issue 11 (stage notifications, roles, security, files, other modules' tabs): login 41 tc4 "Tina Consultant"
+-- (personal role 4101 with email and tel) has Security, Edit and View on project 9401 Delta (GEN, quoted; primary
+-- client Mary Lim of Lim Holdings, a second client Ken Lim, sales person Tina). 9401 has a confirmed quote Q9401 and
+-- an issued invoice I9401 (1200 due, 200 paid, overdue). Template A11:Tours (iProject; first in the list)
+-- is editable by tc4. Project 9402 Epsilon (GEN, quoted; primary client Mary Lim) is for the role and security
+-- pages, which change it (tc4 has Security, Edit and View on it).
+-- Module tab PJ.iTask4 (tab key 9411) has sub-tabs Open and All for tag Sales4 only.
+INSERT INTO tblSecLogins (LoginID, UserName, DispName) VALUES (41, 'tc4', 'Tina Consultant');
+INSERT INTO tblCtcPersons (PersonID, LoginID, EntityType, DisplayName) VALUES
+    (4101, 41, 'I', 'Tina Consultant'), (4110, NULL, 'I', 'Mary Lim'), (4111, NULL, 'I', 'Ken Lim'), (4112, NULL, 'I', 'Sam Ong');
+INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1, Tel1) VALUES
+    (4101, 4101, NULL, 'tina@example.test', '+65 6000 4101'), (4110, 4110, 'Lim Holdings', 'mary@example.test', NULL),
+    (4111, 4111, 'Lim Holdings', 'ken@example.test', NULL), (4112, 4112, NULL, 'sam@example.test', NULL);
+INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (4101, 'Sales4');
+INSERT INTO tblPJTProjects (ProjectID, Title, Client, CRoleID, Status, StatusDate, CreatedBy) VALUES
+    ('9401', 'Delta', 'Lim Holdings', 4110, 'QTD', date_trunc('month', localtimestamp), 41),
+    ('9402', 'Epsilon', 'Lim Holdings', 4110, 'QTD', date_trunc('month', localtimestamp), 41);
+INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type, Remarks) VALUES ('9401', '', 'GEN', 'Tour'), ('9402', '', 'GEN', 'Cruise');
+INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES
+    ('9401', '', 4110, 'Client'), ('9401', '', 4111, 'Client'), ('9401', '', 4101, 'SalesPerson'), ('9402', '', 4110, 'Client');
+INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) VALUES
+    ('9401', 'iProject', 1, 'c{tc4}'), ('9401', 'iProject', 2, 'c{tc4}'), ('9401', 'iProject', 4, 'c{tc4}'),
+    ('9401', 'Sales', 1, 'c{tc4}'), ('9401', 'Sales', 2, 'c{tc4}'), ('9401', 'Sales', 4, 'c{tc4}'),
+    ('9402', 'iProject', 1, 'c{tc4}'), ('9402', 'iProject', 2, 'c{tc4}'), ('9402', 'iProject', 4, 'c{tc4}'),
+    ('9402', 'Sales', 1, 'c{tc4}'), ('9402', 'Sales', 2, 'c{tc4}'), ('9402', 'Sales', 4, 'c{tc4}');
+INSERT INTO tblBPRecMain (RecID, RecType, ProjectID, Status, AmountPaid) VALUES
+    ('Q9401', 'Q', '9401', 'Confirmed', 0), ('I9401', 'I', '9401', 'Issued', 200);
+INSERT INTO tblBPRecItems (RecID, ProjectID, Description, Amount) VALUES ('Q9401', '9401', 'Tour', 1400), ('I9401', '9401', 'Tour', 1400);
+INSERT INTO tblBPInvoices (RecID, PayByDate, ProjectName, AmountPaid) VALUES ('I9401', localtimestamp - interval '7 days', '9401', 200);
+INSERT INTO tblPJTTemplateSecurity (TemplateID, ModName, Permission, Target) VALUES
+    ('A11:Tours', 'iProject', 1, 'c{tc4}'), ('A11:Tours', 'iProject', 2, 'c{tc4}'), ('A11:Tours', 'iProject', 3, 'c{tc4}'), ('A11:Tours', 'iProject', 4, 'c{tc4}');
+INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES
+    ('PJ.iTask4', 9411, 'Tasks', '/iTask/Tasks.aspx', 1),
+    ('PJ.iTask4.9411', 1, 'Open', '/iTask/TaskList.aspx?Open=1', 1), ('PJ.iTask4.9411', 2, 'All', '/iTask/TaskList.aspx', 2);
+INSERT INTO tblMainTabAC (Module, TagName) VALUES ('PJ.iTask4.9411', 'Sales4');
+INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES ('RTypeModule', 'iTask4', 'SalesPerson', 1);

@@ -380,3 +380,20 @@ BEGIN
     CommandArgument := COALESCE($6, '');
 END
 $$;
+
+-- Grid cell update of the Type column (OtherData1 = 'spPJT_UpdateType', SalesListing(Admin)2): sets the project
+-- job's type when the value is a ProjectType key, else changes nothing.
+-- EXECUTE dbo.spPJT_UpdateType N'key', N'value', '', 'now', LoginID -> rows updated
+CREATE FUNCTION spPJT_UpdateType(KeyID text, NewValue text, Param3 text, ModDate timestamp, LoginID integer)
+RETURNS integer
+LANGUAGE plpgsql AS $$
+DECLARE
+    v_n integer;
+BEGIN
+    UPDATE tblPJTProjectJobs J SET Type = L.LookupKey
+    FROM tblPJTLookup L
+    WHERE J.ProjectID = $1::citext AND J.Job = '' AND L.LookupCat = 'ProjectType' AND L.LookupKey = $2::citext;
+    GET DIAGNOSTICS v_n = ROW_COUNT;
+    RETURN v_n;
+END
+$$;

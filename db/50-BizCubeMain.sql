@@ -18,9 +18,9 @@ CREATE TABLE tblMainTblCols (
 
 INSERT INTO tblMainTblCols (Module, SubModule, DBColName, ColTitle, OtherData1, Visible, DispOrder) VALUES
     ('PJT', 'Listing', 'ProjectID',   'Project ID', NULL, 1, 1),
-    ('PJT', 'Listing', 'Title',       'Title',      NULL, 1, 2),
+    ('PJT', 'Listing', 'Title',       'Title',      'spPJT_UpdateTitle', 1, 2),
     ('PJT', 'Listing', 'Client',      'Client',     NULL, 1, 3),
-    ('PJT', 'Listing', 'Type',        'Type',       NULL, 1, 4),
+    ('PJT', 'Listing', 'Type',        'Type',       'spPJT_UpdateType', 1, 4),
     ('PJT', 'Listing', 'Status',      'Status',     NULL, 1, 5),
     ('PJT', 'Listing', 'Sts',         'Stage Key',  NULL, 0, 6),
     ('PJT', 'Listing', 'CreatedDate', 'Created',    NULL, 1, 7);

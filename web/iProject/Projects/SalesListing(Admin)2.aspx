@@ -21,11 +21,11 @@
     <asp:Label ID="lblError" runat="server" ForeColor="Red" />
     <telerik:RadSplitter ID="rspSales" runat="server" Width="100%">
       <telerik:RadPane ID="rpCategory" runat="server" Width="220px">
-        <asp:RadioButtonList ID="rblViewType" runat="server" AutoPostBack="True">
+        <ipj:ItemEnabledRadioButtonList ID="rblViewType" runat="server" AutoPostBack="True">
           <asp:ListItem Value="1" Enabled="False">Admin</asp:ListItem>
           <asp:ListItem Value="2" Enabled="False">Team</asp:ListItem>
           <asp:ListItem Value="3" Enabled="False">My projects</asp:ListItem>
-        </asp:RadioButtonList>
+        </ipj:ItemEnabledRadioButtonList>
         <telerik:RadTreeView ID="rtvSnP" runat="server" />
       </telerik:RadPane>
       <telerik:RadSplitBar ID="RadSplitBar1" runat="server" />

@@ -101,6 +101,10 @@ Namespace BizCubeMain
             Response.AddHeader("Content-Disposition", "attachment; filename=""" & Replace(FileName, """", "") & """")
             Response.BinaryWrite(enc.GetPreamble())
             Response.Write(Text)
+            ' Mono can lose Response.End's abort when the caller catches it; the page would then render after the
+            ' file. So the file goes out now and later output is dropped.
+            Response.Flush()
+            Response.SuppressContent = True
             Response.End()
         End Sub
 

@@ -26,3 +26,25 @@ INSERT INTO tblPJTFieldNames (FieldName, FieldType, DispOrder) VALUES ('Info\Bud
 INSERT INTO tblPJTTypeFieldNames (ProjectType, FieldName) VALUES ('GEN', 'Info\Budget');
 INSERT INTO tblPJTFieldNamesSecurity (FieldName, TagName, Permission) VALUES ('Info\Budget', 'Sales', 2), ('Info\Budget', 'Sales', 4);
 INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES ('9001', '', 'Info\Budget', '$1,500.00', 1);
+
+-- Issue 9 (stage-tree grid, sales outlook, sales/project report, a contact's projects): login 941 zoe (person
+-- Zoe Zircon, role 941, no tags) is the sales person on 9941 and 9943; contact Zack Quartz (person 942, role 942 of
+-- Zircon Ltd) is the client on 9941-9946. Sales closures fall in 2091 (Jan: 9941 + 9942, Mar 31: 9943, Apr: 9945)
+-- and 9944 is in production; 9946 is closed; 9950-9957 are bare prospects, so "Zircon" in Sales has 12 rows.
+INSERT INTO tblSecLogins (LoginID, UserName, DispName) VALUES (941, 'zoe', 'Zoe Zircon');
+INSERT INTO tblCtcPersons (PersonID, LoginID, EntityType, DisplayName) VALUES (941, 941, 'I', 'Zoe Zircon'), (942, NULL, 'I', 'Zack Quartz');
+INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1) VALUES (941, 941, NULL, 'zoe@example.test'), (942, 942, 'Zircon Ltd', 'zack@example.test');
+INSERT INTO tblPJTProjects (ProjectID, Title, Client, CRoleID, Status, StatusDate, EstValue, DragOnSales, EstSaleClosure, EstSaleConfidence, CreatedBy) VALUES
+    ('9941', 'Zircon One', 'Zircon Ltd', 942, 'PRS', '2090-11-05', 100, 10, '2091-01-10', 50, 1),
+    ('9942', 'Zircon Two', 'Zircon Ltd', 942, 'QTD', '2090-11-20', 50, 5, '2091-01-25', 75, 1),
+    ('9943', 'Zircon Three', 'Zircon Ltd', 942, 'QTD', '2090-12-01', 70, NULL, '2091-03-31', 50, 1),
+    ('9944', 'Zircon Four', 'Zircon Ltd', 942, 'WIP', '2090-12-10', 999, 99, '2091-02-14', 50, 1),
+    ('9945', 'Zircon Five', 'Zircon Ltd', 942, 'PRS', '2090-12-15', 30, 3, '2091-04-01', 50, 1),
+    ('9946', 'Zircon Six', 'Zircon Ltd', 942, 'DONE', '2090-12-20', NULL, NULL, NULL, NULL, 1);
+INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, CreatedBy)
+    SELECT g::text, 'Zircon Bulk ' || g, 'PRS', '2090-10-01', 1 FROM generate_series(9950, 9957) AS g;
+INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type)
+    SELECT ProjectID, '', CASE WHEN ProjectID = '9942' THEN 'EVT' ELSE 'GEN' END FROM tblPJTProjects WHERE ProjectID ~ '^99(4[1-6]|5[0-7])$';
+INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType)
+    SELECT ProjectID, '', 942, 'Client' FROM tblPJTProjects WHERE ProjectID ~ '^994[1-6]$';
+INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('9941', '', 941, 'SalesPerson'), ('9943', '', 941, 'SalesPerson');

@@ -161,7 +161,7 @@ Partial Public Class PJTListing
         ' Only the paging data is built here. The rows are bound by hand further down, because
         ' rptProjects_ItemDataBound reads dtETItem, dtODItem and dtMyRoles, and those must be
         ' filled before DataBind runs.
-        dgPaging.GenGrid(DGPaging2.Paging.RegenPagingOnly, False, -1)
+        dgPaging.GenGrid(PagingOpt, True, -1)
 
         'Getting paging rows for filters
         Dim dtPaging As DataTable = dgPaging.GetPagingDT

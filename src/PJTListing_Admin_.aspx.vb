@@ -175,7 +175,7 @@ Partial Class PJTListing_Admin
             dgPaging.strGroupBy += ", " & ddlDgSort.SelectedValue
         End If
 
-        dgPaging.GenGrid(DGPaging2.Paging.RegenPagingOnly)
+        dgPaging.GenGrid(PagingOpt, True)
 
         dt = dgPaging.GetPagingDT
 

@@ -125,7 +125,7 @@ Partial Public Class SalesListing
             End With
         End If
 
-        dg.GenGrid(DGPaging2.Paging.RegenPagingOnly, False, -1)
+        dg.GenGrid(PagingOpt, True, -1)
 
         'Retrieve ETFields, ODFields, MyRoles
         Dim DTPage As DataTable = dg.GetPagingDT, strPIDs As String = "", drp As DataRow

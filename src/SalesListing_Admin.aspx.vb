@@ -165,7 +165,7 @@ Public Class SalesListing_Admin
             End With
         End If
 
-        oPaging.GenGrid(DGPaging2.Paging.RegenPagingOnly, False, -1)
+        oPaging.GenGrid(PagingOpt, True, -1)
         Dim dtPaging As DataTable = oPaging.GetPagingDT
 
         Dim strProjectIDs As String = ""

@@ -138,7 +138,7 @@ Public Class SLADownload
         dtODItem = New DataTable
         ExecSQLDR(SQL, dtODItem, 240, False, "")
 
-        SQL = "SELECT ProjectID, DisplayName FROM vwPJTProjectRoles WHERE Job = '' AND RoleTypeKey LIKE 'SalesP%' AND ProjectID IN " & KeysString
+        SQL = "SELECT ProjectID, DisplayName, RoleType FROM vwPJTProjectRoles WHERE Job = '' AND RoleTypeKey LIKE 'SalesP%' AND ProjectID IN " & KeysString
 
         dtSalesPersons = New DataTable
         ExecSQLDR(SQL, dtSalesPersons, 240, False, "")

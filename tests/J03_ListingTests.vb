@@ -1,0 +1,94 @@
+' Issue 8, J03: the pipeline listings filter by type and status, sort and page; the (Admin) listings add the
+' staff filter over what the login may see.
+Imports System.Text.RegularExpressions
+
+Public Class J03_ListingTests
+
+    ' The project IDs of the grid's rows, in order.
+    Friend Shared Function Rows(ByVal Html As String) As String
+        Return String.Join(",", Regex.Matches(Html, "<td><a href='PJTViewer\.htm\?PID=([^']+)' target=""_blank"">").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+    End Function
+
+    ' The postback target of the link button Control in the grid row of project PID.
+    Friend Shared Function RowTarget(ByVal Html As String, ByVal PID As String, ByVal Control As String) As String
+        Dim row As String = Regex.Match(Html, "PJTViewer\.htm\?PID=" & PID & "' target.*?</tr>", RegexOptions.Singleline).Value
+        Return Regex.Match(row, "__doPostBack\(&#39;([^&]*\$" & Control & ")&#39;").Groups(1).Value
+    End Function
+
+    <Fact>
+    Public Sub OwnSalesListingFiltersSortsAndPages()
+        Dim b As New Browser(81)
+        Dim html As String = b.GetPage("/iProject/Projects/SalesListing.aspx?Type=Sales")
+        Assert.Contains(">All Active (11)<", html)
+        Assert.Contains(">Prospect (8)<", html)
+        Assert.Contains(">Quoted (3)<", html)
+        Assert.Contains(">Completed (0)<", html)
+        Assert.Equal("9801,9802,9803,9804,9805,9806,9807,9808,9809,9810", Rows(html))
+        Assert.Contains("<span id=""lblResultCount"">11</span>", html)
+        Assert.Contains("Sales Person", html)
+
+        html = b.PostBack("__EVENTTARGET", "NextPage")
+        Assert.Equal("9811", Rows(html))
+        html = b.PostBack("__EVENTTARGET", "PrevPage")
+        Assert.StartsWith("9801,", Rows(html))
+
+        html = b.PostBack("__EVENTTARGET", "ddlDgSortDir", "ddlDgSortDir", " DESC")
+        Assert.StartsWith("9811,9810,", Rows(html))
+        html = b.PostBack("__EVENTTARGET", "ddlProjectType", "ddlProjectType", "EVT")
+        Assert.Equal("9802", Rows(html))
+        Assert.Contains(">All Active (1)<", html)
+
+        html = b.PostBack("ddlProjectType", "", "txtFilter", "Zzz", "btnFilter", "Filter")
+        Assert.Contains("No projects found.", html)
+
+        html = b.GetPage("/iProject/Projects/SalesListing.aspx?Type=2&PJType=&Status=QTD&PS=10&PJTypeF=")
+        Assert.Equal("9801,9802,9803", Rows(html))
+        Assert.Contains("class=""SelFunnelRow"" style=""width:100%"" onclick=""return false;""><div id=""dvStatus2"">Quoted (3)", html)
+    End Sub
+
+    <Fact>
+    Public Sub SalesAndProductionBandsKeepApart()
+        Dim html As String = New Browser(83).GetPage("/iProject/Projects/PJTListing.aspx")
+        Assert.Contains(">All Active (1)<", html)
+        Assert.Contains(">In Progress (1)<", html)
+        Assert.Contains(">Completed (1)<", html)
+        Assert.DoesNotContain(">Quoted (", html)
+        Assert.Equal("9821", Rows(html))
+        Assert.Contains("Project Manager", html)
+        Assert.Equal("9822", Rows(New Browser(83).GetPage("/iProject/Projects/PJTListing.aspx?Type=3&PJType=&Status=DONE&PS=10&PJTypeF=")))
+
+        Assert.Contains("No projects found.", New Browser(83).GetPage("/iProject/Projects/SalesListing.aspx"))
+        html = New Browser(81).GetPage("/iProject/Projects/PJTListing.aspx")
+        Assert.Contains("No projects found.", html)
+        Assert.Contains(">All Active (0)<", html)
+    End Sub
+
+    <Fact>
+    Public Sub TeamListingsScopeByStaffAndWhatTheLoginMaySee()
+        Dim b As New Browser(82)    ' tess8: views sam8's 11 sales, holds 9812
+        Dim html As String = b.GetPage("/iProject/Projects/SalesListing(Admin).aspx?Type=Sales")
+        Assert.Contains(">All Active (12)<", html)
+        Assert.Contains("<span id=""lblResultCount"">12</span>", html)
+        Assert.Contains("Sam Seller (Sales Person)", html)
+        html = b.PostBack("__EVENTTARGET", "LastPage")
+        Assert.Equal("9811,9812", Rows(html))
+
+        Dim ddl As String = b.FieldName("ddlSalesPersons")
+        html = b.PostBack("__EVENTTARGET", ddl, ddl, "81")
+        Assert.Contains(">All Active (11)<", html)
+        Assert.Contains("<span id=""lblResultCount"">11</span>", html)
+        Assert.Contains("SalesListing(Admin).aspx?Type=2&PJType=&Status=PRS&PS=10&LID=81", html)
+        html = b.PostBack("__EVENTTARGET", ddl, ddl, "82")
+        Assert.Equal("9812", Rows(html))
+
+        html = b.GetPage("/iProject/Projects/PJTListing(Admin).aspx")
+        Assert.Equal("9821", Rows(html))
+        Assert.Contains("Pat Producer (Project Manager)", html)
+        Assert.Contains(">Pat Producer</option>", html)
+
+        Assert.Contains("No projects found.", New Browser(4).GetPage("/iProject/Projects/SalesListing(Admin).aspx?Type=Sales"))
+        Assert.Contains("No projects found.", New Browser(4).GetPage("/iProject/Projects/PJTListing(Admin).aspx"))
+        Assert.DoesNotContain("9812", New Browser(81).GetPage("/iProject/Projects/SalesListing.aspx"))
+    End Sub
+
+End Class

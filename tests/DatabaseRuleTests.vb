@@ -114,7 +114,8 @@ Public Class DatabaseRuleTests
         Assert.Equal(fnCount("N'PRS', 1, 0") + fnCount("N'QTD', 1, 0"), fnCount("N'Sales', 1, 0"))
         Assert.Equal(1, fnCount("N'QTD', 3, 2"))
         Assert.Equal(0, fnCount("N'QTD', 3, 4"))
-        Assert.Equal(1, NZInt(ExecSQLScalar("SELECT dbo.fnPJT_GetPJTStatusCountByType(N'WIP', 1, 1, N'EVT')")))
+        Assert.Equal(Count("tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON J.ProjectID = P.ProjectID AND J.Job = '' WHERE P.Status = 'WIP' AND J.Type = 'EVT'"), _
+                     NZInt(ExecSQLScalar("SELECT dbo.fnPJT_GetPJTStatusCountByType(N'WIP', 1, 1, N'EVT')")))
         Assert.Equal(fnCount("N'WIP', 1, 0"), NZInt(ExecSQLScalar("SELECT dbo.fnPJT_GetPJTStatusCountByType(N'WIP', 1, 1, N'GEN|EVT')")))
     End Sub
 

@@ -237,7 +237,7 @@ Partial Class PJTMain
                 Case DataField.FieldType.ftDate
                     Dim dtpicker As Telerik.Web.UI.RadDatePicker = CType(e.Item.FindControl("txtDte"), Telerik.Web.UI.RadDatePicker)
                     If IsDate(e.Item.DataItem("FieldData")) Then
-                        dtpicker.SelectedDate = e.Item.DataItem("FieldData")
+                        dtpicker.SelectedDate = CDate(e.Item.DataItem("FieldData"))
                         lblData.Text = Format(dtpicker.SelectedDate, "d MMM yyyy")
                     End If
                 Case DataField.FieldType.ftNum
@@ -270,7 +270,7 @@ Partial Class PJTMain
                 Case DataField.FieldType.ftDateTime
                     Dim dtpicker As Telerik.Web.UI.RadDateTimePicker = CType(e.Item.FindControl("txtDteTime"), Telerik.Web.UI.RadDateTimePicker)
                     If IsDate(e.Item.DataItem("FieldData")) Then
-                        dtpicker.SelectedDate = e.Item.DataItem("FieldData")
+                        dtpicker.SelectedDate = CDate(e.Item.DataItem("FieldData"))
                         lblData.Text = Format(dtpicker.SelectedDate, "d MMM yyyy hh:mm tt")
                     End If
                 Case Else
@@ -345,7 +345,7 @@ Partial Class PJTMain
                 End Select
                 If ValidValue Then
                     '++Update Field Data
-                    If UpdateProjectData(PID, FieldName, tmpStr, lblError.Text, Nothing) = 0 Then
+                    If UpdateProjectData(PID, FieldName, tmpStr, "", lblError.Text) = 0 Then
                         Cnt += 1
                     End If
                 Else

@@ -1204,7 +1204,7 @@ ErrHandler:
                 strError &= "Error updating tblPJTProjects."
             Case Is > 0
                 If Status IsNot Nothing Then
-                    _UpdateProject2 = CInt(ChangeStatus(ProjectID, Status, Format(Now, "d MMM yyyy"), , , strError))
+                    _UpdateProject2 = IIf(ChangeStatus(ProjectID, Status, Format(Now, "d MMM yyyy"), , , strError), 1, 0)
                 End If
         End Select
 

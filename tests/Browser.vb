@@ -25,7 +25,7 @@ Public Class Browser
         Dim form As New Dictionary(Of String, String)
         For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
             Dim strType As String = LCase(Attr(m.Value, "type"))
-            If Attr(m.Value, "name") Is Nothing OrElse strType = "submit" OrElse strType = "image" OrElse strType = "button" OrElse strType = "file" Then Continue For
+            If Attr(m.Value, "name") Is Nothing OrElse strType = "submit" OrElse strType = "reset" OrElse strType = "image" OrElse strType = "button" OrElse strType = "file" Then Continue For
             If (strType = "checkbox" Or strType = "radio") And Not Regex.IsMatch(m.Value, "\bchecked\b", RegexOptions.IgnoreCase) Then Continue For
             form(Attr(m.Value, "name")) = If(Attr(m.Value, "value"), If(strType = "checkbox", "on", ""))
         Next

@@ -225,7 +225,7 @@ Public Class LSPicker
         On Error Resume Next
         Dim c As HttpCookie
         If Save Then
-            c = Request.Cookies("iProject" & GetCurrentLoginID)
+            c = Request.Cookies("iContact" & GetCurrentLoginID)
             If c Is Nothing Then c = New HttpCookie("iContact" & GetCurrentLoginID)
 
             c.Values.Item(ViewState("CID") & "dd1") = ddlSearch1.SelectedValue

@@ -140,7 +140,7 @@ Public Class LSResult
         If CType(sender, CheckBox).Checked Then
             ReturnPickerValue(CType(CType(sender, CheckBox).Parent.Parent, System.Web.UI.WebControls.DataGridItem).ItemIndex)
         Else
-            RemovePickerValue(NZInt(CType(sender, CheckBox).ToolTip, 0))
+            RemovePickerValue(CType(sender, CheckBox).ToolTip)
         End If
     End Sub
 
@@ -182,7 +182,7 @@ Public Class LSResult
 
             ' Insert value into shortlist table so that it can now be visible and available on the ContactExplorer component
             strSQL = "INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) " & _
-                    "VALUES(" & GetCurrentLoginID & ", " & dgResult.DataKeys(dgIndex) & ", " & Me.ViewState("SID") & ")"
+                    "VALUES(" & GetCurrentLoginID & ", " & SQLQuotes(dgResult.DataKeys(dgIndex), DBType.DBStringN) & ", " & Me.ViewState("SID") & ")"
             If ExecSQLNonQuery(strSQL) <> 1 Then
                 strScript = "alert('Error inserting picker result to shortlist table');"
                 ClientScript.RegisterClientScriptBlock(Me.GetType(), "ReturnValue", "<script>" & strScript & "</script>")
@@ -232,7 +232,7 @@ Public Class LSResult
 
     Private Sub RemovePickerValue(ByVal ProjectID As String)
         Dim strSQL As String = "DELETE FROM tblPJTShortlist WHERE (SearchID > 0 or SearchID = -1) AND LoginID = " & GetCurrentLoginID &
-                                " AND ProjectID = " & ProjectID
+                                " AND ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN)
 
         If ExecSQLNonQuery(strSQL) <> 1 Then
             Dim strScript As String = "alert('Error deleting picker result from shortlist table');"

@@ -588,7 +588,7 @@ Public Class iProjectPickerTextBox
             If PickerAddVisible Then
                 imgAdd.Redirect = True
                 imgAdd.AutoPostBack = False
-                imgAdd.URL = HttpContext.Current.Request.ApplicationPath & PickerAddPage & "?" & PopUpQueryString()
+                imgAdd.URL = HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & PickerAddPage & "&" & PopUpQueryString()
                 imgAdd.IsPopup = True
                 imgAdd.Resizable = True
                 imgAdd.Scrollable = True
@@ -652,7 +652,7 @@ Public Class iProjectPickerTextBox
 
     Private Function PopUpCode() As String
 
-        Dim s As String = (HttpContext.Current.Request.ApplicationPath & "/iProject/Pickers/Search.aspx?tid=") & TextboxClientID & "&hid=" & HiddenFieldClientID & IIf(AutoPostBack, "&PB=y", "") & "&disp=" & Display & "&cid=" & CookieID & "&Phase=" & [Enum].GetName(GetType(PhaseType), Phase)
+        Dim s As String = (HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/iProject/Pickers/Search.aspx?tid=") & TextboxClientID & "&hid=" & HiddenFieldClientID & IIf(AutoPostBack, "&PB=y", "") & "&disp=" & Display & "&cid=" & CookieID & "&Phase=" & [Enum].GetName(GetType(PhaseType), Phase)
         If DataTextBox IsNot Nothing Then s &= "&dtb=" & DataTextBox.ClientID
 
         ' The search window opens at 800 by 550.
@@ -751,7 +751,7 @@ Public Class iProjectPickerTextBox
                 ExecSQLNonQuery("DELETE FROM tblPJTShortlist WHERE (SearchID > 0 or SearchID = -1) AND LoginID = " & GetCurrentLoginID(), 240, False, "")
                 RaiseEvent OnChange(Me, EventArgs.Empty)
             Else
-                HttpContext.Current.Response.Write("<script>" & JSPopupWindowCall(HttpContext.Current.Request.ApplicationPath & "/iProject/Pickers/Search.aspx?tid=" & TextboxClientID() & "&hid=" & HiddenFieldClientID & IIf(AutoPostBack, "&PB=y", "") & "&cid=" & CookieID & "&gsid=1" & "&Phase=" & [Enum].GetName(GetType(PhaseType), Phase) & "&dtb=" & DataTextBox.ClientID, "iProjectPicker", 800, 550, True, True, True, True) & "</script>") 'even in case of many, there might be another data textbox with conditional onChange event which will query single. single vs many is already check in search.aspx
+                HttpContext.Current.Response.Write("<script>" & JSPopupWindowCall(HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/iProject/Pickers/Search.aspx?tid=" & TextboxClientID() & "&hid=" & HiddenFieldClientID & IIf(AutoPostBack, "&PB=y", "") & "&cid=" & CookieID & "&gsid=1" & "&Phase=" & [Enum].GetName(GetType(PhaseType), Phase) & "&dtb=" & DataTextBox.ClientID, "iProjectPicker", 800, 550, True, True, True, True) & "</script>") 'even in case of many, there might be another data textbox with conditional onChange event which will query single. single vs many is already check in search.aspx
             End If
         End If
 

@@ -246,7 +246,7 @@ ErrHandler:
 
         If NZint(ExecSQLScalar(sql), 0) <> 0 Then Return True
 
-        Return IIf(IsProjectAdmin(), True, False)
+        Return IIf(IsProjectAdmin(LoginID), True, False)
 
     End Function
 
@@ -266,7 +266,7 @@ ErrHandler:
 
         If NZint(ExecSQLScalar(sql), 0) = 1 Then Return True
 
-        Return IIf(IsProjectAdmin(), True, False)
+        Return IIf(IsProjectAdmin(LoginID), True, False)
 
     End Function
 
@@ -285,7 +285,7 @@ ErrHandler:
 
         If NZint(ExecSQLScalar(sql), 0) = 1 Then Return True
 
-        Return IIf(IsProjectAdmin(), True, False)
+        Return IIf(IsProjectAdmin(LoginID), True, False)
 
     End Function
 

@@ -26,3 +26,10 @@ INSERT INTO tblPJTFieldNames (FieldName, FieldType, DispOrder) VALUES ('Info\Bud
 INSERT INTO tblPJTTypeFieldNames (ProjectType, FieldName) VALUES ('GEN', 'Info\Budget');
 INSERT INTO tblPJTFieldNamesSecurity (FieldName, TagName, Permission) VALUES ('Info\Budget', 'Sales', 2), ('Info\Budget', 'Sales', 4);
 INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES ('9001', '', 'Info\Budget', '$1,500.00', 1);
+
+-- Issue 12 (pickers, ProjectPicker.asmx, JSON.ashx, the module's public calls): login 1201 pk12 (person and role 1201,
+-- tag Pick12), who sees only the projects the issue's tests make and remove themselves (IDs T12...).
+INSERT INTO tblSecLogins (LoginID, UserName, DispName) VALUES (1201, 'pk12', 'Pia Picker');
+INSERT INTO tblCtcPersons (PersonID, LoginID, EntityType, DisplayName) VALUES (1201, 1201, 'I', 'Pia Picker');
+INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1) VALUES (1201, 1201, NULL, 'pia@example.test');
+INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (1201, 'Pick12');

@@ -59,7 +59,7 @@ Public Class RolesSecurityTests
         Assert.Contains("value=""Update Sales Security""", b.Html)
 
         b.PostBack("dgProjectSec$ctl02$dgModPermission$ctl02$txtTarget", "c{tc4};c{ed}", "dgProjectSec$ctl02$dgModPermission$ctl03$txtTarget", "c{vw}",
-                   "dgProjectSec$ctl01$dgModPermission$ctl03$txtTarget", "c{no}", "dgProjectSec$ctl02$dgModPermission$ctl00$btnUpdate", "Update Project Security")
+                   "dgProjectSec$ctl01$dgModPermission$ctl03$txtTarget", "c{guest}", "dgProjectSec$ctl02$dgModPermission$ctl00$btnUpdate", "Update Project Security")
         Assert.Contains("alert('Project Security Settings Update Successfully')", b.Html)
         Assert.Equal(1, Count(Sec9402 & "ModName = 'iProject' AND Permission = 2 AND Target = 'c{tc4};c{ed}'"))
         Assert.Equal(1, Count(Sec9402 & "ModName = 'iProject' AND Permission = 4 AND Target = 'c{vw};c{tc4};c{ed}'"))
@@ -74,10 +74,10 @@ Public Class RolesSecurityTests
         ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET Target = N'c{tc4}' WHERE ProjectID = '9402'")
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTSecurity.aspx?PID=9402")
-        b.PostBack("dgProjectSec$ctl01$dgModPermission$ctl03$txtTarget", "c{no}", "dgProjectSec$ctl02$dgModPermission$ctl03$txtTarget", "c{vw}",
+        b.PostBack("dgProjectSec$ctl01$dgModPermission$ctl03$txtTarget", "c{guest}", "dgProjectSec$ctl02$dgModPermission$ctl03$txtTarget", "c{vw}",
                    "dgProjectSec$ctl03$btnAllUpdate", "Update all")
         Assert.Contains("alert('All Settings Update Successfully')", b.Html)
-        Assert.Equal(1, Count(Sec9402 & "ModName = 'Sales' AND Permission = 4 AND Target = 'c{no};c{tc4}'"))
+        Assert.Equal(1, Count(Sec9402 & "ModName = 'Sales' AND Permission = 4 AND Target = 'c{guest};c{tc4}'"))
         Assert.Equal(1, Count(Sec9402 & "ModName = 'iProject' AND Permission = 4 AND Target = 'c{vw};c{tc4}'"))
     End Sub
 

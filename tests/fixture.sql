@@ -160,3 +160,9 @@ INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder, CustomData1, C
     ('BPView.Q', 1, 'View', 'BPView.aspx', 1, NULL, NULL), ('BPPrint.Q', 1, 'Print', 'BPPrint.aspx', 1, NULL, NULL),
     ('BPConv.Q', 1010, 'To X10', NULL, 1010, 'X10', NULL), ('BPConv.Q', 1011, NULL, NULL, 1011, 'Y10', 'spBP_GetConvButton')
 ON CONFLICT DO NOTHING;
+-- Issue 12 (pickers, ProjectPicker.asmx, JSON.ashx, the module's public calls): login 1201 pk12 (person and role 1201,
+-- tag Pick12), who sees only the projects the issue's tests make and remove themselves (IDs T12...).
+INSERT INTO tblSecLogins (LoginID, UserName, DispName) VALUES (1201, 'pk12', 'Pia Picker');
+INSERT INTO tblCtcPersons (PersonID, LoginID, EntityType, DisplayName) VALUES (1201, 1201, 'I', 'Pia Picker');
+INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1) VALUES (1201, 1201, NULL, 'pia@example.test');
+INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (1201, 'Pick12');

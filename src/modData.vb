@@ -71,32 +71,29 @@ Public Module modData
     '##Function ExecSQLDR: fills dt (always created) from the first result set and returns its row count
     Public Function ExecSQLDR(ByVal SQL As String, ByRef dt As DataTable, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "") As Integer
         dt = New DataTable
-        Try
-            Using da As New SqlDataAdapter(SQL, ConnStr)
-                da.SelectCommand.CommandTimeout = Timeout
-                da.Fill(dt)
-            End Using
-        Catch ex As Exception
-            strError &= "SQL Err: " & ex.Message
-            iProject.FileLog2("modData->ExecSQLDR->" & ex.Message & "->" & SQL, 0)
-        End Try
+        FillSQL(SQL, dt, Timeout, strError)
         Return dt.Rows.Count
     End Function
 
     '##Function ExecSQLDR: fills one table of ds per result set and returns the row count of the first
     Public Function ExecSQLDR(ByVal SQL As String, ByRef ds As DataSet, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "") As Integer
         ds = New DataSet
+        FillSQL(SQL, ds, Timeout, strError)
+        Return IIf(ds.Tables.Count > 0, ds.Tables(0).Rows.Count, 0)
+    End Function
+
+    ' Fills a DataTable or a DataSet (late bound to the adapter's Fill of that type).
+    Private Sub FillSQL(ByVal SQL As String, ByVal Target As Object, ByVal Timeout As Integer, ByRef strError As String)
         Try
             Using da As New SqlDataAdapter(SQL, ConnStr)
                 da.SelectCommand.CommandTimeout = Timeout
-                da.Fill(ds)
+                da.Fill(Target)
             End Using
         Catch ex As Exception
             strError &= "SQL Err: " & ex.Message
             iProject.FileLog2("modData->ExecSQLDR->" & ex.Message & "->" & SQL, 0)
         End Try
-        Return IIf(ds.Tables.Count > 0, ds.Tables(0).Rows.Count, 0)
-    End Function
+    End Sub
 
     Public Function NZStr(ByVal Value As Object, Optional ByVal DefaultValue As String = "") As String
         If Value Is Nothing OrElse IsDBNull(Value) Then Return DefaultValue

@@ -18,6 +18,11 @@ Friend Module StubData
         Return "N'" & CStr(Value).Replace("'", "''") & "'"
     End Function
 
+    Friend Function StubStr(ByVal Value As Object) As String
+        If Value Is Nothing OrElse IsDBNull(Value) Then Return ""
+        Return CStr(Value)
+    End Function
+
     Friend Function StubTable(ByVal SQL As String) As DataTable
         Dim dt As New DataTable
         Using da As New SqlDataAdapter(SQL, StubConnStr())

@@ -13,26 +13,11 @@ Namespace iContact
 
     Public Module iContact
 
-        ' The signed-in login, read like IGWebAppSecure does: the request cookie LoginID; 0 = nobody.
-        Private Function CurrentLoginID() As Integer
-            Dim id As Integer = 0
-            Dim ctx As HttpContext = HttpContext.Current
-            If ctx Is Nothing Then Return 0
-            Dim c As HttpCookie = ctx.Request.Cookies("LoginID")
-            If c Is Nothing OrElse Not Integer.TryParse(c.Value, id) Then Return 0
-            Return id
-        End Function
-
-        Private Function NZ(ByVal v As Object) As String
-            If v Is Nothing OrElse IsDBNull(v) Then Return ""
-            Return CStr(v)
-        End Function
-
 #Region "Roles"
         ' SQL predicate: FieldName is one of the RoleIDs of the signed-in login, e.g. "PR.RoleID IN (3,7)".
         ' N is accepted as the callers pass it (-1) and not used.
         Public Function GetRolecipientString2(ByVal FieldName As String, Optional ByVal N As Integer = -1) As String
-            Return GenerateRolecipientString2(CurrentLoginID(), FieldName, N)
+            Return GenerateRolecipientString2(StubLoginID(), FieldName, N)
         End Function
 
         ' The same predicate for a given login. A login without roles gets "FieldName IN (-1)" (matches nothing).
@@ -51,7 +36,7 @@ Namespace iContact
 
         ' The individual role (no organisation) of the signed-in login, or DefaultValue if it has none.
         Public Function GetCurrentRoleID(Optional ByVal DefaultValue As Integer = 0) As Integer
-            Dim LoginID As Integer = CurrentLoginID()
+            Dim LoginID As Integer = StubLoginID()
             If LoginID <= 0 Then Return DefaultValue
             Dim v As Object = StubScalar("SELECT TOP 1 R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID" &
                                          " WHERE P.LoginID = " & LoginID & " AND LEN(ISNULL(R.Organisation,'')) = 0 ORDER BY R.RoleID")
@@ -61,7 +46,7 @@ Namespace iContact
 
         ' The user ID of the signed-in login (the same ID CreateContact2 receives as UserID: the LoginID).
         Public Function GetCurrentUserID() As Integer
-            Return CurrentLoginID()
+            Return StubLoginID()
         End Function
 
         ' Details of one role and its person. Outs the caller may omit; the ones not in the tables stay "".
@@ -87,7 +72,7 @@ Namespace iContact
             If dt.Rows.Count = 0 Then Exit Sub
             Dim dr As DataRow = dt.Rows(0)
             Dim Col = Function(Name As String) As String
-                          If dt.Columns.Contains(Name) Then Return NZ(dr(Name))
+                          If dt.Columns.Contains(Name) Then Return StubStr(dr(Name))
                           Return ""
                       End Function
             PersonID = Col("PersonID") : LoginID = Col("LoginID") : EntityType = Col("EntityType")
@@ -216,7 +201,7 @@ Namespace iContact
 
             If RoleID > 0 Then
                 Try
-                    Dim uid As Integer = CurrentLoginID()
+                    Dim uid As Integer = StubLoginID()
                     StubExec("INSERT INTO tblCtcContacts (UserID, Subject, Remarks, ComType, RoleID, CreatedBy, CommentType, Status) VALUES (" &
                              uid & ", " & StubQuote(Subject) & ", " & StubQuote(body) & ", N'Email', " & RoleID & ", " & uid & ", N'Default', N'C')")
                 Catch ex As Exception

@@ -79,9 +79,9 @@ Namespace iCtcFinance
                                           ByRef ProjectType As String, ByRef TargetObject As String, ByVal TargetID As Integer,
                                           Optional ByRef strError As String = "") As Boolean
             Try
-                ProjectType = NullToEmpty(StubScalar("SELECT Type FROM tblPJTProjectJobs WHERE ProjectID = " & StubQuote(ProjectID) & " AND Job = N''"))
+                ProjectType = StubStr(StubScalar("SELECT Type FROM tblPJTProjectJobs WHERE ProjectID = " & StubQuote(ProjectID) & " AND Job = N''"))
                 TargetObject = ""
-                If TargetID > 0 Then TargetObject = NullToEmpty(StubScalar("SELECT DisplayName FROM vwCtcPRoles WHERE RoleID = " & TargetID))
+                If TargetID > 0 Then TargetObject = StubStr(StubScalar("SELECT DisplayName FROM vwCtcPRoles WHERE RoleID = " & TargetID))
                 If StubExec("UPDATE tblBPRecMainTemp SET ProjectID = " & StubQuote(ProjectID) & ", ProjectType = " & StubQuote(ProjectType) &
                         ", TargetID = " & TargetID & ", TargetObject = " & StubQuote(TargetObject) &
                         IIf(TargetID > 0, ", Recipient = " & StubQuote(TargetObject), "") & " WHERE TempID = " & CInt(TempID)) = 0 Then
@@ -124,11 +124,6 @@ Namespace iCtcFinance
                 strError &= "Check-out of " & RecID & " failed: " & ex.Message
                 Return 0
             End Try
-        End Function
-
-        Private Function NullToEmpty(ByVal Value As Object) As String
-            If Value Is Nothing OrElse IsDBNull(Value) Then Return ""
-            Return CStr(Value)
         End Function
 
     End Module

@@ -43,9 +43,9 @@ Namespace iKnowledgeBase
         ''' <summary>Updates the nugget's header (Summary is cut to 1500 characters).</summary>
         Public Function UpdateNugget(ByVal InfoID As Integer, ByVal Title As String, ByVal Keywords As String, ByVal Summary As String, Optional ByRef strError As String = "") As Boolean
             Try
-                Return StubExec("UPDATE tblKBNuggets SET Title=" & StubQuote(NullToEmpty(Title)) &
-                    ", Keywords=" & StubQuote(NullToEmpty(Keywords)) &
-                    ", Summary=" & StubQuote(Left(NullToEmpty(Summary), 1500)) &
+                Return StubExec("UPDATE tblKBNuggets SET Title=" & StubQuote(StubStr(Title)) &
+                    ", Keywords=" & StubQuote(StubStr(Keywords)) &
+                    ", Summary=" & StubQuote(Left(StubStr(Summary), 1500)) &
                     ", ModifiedBy=" & StubLoginID() & ", ModifiedDate=GETDATE() WHERE InfoID=" & CInt(InfoID)) > 0
             Catch ex As Exception
                 strError &= "KB UpdateNugget Err: " & ex.Message
@@ -98,7 +98,7 @@ Namespace iKnowledgeBase
         ''' <summary>Deletes all files of version Ver of the nugget. True when none is left.</summary>
         Public Function DelAllVerFiles(ByVal InfoID As Integer, ByVal Ver As String, Optional ByRef strError As String = "") As Boolean
             Try
-                DeleteFiles("InfoID=" & CInt(InfoID) & " AND Version=" & StubQuote(NullToEmpty(Ver)))
+                DeleteFiles("InfoID=" & CInt(InfoID) & " AND Version=" & StubQuote(StubStr(Ver)))
                 Return True
             Catch ex As Exception
                 strError &= "KB DelAllVerFiles Err: " & ex.Message
@@ -113,7 +113,7 @@ Namespace iKnowledgeBase
             Try
                 If Not DelAllVerFiles(InfoID, Ver, strError) Then Return False
                 StubExec("UPDATE tblKBNuggets SET Version=ISNULL((SELECT MAX(F.Version) FROM tblKBFiles F WHERE F.InfoID=" & CInt(InfoID) & "), Version) " &
-                    "WHERE InfoID=" & CInt(InfoID) & " AND Version=" & StubQuote(NullToEmpty(Ver)))
+                    "WHERE InfoID=" & CInt(InfoID) & " AND Version=" & StubQuote(StubStr(Ver)))
                 Return CInt(StubScalar("SELECT COUNT(*) FROM tblKBNuggets WHERE InfoID=" & CInt(InfoID))) > 0
             Catch ex As Exception
                 strError &= "KB DelNuggetVersion Err: " & ex.Message
@@ -142,7 +142,7 @@ Namespace iKnowledgeBase
                 ' The stand-in of SQL Server returns no identity values, so the new row is found by a
                 ' unique key put into Keywords and then replaced by the real keywords (empty).
                 StubExec("INSERT INTO tblKBNuggets (Title, Keywords, Summary, Version, CreatedBy, CreatedDate) VALUES (" &
-                    StubQuote(NullToEmpty(Title)) & ", " & StubQuote(sKey) & ", N'', N'1', " & LoginID & ", GETDATE())")
+                    StubQuote(StubStr(Title)) & ", " & StubQuote(sKey) & ", N'', N'1', " & LoginID & ", GETDATE())")
                 Dim InfoID As Integer = CInt(StubScalar("SELECT InfoID FROM tblKBNuggets WHERE Keywords=" & StubQuote(sKey)))
                 StubExec("UPDATE tblKBNuggets SET Keywords=N'' WHERE InfoID=" & InfoID)
                 Return InfoID
@@ -178,7 +178,7 @@ Namespace iKnowledgeBase
                 End If
 
                 StubExec("INSERT INTO tblKBFiles (InfoID, Version, FileName, Details, StoredName, FileSize, CreatedBy, CreatedDate, TotalDLs) VALUES (" &
-                    CInt(InfoID) & ", " & StubQuote(Ver) & ", " & StubQuote(sName) & ", " & StubQuote(NullToEmpty(Details)) & ", " &
+                    CInt(InfoID) & ", " & StubQuote(Ver) & ", " & StubQuote(sName) & ", " & StubQuote(StubStr(Details)) & ", " &
                     StubQuote(sStored) & ", " & PostedFile.ContentLength & ", " & LoginID & ", GETDATE(), 0)")
                 Return CInt(StubScalar("SELECT FileID FROM tblKBFiles WHERE StoredName=" & StubQuote(sStored)))
             Catch ex As Exception
@@ -212,11 +212,6 @@ Namespace iKnowledgeBase
             On Error Resume Next
             File.Delete(Path.Combine(KBFileFolder(), StoredName))
         End Sub
-
-        Private Function NullToEmpty(ByVal Value As Object) As String
-            If Value Is Nothing OrElse IsDBNull(Value) Then Return ""
-            Return CStr(Value)
-        End Function
 
     End Module
 

@@ -1,6 +1,6 @@
 ' Stand-in for Telerik UI for ASP.NET AJAX (Telerik.Web.UI): the managers and the splitter, as plain controls.
-' RadScriptManager is an ordinary ScriptManager, RadStyleSheetManager renders nothing, RadSplitter lays out
-' its RadPane and RadSplitBar children side by side in plain divs.
+' RadScriptManager is an ordinary ScriptManager, RadStyleSheetManager renders nothing, RadSplitter, RadPane and
+' RadSplitBar are plain divs holding their child controls.
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
@@ -17,49 +17,17 @@ Namespace Telerik.Web.UI
         End Sub
     End Class
 
-    <ParseChildren(False), PersistChildren(True)>
+    ' The splitter, its panes and bars are plain containers (divs holding their child controls).
     Public Class RadSplitter
-        Inherits WebControl
-
-        Public Sub New()
-            MyBase.New(HtmlTextWriterTag.Div)
-        End Sub
-
-        Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
-            MyBase.AddAttributesToRender(writer)
-            writer.AddStyleAttribute("display", "flex")
-        End Sub
+        Inherits Panel
     End Class
 
-    ' A pane keeps its Width when set; otherwise it takes the room left in the splitter.
-    <ParseChildren(False), PersistChildren(True)>
     Public Class RadPane
-        Inherits WebControl
-
-        Public Sub New()
-            MyBase.New(HtmlTextWriterTag.Div)
-        End Sub
-
-        Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
-            MyBase.AddAttributesToRender(writer)
-            If Width.IsEmpty Then writer.AddStyleAttribute("flex", "1")
-            writer.AddStyleAttribute(HtmlTextWriterStyle.Overflow, "auto")
-        End Sub
+        Inherits Panel
     End Class
 
-    <ParseChildren(False), PersistChildren(True)>
     Public Class RadSplitBar
-        Inherits WebControl
-
-        Public Sub New()
-            MyBase.New(HtmlTextWriterTag.Div)
-        End Sub
-
-        Protected Overrides Sub AddAttributesToRender(writer As HtmlTextWriter)
-            MyBase.AddAttributesToRender(writer)
-            writer.AddStyleAttribute(HtmlTextWriterStyle.Width, "4px")
-            writer.AddStyleAttribute(HtmlTextWriterStyle.BackgroundColor, "#ccc")
-        End Sub
+        Inherits Panel
     End Class
 
     ' Only imported as a type (Imports Telerik.Web.UI.RadComboBoxItem); nothing of it is used.

@@ -54,5 +54,5 @@ echo $! >"$RUN/fastcgi.pid"
 sed -e "s|@RUN@|$RUN|g" -e "s|@ROOT@|$ROOT|g" -e "s|@PORT@|$PORT|g" -e "s|@FCGI_PORT@|$FCGI_PORT|g" nginx.conf.in >"$RUN/nginx.conf"
 nginx -c "$RUN/nginx.conf"
 wait_port "$FCGI_PORT"
-curl -s -o /dev/null --max-time 300 "http://127.0.0.1:$PORT/iProject/Pickers/PleaseWait.aspx" || true
+curl -s -o /dev/null --max-time 300 -b LoginID=1 "http://127.0.0.1:$PORT/iProject/Pickers/PleaseWait.aspx" || true
 echo "iProject is running: http://127.0.0.1:$PORT/iProject/Prjhome.aspx"

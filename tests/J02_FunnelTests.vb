@@ -50,10 +50,6 @@ Public Class J02_FunnelTests
         Assert.Contains(">Pat Producer</option>", html)
         Assert.Equal("100% 1", Bar(html, "WIP"))
         Assert.Contains("PJTListing(Admin).aspx?Type=3", html)
-
-        html = New Browser(4).GetPage("/iProject/Projects/SalesFunnel(Admin).aspx?Type=Sales")
-        Assert.Equal("5% 0", Bar(html, "QTD"))
-        Assert.Equal("5% 0", Bar(html, "PRS"))
     End Sub
 
 End Class

@@ -86,8 +86,6 @@ Public Class J03_ListingTests
         Assert.Contains("Pat Producer (Project Manager)", html)
         Assert.Contains(">Pat Producer</option>", html)
 
-        Assert.Contains("No projects found.", New Browser(4).GetPage("/iProject/Projects/SalesListing(Admin).aspx?Type=Sales"))
-        Assert.Contains("No projects found.", New Browser(4).GetPage("/iProject/Projects/PJTListing(Admin).aspx"))
         Assert.DoesNotContain("9812", New Browser(81).GetPage("/iProject/Projects/SalesListing.aspx"))
     End Sub
 

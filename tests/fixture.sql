@@ -86,7 +86,7 @@ INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType)
 INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('9941', '', 941, 'SalesPerson'), ('9943', '', 941, 'SalesPerson');
 -- Issue 8 (dashboards, funnels, listings, downloads, duplicate and delete): login 81 sam8 "Sam Seller" is the sales
 -- person on 11 sales 9801-9811 (9801-9803 quoted, 9802 an event, the rest prospects); login 82 tess8 "Tess Lead"
--- (tag Team8) views them all and is herself the sales person on 9812 (quoted); login 83 pat8 "Pat Producer" is the
+-- (tag Team8, which the admin listings and funnels let in) views them all and is herself the sales person on 9812 (quoted); login 83 pat8 "Pat Producer" is the
 -- project manager of 9821 (in progress) and 9822 (completed), which tag Team8 views too. 4 no sees none.
 -- Login 84 dan8 "Dan Dupe" has no projects of its own: the duplicate and delete tests make theirs.
 INSERT INTO tblSecLogins (LoginID, UserName, DispName) VALUES (81, 'sam8', 'Sam Seller'), (82, 'tess8', 'Tess Lead'), (83, 'pat8', 'Pat Producer'), (84, 'dan8', 'Dan Dupe');
@@ -95,6 +95,7 @@ INSERT INTO tblCtcPersons (PersonID, LoginID, EntityType, DisplayName) VALUES
 INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1) VALUES
     (8101, 8101, NULL, 'sam@example.test'), (8102, 8102, NULL, 'tess@example.test'), (8103, 8103, NULL, 'pat@example.test'), (8104, 8104, NULL, 'dan@example.test');
 INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (8102, 'Team8');
+INSERT INTO tblSecPageAccess (PagePath, TagName) SELECT PagePath, 'Team8' FROM tblSecPageAccess;
 INSERT INTO tblPJTProjects (ProjectID, Title, Client, Status, StatusDate, EstValue, CreatedBy)
     SELECT g::text, 'Sale ' || g, 'Buyer ' || g, CASE WHEN g <= 9803 THEN 'QTD' ELSE 'PRS' END, '2090-01-01', g - 9800, 81 FROM generate_series(9801, 9811) AS g;
 INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, CreatedBy) VALUES

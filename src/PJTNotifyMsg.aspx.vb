@@ -79,7 +79,7 @@ Public Class PJTNotifyMsg
         On Error GoTo L0
 
         ' The subject and message name the project and the stage it is now at.
-        Dim Title As String = NZStr(ExecSQLScalar("SELECT Title FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN), 240, False, ""), "")
+        Dim Title As String = NZStr(ExecSQLScalar("SELECT Title FROM tblPJTProjects WHERE ProjectID=@p0", 240, False, "", {ProjectID}), "")
         Dim StatusTxt As String = NZStr(Request.QueryString("CurStatusTxt"), "")
         txtSubject.Text = "Notification for " & Title & " (" & ProjectID & ") - " & StatusTxt
         txtMsg.Text = "Project " & Title & " (" & ProjectID & ") is now at stage " & StatusTxt & "."
@@ -108,7 +108,7 @@ L0:
         End If
 
         ' The sender is the current user's personal role (no organisation), who also gets a Bcc.
-        Dim MyEmail As String = NZStr(ExecSQLScalar("SELECT TOP 1 ISNULL(Email1,Email2) FROM vwCtcPRoles WHERE LoginID=" & IGWebAppSecure.Main.GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0", 240, False, ""), "")
+        Dim MyEmail As String = NZStr(ExecSQLScalar("SELECT TOP 1 ISNULL(Email1,Email2) FROM vwCtcPRoles WHERE LoginID=@p0 AND LEN(ISNULL(Organisation,''))=0", 240, False, "", {IGWebAppSecure.Main.GetCurrentLoginID()}), "")
         If Len(MyEmail) <= 0 Then
             lblStatus.Text = "You have no email address to send from (check your Email records)."
             Exit Sub
@@ -130,7 +130,7 @@ L0:
         End If
 
         ' The mail is logged against the project's primary contact.
-        Dim CRoleID As Integer = NZInt(ExecSQLScalar("SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN), 240, False, ""), -1)
+        Dim CRoleID As Integer = NZInt(ExecSQLScalar("SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=@p0", 240, False, "", {ProjectID}), -1)
         If iContact.iContact.SendEmailFromTemplateFilesAndContent(txtSubject.Text, New String() {"Content:" & txtMsg.Text}, Nothing, Nothing, MyEmail, ToList, CcList, MyEmail, CRoleID, lblStatus.Text) Then
             If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent! (Bcc to " & MyEmail & ")"
         End If
@@ -144,19 +144,21 @@ L0:
     ' on the project, and the project's primary contact for the primary contact row.
     Private Function GetRoleEmails(ByVal cbl As CheckBoxList) As String
         Dim Cond As String = "1=0"
+        Dim Params As New List(Of Object) From {ProjectID}
         For Each li As ListItem In cbl.Items
             If li.Selected Then
                 If li.Value = PrimaryCtcRT Then
-                    Cond &= " OR RoleID IN (SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN) & ")"
+                    Cond &= " OR RoleID IN (SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=@p0)"
                 Else
-                    Cond &= " OR RoleID IN (SELECT RoleID FROM tblPJTProjectRoles WHERE ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN) & " AND RoleType=" & SQLQuotes(li.Value, DBType.DBStringN) & ")"
+                    Cond &= " OR RoleID IN (SELECT RoleID FROM tblPJTProjectRoles WHERE ProjectID=@p0 AND RoleType=@p" & Params.Count & ")"
+                    Params.Add(li.Value)
                 End If
             End If
         Next
 
         Dim DT As DataTable = Nothing
         Dim Emails As String = ""
-        ExecSQLDR("SELECT DISTINCT Email1 FROM vwCtcPRoles WHERE LEN(ISNULL(Email1,''))>0 AND (" & Cond & ")", DT, 240, False, "")
+        ExecSQLDR("SELECT DISTINCT Email1 FROM vwCtcPRoles WHERE LEN(ISNULL(Email1,''))>0 AND (" & Cond & ")", DT, 240, False, "", Params.ToArray())
         If DT IsNot Nothing Then
             For Each dr As DataRow In DT.Rows
                 Emails &= IIf(Len(Emails) > 0, ";", "") & NZStr(dr("Email1"), "")

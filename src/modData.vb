@@ -3,7 +3,8 @@ Imports System.Data
 Imports System.Data.SqlClient
 
 ' The project's data module: the connection to the database (web.config connectionStrings "ConnStr")
-' and the SQL helpers every page calls. All SQL is inlined through SQLQuotes; no parameters.
+' and the SQL helpers every page calls. The first commit's SQL inlines its values through SQLQuotes; new SQL
+' passes them in Params, as the parameters @p0, @p1... in order.
 Public Module modData
 
     Public Enum DBType
@@ -39,10 +40,11 @@ Public Module modData
     End Function
 
     '##Function ExecSQLScalar: the first column of the first row; Nothing when there is no row, DBNull for NULL
-    Public Function ExecSQLScalar(ByVal SQL As String, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "") As Object
+    Public Function ExecSQLScalar(ByVal SQL As String, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "", Optional ByVal Params As Object() = Nothing) As Object
         Try
             Using cn As New SqlConnection(ConnStr), cmd As New SqlCommand(SQL, cn)
                 cmd.CommandTimeout = Timeout
+                AddParams(cmd, Params)
                 cn.Open()
                 Return cmd.ExecuteScalar()
             End Using
@@ -54,10 +56,11 @@ Public Module modData
     End Function
 
     '##Function ExecSQLNonQuery: rows affected; -1 when no INSERT, UPDATE or DELETE ran; 0 on error
-    Public Function ExecSQLNonQuery(ByVal SQL As String, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "") As Integer
+    Public Function ExecSQLNonQuery(ByVal SQL As String, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "", Optional ByVal Params As Object() = Nothing) As Integer
         Try
             Using cn As New SqlConnection(ConnStr), cmd As New SqlCommand(SQL, cn)
                 cmd.CommandTimeout = Timeout
+                AddParams(cmd, Params)
                 cn.Open()
                 Return cmd.ExecuteNonQuery()
             End Using
@@ -69,30 +72,39 @@ Public Module modData
     End Function
 
     '##Function ExecSQLDR: fills dt (always created) from the first result set and returns its row count
-    Public Function ExecSQLDR(ByVal SQL As String, ByRef dt As DataTable, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "") As Integer
+    Public Function ExecSQLDR(ByVal SQL As String, ByRef dt As DataTable, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "", Optional ByVal Params As Object() = Nothing) As Integer
         dt = New DataTable
-        FillSQL(SQL, dt, Timeout, strError)
+        FillSQL(SQL, dt, Timeout, strError, Params)
         Return dt.Rows.Count
     End Function
 
     '##Function ExecSQLDR: fills one table of ds per result set and returns the row count of the first
-    Public Function ExecSQLDR(ByVal SQL As String, ByRef ds As DataSet, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "") As Integer
+    Public Function ExecSQLDR(ByVal SQL As String, ByRef ds As DataSet, Optional ByVal Timeout As Integer = 240, Optional ByVal UseCache As Boolean = False, Optional ByRef strError As String = "", Optional ByVal Params As Object() = Nothing) As Integer
         ds = New DataSet
-        FillSQL(SQL, ds, Timeout, strError)
+        FillSQL(SQL, ds, Timeout, strError, Params)
         Return IIf(ds.Tables.Count > 0, ds.Tables(0).Rows.Count, 0)
     End Function
 
     ' Fills a DataTable or a DataSet (late bound to the adapter's Fill of that type).
-    Private Sub FillSQL(ByVal SQL As String, ByVal Target As Object, ByVal Timeout As Integer, ByRef strError As String)
+    Private Sub FillSQL(ByVal SQL As String, ByVal Target As Object, ByVal Timeout As Integer, ByRef strError As String, ByVal Params As Object())
         Try
             Using da As New SqlDataAdapter(SQL, ConnStr)
                 da.SelectCommand.CommandTimeout = Timeout
+                AddParams(da.SelectCommand, Params)
                 da.Fill(Target)
             End Using
         Catch ex As Exception
             strError &= "SQL Err: " & ex.Message
             iProject.FileLog2("modData->ExecSQLDR->" & ex.Message & "->" & SQL, 0)
         End Try
+    End Sub
+
+    ' Params as @p0, @p1... in order; Nothing is NULL.
+    Private Sub AddParams(ByVal cmd As SqlCommand, ByVal Params As Object())
+        If Params Is Nothing Then Exit Sub
+        For i As Integer = 0 To Params.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, IIf(Params(i) Is Nothing, DBNull.Value, Params(i)))
+        Next
     End Sub
 
     Public Function NZStr(ByVal Value As Object, Optional ByVal DefaultValue As String = "") As String

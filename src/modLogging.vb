@@ -23,8 +23,7 @@ Public Module modLogging
         Dim strError As String = ""
 
         If Not ForceDoNotLogToDB Then
-            ExecSQLNonQuery("INSERT INTO tblMainLog (ModuleName, Data, Severity) VALUES (" & SQLQuotes(ModuleName, DBType.DBStringN) & _
-                            "," & SQLQuotes(Data, DBType.DBStringN) & "," & SQLQuotes(Severity, DBType.DBNumeric) & ")", 240, False, strError)
+            ExecSQLNonQuery("INSERT INTO tblMainLog (ModuleName, Data, Severity) VALUES (@p0, @p1, @p2)", 240, False, strError, {ModuleName, Data, CInt(Severity)})
         End If
 
         If ForceLogToTxtFile Or ForceDoNotLogToDB Or Len(strError) > 0 Then

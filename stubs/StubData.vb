@@ -1,7 +1,8 @@
 ' Stand-in helper, compiled into each stand-in library of stubs/ that reads or writes the database
 ' (linked by <Compile Include="..\StubData.vb" />). The sibling modules of the product family run their
 ' SQL through their own data layer; this is the small part of it they need: the app's connection
-' string (web.config connectionStrings "ConnStr") and plain SQL calls through System.Data.SqlClient.
+' string (web.config connectionStrings "ConnStr") and plain SQL calls through System.Data.SqlClient, whose
+' values go in as the parameters @p0, @p1... in order (Nothing is NULL).
 Imports System.Configuration
 Imports System.Data
 Imports System.Data.SqlClient
@@ -23,16 +24,18 @@ Friend Module StubData
         Return CStr(Value)
     End Function
 
-    Friend Function StubTable(ByVal SQL As String) As DataTable
+    Friend Function StubTable(ByVal SQL As String, ByVal ParamArray Params() As Object) As DataTable
         Dim dt As New DataTable
         Using da As New SqlDataAdapter(SQL, StubConnStr())
+            StubParams(da.SelectCommand, Params)
             da.Fill(dt)
         End Using
         Return dt
     End Function
 
-    Friend Function StubScalar(ByVal SQL As String) As Object
+    Friend Function StubScalar(ByVal SQL As String, ByVal ParamArray Params() As Object) As Object
         Using cn As New SqlConnection(StubConnStr()), cmd As New SqlCommand(SQL, cn)
+            StubParams(cmd, Params)
             cn.Open()
             Return cmd.ExecuteScalar()
         End Using
@@ -51,15 +54,22 @@ Friend Module StubData
             v = ctx.Request.Cookies("LoginID").Value
         End If
         If Not Integer.TryParse(CStr(v), LoginID) OrElse LoginID <= 0 Then Return 0
-        If CInt(StubScalar("SELECT COUNT(*) FROM tblSecLogins WHERE LoginID=" & LoginID)) = 0 Then Return 0
+        If CInt(StubScalar("SELECT COUNT(*) FROM tblSecLogins WHERE LoginID=@p0", LoginID)) = 0 Then Return 0
         Return LoginID
     End Function
 
-    Friend Function StubExec(ByVal SQL As String) As Integer
+    Friend Function StubExec(ByVal SQL As String, ByVal ParamArray Params() As Object) As Integer
         Using cn As New SqlConnection(StubConnStr()), cmd As New SqlCommand(SQL, cn)
+            StubParams(cmd, Params)
             cn.Open()
             Return cmd.ExecuteNonQuery()
         End Using
     End Function
+
+    Private Sub StubParams(ByVal cmd As SqlCommand, ByVal Params() As Object)
+        For i As Integer = 0 To Params.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, If(Params(i), DBNull.Value))
+        Next
+    End Sub
 
 End Module

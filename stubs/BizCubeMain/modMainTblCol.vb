@@ -17,7 +17,7 @@ Namespace BizCubeMain
             strCols = ""
             Try
                 dtCols = StubTable("SELECT ColID, DBColName, ColTitle, OtherData1, Visible, DispOrder FROM tblMainTblCols " &
-                    "WHERE Module=" & StubQuote(ModuleName) & " AND SubModule=" & StubQuote(SubModule) & " ORDER BY DispOrder, ColID")
+                    "WHERE Module=@p0 AND SubModule=@p1 ORDER BY DispOrder, ColID", ModuleName, SubModule)
                 For Each dr As DataRow In dtCols.Rows
                     strCols &= IIf(Len(strCols) > 0, ", ", "") & CStr(dr("DBColName"))
                 Next

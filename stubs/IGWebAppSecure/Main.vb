@@ -68,7 +68,7 @@ Namespace IGWebAppSecure
         ''' login holding one of their role tags. Flag True (the only use) = just answer.</summary>
         Public Function CheckMyAccess(ByVal PagePath As String, ByVal Flag As Boolean) As Boolean
             If GetCurrentLoginID() = 0 Then Return False
-            Dim dt As DataTable = StubTable("SELECT TagName FROM tblSecPageAccess WHERE PagePath = " & StubQuote(PagePath))
+            Dim dt As DataTable = StubTable("SELECT TagName FROM tblSecPageAccess WHERE PagePath = @p0", PagePath)
             If dt.Rows.Count = 0 Then Return True
             Dim Tokens As List(Of String) = HttpContext.Current.Items(ItemTokens)
             For Each r As DataRow In dt.Rows
@@ -81,8 +81,8 @@ Namespace IGWebAppSecure
 
         ''' <summary>Writes an audit row (who, when, table, key, action) to tblSecAuditLog.</summary>
         Public Sub LogChanges(ByVal Table As String, ByVal Key As String, ByVal Action As String)
-            StubExec("INSERT INTO tblSecAuditLog (LoginID, TableName, RecKey, Action) VALUES (" & _
-                GetCurrentLoginID() & ", " & StubQuote(Table) & ", " & StubQuote(Key) & ", " & StubQuote(Action) & ")")
+            StubExec("INSERT INTO tblSecAuditLog (LoginID, TableName, RecKey, Action) VALUES (@p0, @p1, @p2, @p3)", _
+                GetCurrentLoginID(), Table, Key, Action)
         End Sub
 
         ' Reads the cookie once per request and caches LoginID, UserName and the recipient tokens.
@@ -112,7 +112,7 @@ Namespace IGWebAppSecure
                 " LEFT OUTER JOIN tblCtcPersons P ON P.LoginID = L.LoginID" & _
                 " LEFT OUTER JOIN tblCtcRoles R ON R.PersonID = P.PersonID" & _
                 " LEFT OUTER JOIN tblCtcRoleTags RT ON RT.RoleID = R.RoleID" & _
-                " WHERE L.LoginID = " & LoginID)
+                " WHERE L.LoginID = @p0", LoginID)
             If dt.Rows.Count = 0 Then Return Tokens
             UserName = dt.Rows(0)("UserName") & ""
             Tokens.Add("c{" & UserName & "}")
@@ -125,6 +125,7 @@ Namespace IGWebAppSecure
             Return Tokens
         End Function
 
+        ' SQL text that the pages put into their own statements, so its values are literals.
         Private Function RecipientPredicate(ByVal Tokens As List(Of String), ByVal FieldName As String) As String
             If Tokens Is Nothing OrElse Tokens.Count = 0 Then Return "(1=0)"
             Dim Parts As New List(Of String)

@@ -11,8 +11,7 @@ Namespace IGWebAppSecure
         Public Sub GetTabs(ByRef dt As DataTable, ByVal ModuleName As String, ByVal ModuleID As String, ByVal DataID As String, _
                 Optional ByVal ForMSTR As Boolean = False)
             dt = StubTable("SELECT Module, TabKey, TabName, Url, Disabled, Css, Js, DispOrder, CustomData1, CustomData2" & _
-                " FROM tblMainTabs WHERE Module = " & StubQuote(ModuleName & "." & ModuleID) & _
-                " ORDER BY DispOrder, TabKey")
+                " FROM tblMainTabs WHERE Module = @p0 ORDER BY DispOrder, TabKey", ModuleName & "." & ModuleID)
             ' Disabled is tested here, so it works whether the column holds a bit, a boolean or a number.
             For i As Integer = dt.Rows.Count - 1 To 0 Step -1
                 If Not IsDBNull(dt.Rows(i)("Disabled")) AndAlso CBool(dt.Rows(i)("Disabled")) Then dt.Rows.RemoveAt(i)

@@ -15,8 +15,8 @@ Namespace ZenmeRiaMain
             VisibleCols = ""
             Try
                 Dim sKey() As String = Split(ModuleKey & "", ".", 2)
-                Dim dt As DataTable = StubTable("SELECT DBColName, Visible FROM tblMainTblCols WHERE Module=" & StubQuote(sKey(0)) &
-                    " AND SubModule=" & StubQuote(IIf(sKey.Length > 1, sKey(sKey.Length - 1), "")) & " ORDER BY DispOrder, ColID")
+                Dim dt As DataTable = StubTable("SELECT DBColName, Visible FROM tblMainTblCols WHERE Module=@p0" &
+                    " AND SubModule=@p1 ORDER BY DispOrder, ColID", sKey(0), IIf(sKey.Length > 1, sKey(sKey.Length - 1), ""))
                 For Each dr As DataRow In dt.Rows
                     sCols &= IIf(Len(sCols) > 0, ", ", "") & CStr(dr("DBColName"))
                     If Val(dr("Visible") & "") <> 0 Then VisibleCols &= IIf(Len(VisibleCols) > 0, ",", "") & CStr(dr("DBColName"))

@@ -25,7 +25,7 @@ Namespace iContact
             Dim ids As String = ""
             If LoginID > 0 Then
                 Dim dt As DataTable = StubTable("SELECT R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID" &
-                                                " WHERE P.LoginID = " & LoginID & " ORDER BY R.RoleID")
+                                                " WHERE P.LoginID = @p0 ORDER BY R.RoleID", LoginID)
                 For Each r As DataRow In dt.Rows
                     ids &= IIf(ids = "", "", ",") & CStr(r(0))
                 Next
@@ -39,7 +39,7 @@ Namespace iContact
             Dim LoginID As Integer = StubLoginID()
             If LoginID <= 0 Then Return DefaultValue
             Dim v As Object = StubScalar("SELECT TOP 1 R.RoleID FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID" &
-                                         " WHERE P.LoginID = " & LoginID & " AND LEN(ISNULL(R.Organisation,'')) = 0 ORDER BY R.RoleID")
+                                         " WHERE P.LoginID = @p0 AND LEN(ISNULL(R.Organisation,'')) = 0 ORDER BY R.RoleID", LoginID)
             If v Is Nothing OrElse IsDBNull(v) Then Return DefaultValue
             Return CInt(v)
         End Function
@@ -68,7 +68,7 @@ Namespace iContact
             Email1 = "" : Email2 = "" : Tel1 = "" : Tel2 = "" : Mobile = "" : ModifiedDate = "" : Organisation = ""
             If RoleID <= 0 Then Exit Sub
 
-            Dim dt As DataTable = StubTable("SELECT P.*, R.RoleID, R.Organisation, R.Email1, R.Email2, R.Tel1, R.Tel2, R.Mobile, R.ModifiedDate FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE R.RoleID = " & RoleID)
+            Dim dt As DataTable = StubTable("SELECT P.*, R.RoleID, R.Organisation, R.Email1, R.Email2, R.Tel1, R.Tel2, R.Mobile, R.ModifiedDate FROM tblCtcRoles R INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID WHERE R.RoleID = @p0", RoleID)
             If dt.Rows.Count = 0 Then Exit Sub
             Dim dr As DataRow = dt.Rows(0)
             Dim Col = Function(Name As String) As String
@@ -95,15 +95,15 @@ Namespace iContact
                                        ByRef strError As String) As Integer
             Try
                 Dim sDate As String = "GETDATE()"
-                If IsDate(ContactDate) Then sDate = "'" & Format(CDate(ContactDate), "yyyy-MM-dd HH:mm:ss") & "'"
-                Dim sRole As String = "NULL"
-                If IsNumeric(RoleID) Then sRole = CStr(CInt(RoleID))
+                If IsDate(ContactDate) Then sDate = "@p9"
+                Dim Role As Object = Nothing
+                If IsNumeric(RoleID) Then Role = CInt(RoleID)
 
                 StubExec("INSERT INTO tblCtcContacts (UserID, Subject, Remarks, ComType, RoleID, TargetDate, CreatedBy, ProjectID, RefType, CommentType, Status) VALUES (" &
-                         UserID & ", " & StubQuote(Subject) & ", " & StubQuote(Remarks) & ", " & StubQuote(ComType) & ", " & sRole & ", " & sDate & ", " &
-                         UserID & ", " & StubQuote(ProjectID) & ", " & StubQuote(RefType) & ", " & StubQuote(CommentType) & ", " & StubQuote(Status) & ")")
+                         "@p0, @p1, @p2, @p3, @p4, " & sDate & ", @p0, @p5, @p6, @p7, @p8)",
+                         UserID, Subject, Remarks, ComType, Role, ProjectID, RefType, CommentType, Status, If(IsDate(ContactDate), CObj(CDate(ContactDate)), Nothing))
                 ' The newest record of this user is the one just written.
-                Dim v As Object = StubScalar("SELECT MAX(ContactID) FROM tblCtcContacts WHERE CreatedBy = " & UserID)
+                Dim v As Object = StubScalar("SELECT MAX(ContactID) FROM tblCtcContacts WHERE CreatedBy = @p0", UserID)
                 If v Is Nothing OrElse IsDBNull(v) Then
                     strError &= "The communication could not be saved."
                     Return 0
@@ -119,9 +119,9 @@ Namespace iContact
         Public Function CreateContactInfo2(ByVal ContactID As Integer, ByVal RoleID As String, ByVal Reserved1 As String, ByVal RefType As String,
                                            ByVal Reserved2 As String, ByVal Reserved3 As String, ByRef strError As String) As Integer
             Try
-                Dim sRole As String = "NULL"
-                If IsNumeric(RoleID) Then sRole = CStr(CInt(RoleID))
-                Return StubExec("INSERT INTO tblCtcContactInfo (ContactID, RoleID, RefType) VALUES (" & ContactID & ", " & sRole & ", " & StubQuote(RefType) & ")")
+                Dim Role As Object = Nothing
+                If IsNumeric(RoleID) Then Role = CInt(RoleID)
+                Return StubExec("INSERT INTO tblCtcContactInfo (ContactID, RoleID, RefType) VALUES (@p0, @p1, @p2)", ContactID, Role, RefType)
             Catch ex As Exception
                 strError &= ex.Message
                 Return 0
@@ -203,7 +203,7 @@ Namespace iContact
                 Try
                     Dim uid As Integer = StubLoginID()
                     StubExec("INSERT INTO tblCtcContacts (UserID, Subject, Remarks, ComType, RoleID, CreatedBy, CommentType, Status) VALUES (" &
-                             uid & ", " & StubQuote(Subject) & ", " & StubQuote(body) & ", N'Email', " & RoleID & ", " & uid & ", N'Default', N'C')")
+                             "@p0, @p1, @p2, N'Email', @p3, @p0, N'Default', N'C')", uid, Subject, body, RoleID)
                 Catch ex As Exception
                     strError = "Email sent, but it could not be logged: " & ex.Message
                 End Try

@@ -15,7 +15,7 @@ Namespace iKnowledgeBase
         ''' <summary>The version of the nugget that new files go to (tblKBNuggets.Version); "" if none.</summary>
         Public Function GetLatestVersion(ByVal InfoID As Integer) As String
             Try
-                Dim v As Object = StubScalar("SELECT Version FROM tblKBNuggets WHERE InfoID=" & CInt(InfoID))
+                Dim v As Object = StubScalar("SELECT Version FROM tblKBNuggets WHERE InfoID=@p0", InfoID)
                 If v Is Nothing OrElse IsDBNull(v) Then Return ""
                 Return CStr(v)
             Catch ex As Exception
@@ -30,23 +30,22 @@ Namespace iKnowledgeBase
             Dim sql As String = "SELECT F.FileID, F.InfoID, F.Version, F.FileName, F.Details, F.FileSize, F.CreatedDate, F.CreatedBy, " &
                 "ISNULL(F.TotalDLs, 0) AS TotalDLs, ISNULL(L.DispName, L.UserName) AS DName, F.LastDate " &
                 "FROM tblKBFiles F LEFT OUTER JOIN tblSecLogins L ON L.LoginID = F.LastDLBy " &
-                "WHERE F.InfoID = " & CInt(InfoID) & " AND F.Version = "
+                "WHERE F.InfoID = @p0 AND F.Version = "
             If Len(Ver) > 0 Then
-                sql &= StubQuote(Ver)
+                sql &= "@p1"
             Else
-                sql &= "(SELECT N.Version FROM tblKBNuggets N WHERE N.InfoID = " & CInt(InfoID) & ")"
+                sql &= "(SELECT N.Version FROM tblKBNuggets N WHERE N.InfoID = @p0)"
             End If
-            dt = StubTable(sql & " ORDER BY F.FileName, F.FileID")
+            dt = StubTable(sql & " ORDER BY F.FileName, F.FileID", InfoID, Ver)
             Return dt.Rows.Count
         End Function
 
         ''' <summary>Updates the nugget's header (Summary is cut to 1500 characters).</summary>
         Public Function UpdateNugget(ByVal InfoID As Integer, ByVal Title As String, ByVal Keywords As String, ByVal Summary As String, Optional ByRef strError As String = "") As Boolean
             Try
-                Return StubExec("UPDATE tblKBNuggets SET Title=" & StubQuote(StubStr(Title)) &
-                    ", Keywords=" & StubQuote(StubStr(Keywords)) &
-                    ", Summary=" & StubQuote(Left(StubStr(Summary), 1500)) &
-                    ", ModifiedBy=" & StubLoginID() & ", ModifiedDate=GETDATE() WHERE InfoID=" & CInt(InfoID)) > 0
+                Return StubExec("UPDATE tblKBNuggets SET Title=@p0, Keywords=@p1, Summary=@p2" &
+                    ", ModifiedBy=@p3, ModifiedDate=GETDATE() WHERE InfoID=@p4",
+                    StubStr(Title), StubStr(Keywords), Left(StubStr(Summary), 1500), StubLoginID(), InfoID) > 0
             Catch ex As Exception
                 strError &= "KB UpdateNugget Err: " & ex.Message
                 Return False
@@ -60,7 +59,7 @@ Namespace iKnowledgeBase
             Dim sPath As String
             Dim sName As String
             Try
-                dt = StubTable("SELECT FileName, StoredName FROM tblKBFiles WHERE FileID=" & CInt(FileID))
+                dt = StubTable("SELECT FileName, StoredName FROM tblKBFiles WHERE FileID=@p0", FileID)
                 If dt.Rows.Count = 0 Then
                     strError &= "File not found."
                     Exit Sub
@@ -71,7 +70,7 @@ Namespace iKnowledgeBase
                     strError &= "The stored file of " & sName & " is missing."
                     Exit Sub
                 End If
-                StubExec("UPDATE tblKBFiles SET TotalDLs=ISNULL(TotalDLs,0)+1, LastDLBy=" & StubLoginID() & ", LastDate=GETDATE() WHERE FileID=" & CInt(FileID))
+                StubExec("UPDATE tblKBFiles SET TotalDLs=ISNULL(TotalDLs,0)+1, LastDLBy=@p0, LastDate=GETDATE() WHERE FileID=@p1", StubLoginID(), FileID)
             Catch ex As Exception
                 strError &= "KB DownloadFile Err: " & ex.Message
                 Exit Sub
@@ -88,7 +87,7 @@ Namespace iKnowledgeBase
         ''' <summary>Deletes one file (row and stored file) of the nugget.</summary>
         Public Function DelNuggetFile(ByVal InfoID As Integer, ByVal FileID As Integer, Optional ByRef strError As String = "") As Boolean
             Try
-                Return DeleteFiles("InfoID=" & CInt(InfoID) & " AND FileID=" & CInt(FileID)) > 0
+                Return DeleteFiles("InfoID=@p0 AND FileID=@p1", InfoID, FileID) > 0
             Catch ex As Exception
                 strError &= "KB DelNuggetFile Err: " & ex.Message
                 Return False
@@ -98,7 +97,7 @@ Namespace iKnowledgeBase
         ''' <summary>Deletes all files of version Ver of the nugget. True when none is left.</summary>
         Public Function DelAllVerFiles(ByVal InfoID As Integer, ByVal Ver As String, Optional ByRef strError As String = "") As Boolean
             Try
-                DeleteFiles("InfoID=" & CInt(InfoID) & " AND Version=" & StubQuote(StubStr(Ver)))
+                DeleteFiles("InfoID=@p0 AND Version=@p1", InfoID, StubStr(Ver))
                 Return True
             Catch ex As Exception
                 strError &= "KB DelAllVerFiles Err: " & ex.Message
@@ -112,9 +111,9 @@ Namespace iKnowledgeBase
         Public Function DelNuggetVersion(ByVal InfoID As Integer, ByVal Ver As String, Optional ByRef strError As String = "") As Boolean
             Try
                 If Not DelAllVerFiles(InfoID, Ver, strError) Then Return False
-                StubExec("UPDATE tblKBNuggets SET Version=ISNULL((SELECT MAX(F.Version) FROM tblKBFiles F WHERE F.InfoID=" & CInt(InfoID) & "), Version) " &
-                    "WHERE InfoID=" & CInt(InfoID) & " AND Version=" & StubQuote(StubStr(Ver)))
-                Return CInt(StubScalar("SELECT COUNT(*) FROM tblKBNuggets WHERE InfoID=" & CInt(InfoID))) > 0
+                StubExec("UPDATE tblKBNuggets SET Version=ISNULL((SELECT MAX(F.Version) FROM tblKBFiles F WHERE F.InfoID=@p0), Version) " &
+                    "WHERE InfoID=@p0 AND Version=@p1", InfoID, StubStr(Ver))
+                Return CInt(StubScalar("SELECT COUNT(*) FROM tblKBNuggets WHERE InfoID=@p0", InfoID)) > 0
             Catch ex As Exception
                 strError &= "KB DelNuggetVersion Err: " & ex.Message
                 Return False
@@ -124,8 +123,8 @@ Namespace iKnowledgeBase
         ''' <summary>Deletes the nugget with any files it still has.</summary>
         Public Function DeleteNugget(ByVal InfoID As Integer, Optional ByRef strError As String = "") As Boolean
             Try
-                DeleteFiles("InfoID=" & CInt(InfoID))
-                Return StubExec("DELETE FROM tblKBNuggets WHERE InfoID=" & CInt(InfoID)) > 0
+                DeleteFiles("InfoID=@p0", InfoID)
+                Return StubExec("DELETE FROM tblKBNuggets WHERE InfoID=@p0", InfoID) > 0
             Catch ex As Exception
                 strError &= "KB DeleteNugget Err: " & ex.Message
                 Return False
@@ -142,9 +141,9 @@ Namespace iKnowledgeBase
                 ' The stand-in of SQL Server returns no identity values, so the new row is found by a
                 ' unique key put into Keywords and then replaced by the real keywords (empty).
                 StubExec("INSERT INTO tblKBNuggets (Title, Keywords, Summary, Version, CreatedBy, CreatedDate) VALUES (" &
-                    StubQuote(StubStr(Title)) & ", " & StubQuote(sKey) & ", N'', N'1', " & LoginID & ", GETDATE())")
-                Dim InfoID As Integer = CInt(StubScalar("SELECT InfoID FROM tblKBNuggets WHERE Keywords=" & StubQuote(sKey)))
-                StubExec("UPDATE tblKBNuggets SET Keywords=N'' WHERE InfoID=" & InfoID)
+                    "@p0, @p1, N'', N'1', @p2, GETDATE())", StubStr(Title), sKey, LoginID)
+                Dim InfoID As Integer = CInt(StubScalar("SELECT InfoID FROM tblKBNuggets WHERE Keywords=@p0", sKey))
+                StubExec("UPDATE tblKBNuggets SET Keywords=N'' WHERE InfoID=@p0", InfoID)
                 Return InfoID
             Catch ex As Exception
                 strError &= "KB CreateNugget Err: " & ex.Message
@@ -167,20 +166,19 @@ Namespace iKnowledgeBase
                 sStored = Guid.NewGuid().ToString("N") & Path.GetExtension(sName)
                 PostedFile.SaveAs(Path.Combine(KBFileFolder(), sStored))
 
-                Dim dtOld As DataTable = StubTable("SELECT FileID, StoredName FROM tblKBFiles WHERE InfoID=" & CInt(InfoID) &
-                    " AND Version=" & StubQuote(Ver) & " AND FileName=" & StubQuote(sName))
+                Dim dtOld As DataTable = StubTable("SELECT FileID, StoredName FROM tblKBFiles WHERE InfoID=@p0" &
+                    " AND Version=@p1 AND FileName=@p2", InfoID, Ver, sName)
                 If dtOld.Rows.Count > 0 Then
-                    StubExec("UPDATE tblKBFiles SET StoredName=" & StubQuote(sStored) & ", FileSize=" & PostedFile.ContentLength &
-                        IIf(Len(Details) > 0, ", Details=" & StubQuote(Details), "") &
-                        ", CreatedBy=" & LoginID & ", CreatedDate=GETDATE() WHERE FileID=" & CInt(dtOld.Rows(0)("FileID")))
+                    StubExec("UPDATE tblKBFiles SET StoredName=@p0, FileSize=@p1" &
+                        IIf(Len(Details) > 0, ", Details=@p4", "") &
+                        ", CreatedBy=@p2, CreatedDate=GETDATE() WHERE FileID=@p3", sStored, PostedFile.ContentLength, LoginID, CInt(dtOld.Rows(0)("FileID")), Details)
                     RemoveStoredFile(CStr(dtOld.Rows(0)("StoredName")))
                     Return CInt(dtOld.Rows(0)("FileID"))
                 End If
 
                 StubExec("INSERT INTO tblKBFiles (InfoID, Version, FileName, Details, StoredName, FileSize, CreatedBy, CreatedDate, TotalDLs) VALUES (" &
-                    CInt(InfoID) & ", " & StubQuote(Ver) & ", " & StubQuote(sName) & ", " & StubQuote(StubStr(Details)) & ", " &
-                    StubQuote(sStored) & ", " & PostedFile.ContentLength & ", " & LoginID & ", GETDATE(), 0)")
-                Return CInt(StubScalar("SELECT FileID FROM tblKBFiles WHERE StoredName=" & StubQuote(sStored)))
+                    "@p0, @p1, @p2, @p3, @p4, @p5, @p6, GETDATE(), 0)", InfoID, Ver, sName, StubStr(Details), sStored, PostedFile.ContentLength, LoginID)
+                Return CInt(StubScalar("SELECT FileID FROM tblKBFiles WHERE StoredName=@p0", sStored))
             Catch ex As Exception
                 strError &= "KB AddNuggetFile Err: " & ex.Message
                 If Len(sStored) > 0 Then RemoveStoredFile(sStored)
@@ -198,10 +196,10 @@ Namespace iKnowledgeBase
             Return sDir
         End Function
 
-        ' Deletes the file rows matching the predicate and their stored files; returns the rows deleted.
-        Private Function DeleteFiles(ByVal Where As String) As Integer
-            Dim dt As DataTable = StubTable("SELECT StoredName FROM tblKBFiles WHERE " & Where)
-            Dim n As Integer = StubExec("DELETE FROM tblKBFiles WHERE " & Where)
+        ' Deletes the file rows matching the predicate (with its parameters) and their stored files; returns the rows deleted.
+        Private Function DeleteFiles(ByVal Where As String, ByVal ParamArray Params() As Object) As Integer
+            Dim dt As DataTable = StubTable("SELECT StoredName FROM tblKBFiles WHERE " & Where, Params)
+            Dim n As Integer = StubExec("DELETE FROM tblKBFiles WHERE " & Where, Params)
             For Each dr As DataRow In dt.Rows
                 RemoveStoredFile(CStr(dr("StoredName")))
             Next

@@ -83,7 +83,7 @@ Public Class DGPaging2
         SetEnabled("NextPage", CurPage < PageCount)
         SetEnabled("LastPage", CurPage < PageCount)
 
-        ExecSQLDR(GetAllDataSQL() & " OFFSET " & (CurPage - 1) * PageSize & " ROWS FETCH NEXT " & PageSize & " ROWS ONLY", dtPaging, 240, False, strError)
+        ExecSQLDR(GetAllDataSQL() & " OFFSET @p0 ROWS FETCH NEXT @p1 ROWS ONLY", dtPaging, 240, False, strError, {(CurPage - 1) * PageSize, PageSize})
 
         If PagingFunc <> Paging.RegenPagingOnly And Not NoBind Then
             If dg IsNot Nothing Then

@@ -212,6 +212,8 @@ Public Class NewProject
 
         If Len(lvProjectID) > 0 Then
 
+            If Len(txtRemarks.Text) > 0 Then UpdateJob(lvProjectID, "", Nothing, txtRemarks.Text, Nothing, lblError.Text)
+
             For Each r In dgRoles.Items
                 txtRoleID = CType(r.FindControl("txtRoleID"), iContact.iContactPickerACTB)
                 If txtRoleID.RoleID > 0 And txtRoleID.RoleID <> ViewState("CRoleID") Then

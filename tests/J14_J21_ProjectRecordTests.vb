@@ -27,7 +27,7 @@ Public Class ProjectRecordTests
         Assert.Equal(0, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
 
         ' Price (currency) and Code (caps only) are the T10 fields the admin's tag may edit.
-        b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "txtEstValue", "500", "txtDateEffFrom", "1 Mar 2025 10:00",
+        b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "txtEstValue", "500", "txtDateEffFrom", "1 Mar 2025 10:00", "txtRemarks", "Gamma notes",
                    "dgRoles$ctl01$txtRoleID$hfRoleID", "100", "dgRoles$ctl02$txtRoleID$hfRoleID", "1010",
                    "dgField$ctl02$txtTxt", "1234", "dgField$ctl03$txtTxt", "ab12")
         Assert.Contains("confirm('Record successfully saved.\nDo you wish to continue to edit this record?')", b.Html)
@@ -35,7 +35,7 @@ Public Class ProjectRecordTests
         Dim strWhere As String = " WHERE ProjectID = " & SQLQuotes(pid)
         Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Title = " & SQLQuotes(strTitle) & " AND Client = 'Acme Pte Ltd' AND CRoleID = 100" &
                               " AND EstValue = 500 AND Status = 'PRS' AND StatusDate = '2025-03-01 10:00:00'"))
-        Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'T10'"))
+        Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'T10' AND Remarks = 'Gamma notes'"))
         Assert.Equal(2, Count("tblPJTProjectRoles" & strWhere & " AND ((RoleID = 100 AND RoleType = 'Client') OR (RoleID = 1010 AND RoleType = 'SalesPerson'))"))
         Assert.Equal("$1,234.00", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Price'"))
         Assert.Equal("AB12", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Code'"))

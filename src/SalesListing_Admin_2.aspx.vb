@@ -22,11 +22,10 @@ Partial Public Class SalesListing_Admin_2
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         RefreshGridNTree = False
+        lblError.Text = ""
         ' Full setup runs on the first request, and on any postback where hRefresh holds a value.
         If Len(hRefresh.Value) > 0 Or Not Page.IsPostBack Then
-            ' Removing item 1 shifts every later item down one index, so Items(1) below then names
-            ' a different entry.
-            If CheckTeamPermission = PermissionLevel.NoTeams Then rblViewType.Items.RemoveAt(1) 'No team support and no admin user setup, then remove list item 'Admins'
+            If CheckTeamPermission = PermissionLevel.NoTeams Then rblViewType.Items.Remove(rblViewType.Items.FindByValue(ListingType.ProjectTeam)) 'No team support and no admin user setup, then remove list item 'Team'
             If IsProjectAdmin(GetCurrentLoginID) = True Then
                 rblViewType.SelectedValue = ListingType.Admin
                 'Enable all listing types
@@ -36,11 +35,11 @@ Partial Public Class SalesListing_Admin_2
             Else
                 If CheckTeamPermission = PermissionLevel.TeamNoAdmin Then 'Team support but no admin defined, then allow users who have DefPJT template show rights only
                     If HaveTemplatePermission("Tmpl:DefaultPJT", Permission.View) = True Then 'allow only users that have template permission. 
-                        rblViewType.Items(1).Enabled = True
+                        rblViewType.Items.FindByValue(ListingType.ProjectTeam).Enabled = True
                         rblViewType.SelectedValue = ListingType.ProjectTeam
                     End If
                 Else
-                    rblViewType.Items(1).Enabled = True
+                    rblViewType.Items.FindByValue(ListingType.MyProjects).Enabled = True
                     rblViewType.SelectedValue = ListingType.MyProjects
                 End If
             End If
@@ -57,6 +56,7 @@ Partial Public Class SalesListing_Admin_2
             Catch ex As Exception
                 FileLog2("SalesListing(Admin)2->Page_Load->ex.Message:" & ex.Message, 0)
             End Try
+            hRefresh.Value = ""
         End If
     End Sub
     Protected Sub PopulatePage()
@@ -95,7 +95,7 @@ Partial Public Class SalesListing_Admin_2
                     "FROM(SELECT ParentID, ItemID, ItemKey, Description, DispOrder, dbo.fnPJT_GetPJTStatusCount(ItemKey, " & SecLevel & ", " & intRoleID & ") AS PJTCount " &
                     "FROM tblPJTProjectStages) AS A"
 
-            ' When the query returns no rows the tree is not rebound and keeps its previous nodes.
+            ' When the query returns no rows the tree is rebound empty, so no previous nodes stay.
             If ExecSQLDR(strSQL, dt, 240, False, "") > 0 Then
                 rtvSnP.DataValueField = "ItemKey"
                 rtvSnP.DataTextField = "Description"
@@ -110,6 +110,9 @@ Partial Public Class SalesListing_Admin_2
                     ddlPjtStatus.SelectedValue = rtvSnP.SelectedNode.Value
                 End If
                 rtvSnP.ExpandAllNodes()
+            Else
+                rtvSnP.DataSource = dt
+                rtvSnP.DataBind()
             End If
         Catch ex As Exception
             FileLog2("SalesListing(Admin)2> LoadTree> ex.Message> " & ex.Message, 0)
@@ -135,9 +138,8 @@ Partial Public Class SalesListing_Admin_2
             ' "All" in any letter case means no stage filter.
             If UCase(ddlPjtStatus.SelectedValue) <> "ALL" Then
                 If IsParentNode(ddlPjtStatus.SelectedValue) = True Then
-                    ' A top-level stage filters on all of its child stages. Rows whose Sts is the
-                    ' parent key itself are not matched.
-                    strWhere = " Sts IN (SELECT ItemKey FROM tblPJTProjectStages WHERE ParentID = (SELECT ItemID FROM tblPJTProjectStages WHERE ItemKey = " & SQLQuotes(ddlPjtStatus.SelectedValue, DBType.DBStringN) & "))"
+                    ' A top-level stage filters on itself and all of its child stages.
+                    strWhere = " Sts IN (SELECT ItemKey FROM tblPJTProjectStages WHERE ItemKey = " & SQLQuotes(ddlPjtStatus.SelectedValue, DBType.DBStringN) & " OR ParentID = (SELECT ItemID FROM tblPJTProjectStages WHERE ItemKey = " & SQLQuotes(ddlPjtStatus.SelectedValue, DBType.DBStringN) & "))"
                 Else
                     strWhere = " Sts = " & SQLQuotes(ddlPjtStatus.SelectedValue, DBType.DBStringN)
                 End If
@@ -162,8 +164,8 @@ Partial Public Class SalesListing_Admin_2
             'GET COLUMNS
             GetModuleTableColsAndNames(dtTblCols, "PJT", "Listing", strCols, False, Msg)
 
-            ' With no columns configured, the grid, paging and stored column lists stay as they
-            ' were.
+            ' With no columns configured, the grid is emptied, paging hidden and the stored export
+            ' query cleared.
             If Len(strCols) > 0 Then
                 'GENERATE GRID ACCORDING TO PAGING USED
                 objDG2 = New DGPaging2(pnlPaging, lblNoRecords)
@@ -205,6 +207,10 @@ Partial Public Class SalesListing_Admin_2
                 fpsProjects.ActiveSheetView.DefaultRowHeight = 20
                 fpsProjects.CommandBar.ButtonType = CType(1, FarPoint.Web.Spread.ButtonType)
                 fpsProjects.CommandBar.Font.Name = "Arial"
+            Else
+                fpsProjects.Sheets.Count = 0
+                pnlPaging.Visible = False
+                Session.Remove(NZStr(ViewState("AllDataSQLKey"), ""))
             End If
 
             If Len(Msg) > 0 Then
@@ -269,6 +275,7 @@ Partial Public Class SalesListing_Admin_2
         Dim strDBVal As String = String.Empty
         Dim alDBCols As New ArrayList, alUpdateSPs As New ArrayList
         Dim strColName As String = String.Empty, strUpdateSP As String = String.Empty
+        Dim strErr As String = String.Empty
 
         Try
             FileLog2("SalesListing(Admin)2->fpsProjects_UpdateCommand->1 Line inside Try block,timestamp:" & Format(Date.Now, "ddMMMyyyy HH:mm:ss.ms"), 0)
@@ -288,7 +295,7 @@ Partial Public Class SalesListing_Admin_2
                     strColName = alDBCols(intCurrentColumn)
                     ' The record key is read from the first spread column of the edited row.
                     strKeyID = NZStr(fpsProjects.Cells(intSpreadRow, 0).Value, "")
-                    ' Columns with no update procedure in OtherData1 are silently not saved.
+                    ' Columns with no update procedure in OtherData1 are not saved, and lblError says so.
                     If Len(strUpdateSP) > 0 Then
                         strSQL = "EXECUTE dbo." & strUpdateSP & " " & _
                             SQLQuotes(strKeyID, DBType.DBStringN) & ", " & _
@@ -296,13 +303,16 @@ Partial Public Class SalesListing_Admin_2
                         ' Procedure arguments, in order: key, new value, empty string, current
                         ' time, current login ID.
                         strSQL = strSQL & SQLQuotes(Date.Now, DBType.DBDateTime) & "," & GetCurrentLoginID()
-                        ExecSQLNonQuery(strSQL, 240, False, "")
+                        ExecSQLNonQuery(strSQL, 240, False, strErr)
+                    Else
+                        strErr &= "Column " & strColName & " could not be saved: it has no update procedure.<br>"
                     End If
                 End If
             Next
-            ' Skipped when any procedure fails. Cells already saved by then stay saved, and the
+            ' Skipped when any column fails. Cells already saved by then stay saved, and the
             ' page shows the error without rebuilding.
-            RefreshGridNTree = True
+            lblError.Text &= strErr
+            RefreshGridNTree = (Len(lblError.Text) = 0)
         Catch ex As Exception
             lblError.Text = ex.Message
         End Try

@@ -89,6 +89,49 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
+    Public Sub FailedColumnProcedureIsShownAndNoColumnsEmptyTheGrid()
+        Const Cols As String = "UPDATE tblMainTblCols SET "
+        Dim b As New Browser(1)
+        Try
+            ExecSQLNonQuery(Cols & "OtherData1 = 'spPJT_NoSuchProc' WHERE Module = 'PJT' AND SubModule = 'Listing' AND DBColName = 'Title'")
+            b.GetPage(Grid)
+            b.PostBack("ddlPjtStatus", "All", "txtPjtDetails", "9945", "__EVENTTARGET", "btnRefresh2")
+            b.PostBack("fpsProjects$r0c1", "Zircon Five x", "__EVENTTARGET", "fpsProjects", "__EVENTARGUMENT", "Update")
+            Assert.Matches("id=""lblError""[^>]*>SQL Err: ", b.Html)
+            Assert.Contains("value=""Zircon Five x""", b.Html)
+            Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = '9945' AND Title = 'Zircon Five'"))
+            ' With no columns configured, Refresh empties the grid, hides paging and Export sends nothing.
+            ExecSQLNonQuery(Cols & "SubModule = 'ListingOff' WHERE Module = 'PJT' AND SubModule = 'Listing'")
+            Assert.Equal("", GridIDs(b.PostBack("__EVENTTARGET", "btnRefresh2")))
+            Assert.DoesNotContain("id=""pnlPaging""", b.Html)
+            b.PostBack("__EVENTTARGET", "btnExport")
+            Assert.StartsWith("text/html", b.ContentType)
+        Finally
+            ExecSQLNonQuery(Cols & "SubModule = 'Listing' WHERE Module = 'PJT' AND SubModule = 'ListingOff'")
+            ExecSQLNonQuery(Cols & "OtherData1 = 'spPJT_UpdateTitle' WHERE Module = 'PJT' AND SubModule = 'Listing' AND DBColName = 'Title'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RefreshKeepsTheViewTypesAndATopStageListsItsOwnProjects()
+        ' zoe's only view is My projects; refresh postbacks (hRefresh) keep it and clear hRefresh.
+        Dim z As New Browser(941)
+        z.GetPage(Grid)
+        z.PostBack("hRefresh", "1")
+        Assert.Matches("value=""3"" checked=""checked""", z.PostBack("hRefresh", "1"))
+        Assert.Contains("id=""hRefresh"" type=""hidden"" value="""" />", z.Html)
+        ' A project whose stage is the top stage Sales itself is listed under Sales.
+        ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, Status, CreatedBy) VALUES ('I16-S', 'Top stage sale', 'Sales', 1)")
+        Try
+            Dim a As New Browser(1)
+            a.GetPage(Grid)
+            Assert.Equal("I16-S", GridIDs(a.PostBack("txtPjtDetails", "Top stage", "__EVENTTARGET", "rtvSnP", "__EVENTARGUMENT", "Sales")))
+        Finally
+            ExecSQLNonQuery("DELETE FROM tblPJTProjects WHERE ProjectID = 'I16-S'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J10_OutlookShowsForecastAndDragOnPerClosureMonth()
         Dim b As New Browser(2)
         Dim html As String = b.GetPage(Outlook)

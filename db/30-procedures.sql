@@ -343,14 +343,16 @@ $$;
 -- Sample data-driven procedures
 -- ---------------------------------------------------------------------------------------------------------------
 -- Grid cell update (column configuration OtherData1 = 'spPJT_UpdateTitle', SalesListing(Admin)2):
--- EXECUTE dbo.spPJT_UpdateTitle N'key', N'value', '', 'now', LoginID -> rows updated
+-- EXECUTE dbo.spPJT_UpdateTitle N'key', N'value', '', 'now', LoginID -> rows updated (0 unless the login has Edit
+-- on the project, as fnPJT_CanAccessProjectID decides, or is a project admin)
 CREATE FUNCTION spPJT_UpdateTitle(KeyID text, NewValue text, Param3 text, ModDate timestamp, LoginID integer)
 RETURNS integer
 LANGUAGE plpgsql AS $$
 DECLARE
     v_n integer;
 BEGIN
-    UPDATE tblPJTProjects P SET Title = $2 WHERE P.ProjectID = $1::citext;
+    UPDATE tblPJTProjects P SET Title = $2 WHERE P.ProjectID = $1::citext
+      AND (fnPJT_CanAccessProjectID($1, 2, $5) = 1 OR fnPJT_IsAdminLogin($5) = 1);
     GET DIAGNOSTICS v_n = ROW_COUNT;
     RETURN v_n;
 END
@@ -382,7 +384,8 @@ END
 $$;
 
 -- Grid cell update of the Type column (OtherData1 = 'spPJT_UpdateType', SalesListing(Admin)2): sets the project
--- job's type when the value is a ProjectType key, else changes nothing.
+-- job's type when the value is a ProjectType key and the login may edit the project (as spPJT_UpdateTitle), else
+-- changes nothing.
 -- EXECUTE dbo.spPJT_UpdateType N'key', N'value', '', 'now', LoginID -> rows updated
 CREATE FUNCTION spPJT_UpdateType(KeyID text, NewValue text, Param3 text, ModDate timestamp, LoginID integer)
 RETURNS integer
@@ -392,7 +395,8 @@ DECLARE
 BEGIN
     UPDATE tblPJTProjectJobs J SET Type = L.LookupKey
     FROM tblPJTLookup L
-    WHERE J.ProjectID = $1::citext AND J.Job = '' AND L.LookupCat = 'ProjectType' AND L.LookupKey = $2::citext;
+    WHERE J.ProjectID = $1::citext AND J.Job = '' AND L.LookupCat = 'ProjectType' AND L.LookupKey = $2::citext
+      AND (fnPJT_CanAccessProjectID($1, 2, $5) = 1 OR fnPJT_IsAdminLogin($5) = 1);
     GET DIAGNOSTICS v_n = ROW_COUNT;
     RETURN v_n;
 END

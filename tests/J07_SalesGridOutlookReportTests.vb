@@ -56,6 +56,12 @@ Public Class SalesGridOutlookReportTests
         b.PostBack("fpsProjects$r0c3", "Nope", "__EVENTTARGET", "fpsProjects", "__EVENTARGUMENT", "Update")
         Assert.Contains("name=""fpsProjects$r0c3"" value=""EVT""", b.Html)
         Assert.Equal("EVT", NZStr(ExecSQLScalar("SELECT Type" & strWhere)))
+        ' Mistake: zoe only views 9941 (her role, no Edit), so the title procedure changes nothing.
+        Dim z As New Browser(941)
+        z.GetPage(Grid)
+        z.PostBack("txtPjtDetails", "9941", "__EVENTTARGET", "btnRefresh2")
+        z.PostBack("fpsProjects$r0c1", "Renamed by zoe", "__EVENTTARGET", "fpsProjects", "__EVENTARGUMENT", "Update")
+        Assert.Equal("Zircon One", NZStr(ExecSQLScalar("SELECT Title FROM tblPJTProjects WHERE ProjectID = '9941'")))
     End Sub
 
     <Fact>

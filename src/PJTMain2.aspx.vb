@@ -55,14 +55,15 @@ Partial Public Class PJTMain2
                     "vpr.Mobile, " & _
                     "ISNULL(vpr.Email1, vpr.Email2) Email " & _
                 "FROM tblPJTProjects pjt " & _
-                    "INNER JOIN tblPJTProjectJobs pjj ON pjt.ProjectID = pjj.ProjectID " & _
-                    "INNER JOIN vwCtcPRoles vpr ON pjt.CRoleID = vpr.RoleID " & _
+                    "INNER JOIN tblPJTProjectJobs pjj ON pjt.ProjectID = pjj.ProjectID AND pjj.Job = N'' " & _
+                    "LEFT OUTER JOIN vwCtcPRoles vpr ON pjt.CRoleID = vpr.RoleID " & _
                 "WHERE pjt.ProjectID = " + SQLQuotes(ProjectID, DBType.DBStringN)
             If ExecSQLDR(sSQL, rsData, 240) > 0 Then
                 With rsData.Rows(0)
                     txtPJTTitle.Text = NZStr(.Item("Title"), "")
                     txtPJTRemarks.Text = NZStr(.Item("Remarks"), "")
                     ddlPJTStatus.SelectedIndex = ddlPJTStatus.Items.IndexOf(ddlPJTStatus.Items.FindByValue(NZStr(.Item("Status"), "")))
+                    ViewState("Status") = NZStr(.Item("Status"), "")
                     ddlPJTType.SelectedIndex = ddlPJTType.Items.IndexOf(ddlPJTType.Items.FindByValue(NZStr(.Item("Type"), "")))
                     hfCPersonID.Value = NZInt(.Item("PersonID"), 0)
                     hfCRoleID.Value = NZInt(.Item("CRoleID"), 0)
@@ -146,7 +147,7 @@ Partial Public Class PJTMain2
 
         Try
 
-            If UpdateProject5(ProjectID, txtPJTTitle.Text, ddlPJTType.SelectedValue, lblCustName.Text, hfCRoleID.Value, ddlPJTStatus.SelectedValue, txtPJTRemarks.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, lblError.Text) > 0 Then
+            If UpdateProject5(ProjectID, txtPJTTitle.Text, ddlPJTType.SelectedValue, lblCustName.Text, hfCRoleID.Value, IIf(ddlPJTStatus.SelectedValue = NZStr(ViewState("Status"), ""), Nothing, ddlPJTStatus.SelectedValue), txtPJTRemarks.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, lblError.Text) > 0 Then
                 ClientScript.RegisterStartupScript(Me.Page.GetType(), "updated", "<script type='text/javascript'>alert('Project Details Successfully Saved!'); window.location = window.location;</script>")
             End If
 

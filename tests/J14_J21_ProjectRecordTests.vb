@@ -89,6 +89,12 @@ Public Class ProjectRecordTests
         Assert.Contains("alert('Project Details Successfully Saved!')", b.Html)
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND Title = " & SQLQuotes(strTitle)))
         Assert.Equal(intLogs + 1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2"))
+        ' Reloaded (as the page does), a save without a stage change logs no status.
+        b.GetPage("/iProject/Projects/PJTMain2.aspx?PID=I10-N")
+        b.PostBack("__EVENTTARGET", "btnPJTSave", "txtPJTTitle", strTitle & " 2")
+        Assert.Equal(intLogs + 1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2"))
+        ' A project without a client loads too.
+        Assert.Contains("value=""Zircon Bulk 9950""", New Browser(1).GetPage("/iProject/Projects/PJTMain2.aspx?PID=9950"))
     End Sub
 
     <Fact>

@@ -139,8 +139,6 @@ L0:
             ViewState("CurStatus") = CurStatus
             ' History is ordered newest first, so row 0 is the latest entry.
             Call modData.AssignDDL(CurStatus, ddlPJTStatus, True, modData.NZStr(dtData.Rows(0)("Status"), ""), 0, True)
-            ' The heading follows the selected stage text; HTML in the description is not encoded.
-            lblRelRecords.Text = "Related records for <b>" & ddlPJTStatus.SelectedItem.Text & "</b> status:"
         End If
         dgStatusHistory.DataSource = dtData
         dgStatusHistory.DataBind()
@@ -218,6 +216,8 @@ L0:
                         " OR I.ProjectID=" & modData.SQLQuotes(ProjectID, modData.DBType.DBStringN) & ")) ORDER BY LastModifiedDate DESC"
 
                     dtData = Nothing
+                    ' The heading follows the selected stage text; HTML in the description is not encoded.
+                    lblRelRecords.Text = "Related records for <b>" & ddlPJTStatus.SelectedItem.Text & "</b> status:"
                     ' The label is shown even when there are no records; the text below replaces
                     ' its heading in that case.
                     lblRelRecords.Visible = True
@@ -484,15 +484,15 @@ L0:
                 lnkBtn = CType(e.Row.FindControl("lnkRevision"), LinkButton)
                 If Not lnkBtn Is Nothing Then
                     lnkBtn.Visible = GridViewRelRecords_CanAddEdit
-                    ' Edit, revision and duplicate all use the same "Edit" window name for a
-                    ' record.
-                    lnkBtn.Attributes.Add("onclick", IGWebAppSecure.Main.JSPopupWindowCall("../../iBiz/BPEditMain.aspx?RevRecID=" & HttpUtility.UrlEncode(RecID), "Edit" & Replace(RecID, "-", ""), DefaultEditWidth, DefaultEditHeight, True, True, True, True) & "; return false")
+                    ' Edit, revision and duplicate each have their own window name for a record,
+                    ' so one does not load into another's open window.
+                    lnkBtn.Attributes.Add("onclick", IGWebAppSecure.Main.JSPopupWindowCall("../../iBiz/BPEditMain.aspx?RevRecID=" & HttpUtility.UrlEncode(RecID), "Rev" & Replace(RecID, "-", ""), DefaultEditWidth, DefaultEditHeight, True, True, True, True) & "; return false")
                 End If
                 '   Duplicate button:
                 lnkBtn = CType(e.Row.FindControl("lnkDuplicate"), LinkButton)
                 If Not lnkBtn Is Nothing Then
                     lnkBtn.Visible = GridViewRelRecords_CanAddEdit
-                    lnkBtn.Attributes.Add("onclick", IGWebAppSecure.Main.JSPopupWindowCall("../../iBiz/BPEditMain.aspx?DupRecID=" & HttpUtility.UrlEncode(RecID), "Edit" & Replace(RecID, "-", ""), DefaultEditWidth, DefaultEditHeight, True, True, True, True) & "; return false")
+                    lnkBtn.Attributes.Add("onclick", IGWebAppSecure.Main.JSPopupWindowCall("../../iBiz/BPEditMain.aspx?DupRecID=" & HttpUtility.UrlEncode(RecID), "Dup" & Replace(RecID, "-", ""), DefaultEditWidth, DefaultEditHeight, True, True, True, True) & "; return false")
                 End If
 
                 'Set Custom Button properties:

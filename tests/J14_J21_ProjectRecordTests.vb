@@ -200,6 +200,9 @@ Public Class ProjectRecordTests
         Assert.Matches("<option[^>]*value=""I10-QT"">Ten quote</option>", b.Html)
         Assert.Contains("(&#39;../../iBiz/BPView.aspx?RecID=I10-Q1&#39;", b.Html)
         Assert.Contains("(&#39;../../iBiz/BPPrint.aspx?RecID=I10-Q1&#39;", b.Html)
+        ' Revision and duplicate open in windows of their own, not in the Edit window.
+        Assert.Contains("?RevRecID=I10-Q1&#39;,&#39;RevI10Q1&#39;", b.Html)
+        Assert.Contains("?DupRecID=I10-Q1&#39;,&#39;DupI10Q1&#39;", b.Html)
 
         b.PostBack("btnNew", "New", "ddlTemplates", "I10-QT")
         Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND SrcRecID = 'I10-QT' AND ProjectID = 'I10-T' AND TargetID = 100 AND CheckedOutBy = 2"))
@@ -243,6 +246,7 @@ Public Class ProjectRecordTests
         Assert.Contains(">Save the stage first to send its notification.<", b.Html)
         Assert.DoesNotContain("id=""hlNotify""", b.Html)
         Assert.Contains("<i>No related records for current project.</i>", b.Html)
+        Assert.Contains("Related records for <b>Quoted</b> status:", b.PostBack("__EVENTTARGET", "ddlPJTStatus", "ddlPJTStatus", "QTD"))
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-T' AND Status = 'QTD'"))
     End Sub
 

@@ -21,8 +21,7 @@ Public Class PJTViewer
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         ' A missing PID becomes an empty string, so the redirect still happens with an empty PID.
         ProjectID = NZStr(Request.QueryString("PID"), "")
-        ' PID is appended exactly as received, without URL encoding.
-        Response.Redirect("../../../BCMain/tabs.htm?Prefix=PJ&Type=iProjectSum&PID=" & ProjectID)
+        Response.Redirect("../../../BCMain/tabs.htm?Prefix=PJ&Type=iProjectSum&PID=" & Server.UrlEncode(ProjectID))
     End Sub
 
 End Class

@@ -53,7 +53,7 @@ Public Class ProjectRecordTests
     <Fact>
     Public Sub J15_ViewerOpensTheProjectTabs()
         Assert.Contains("'PJTViewer.aspx' + window.location.search", New Browser(2).GetPage("/iProject/Projects/PJTViewer.htm?PID=9001"))
-        For Each strQuery As String In {"?PID=9001", ""}
+        For Each strQuery As String In {"?PID=9001", "", "?PID=A%26B"}
             Dim req As HttpWebRequest = CType(WebRequest.Create(Browser.BaseUrl & "/iProject/Projects/PJTViewer.aspx" & strQuery), HttpWebRequest)
             req.AllowAutoRedirect = False
             req.Headers.Add(HttpRequestHeader.Cookie, "LoginID=2")

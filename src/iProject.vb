@@ -1098,7 +1098,7 @@ ErrHandler:
         _CreateNewProjectAutoID = ""
         Dim NewProjectID As String
 
-        Dim c As Integer
+        Dim c, r As Integer
         Do
 
             If c > 0 Then
@@ -1111,9 +1111,11 @@ ErrHandler:
 
             NewProjectID = GetNextProjectID(Now, Type, CRoleID)
             c += 1
-        Loop Until _CreateNewProject3(NewProjectID, Title, Type, Status, StatusDate, Client, CRoleID, TemplateID, EstValue, DragOnSales, EstSaleClosure, Source, EstSaleConfidence, strError) > 0 Or c >= 6
+            r = _CreateNewProject3(NewProjectID, Title, Type, Status, StatusDate, Client, CRoleID, TemplateID, EstValue, DragOnSales, EstSaleClosure, Source, EstSaleConfidence, strError)
+            ' -3: the project row exists and only its security failed, so another ID would make another project.
+        Loop Until r > 0 Or r = -3 Or c >= 6
 
-        If c >= 6 Then
+        If c >= 6 Or r = -3 Then
             strError &= "Error creating project record.<br>"
         Else
             _CreateNewProjectAutoID = NewProjectID
@@ -1285,7 +1287,7 @@ ErrHandler:
 
         dt = Nothing
         If ExecSQLDR(sql, dt) > 0 Then
-            strError = NZstr(dt.Rows(0).Item("ReturnMsg"))
+            strError &= NZstr(dt.Rows(0).Item("ReturnMsg"))
             Return (NZint(dt.Rows(0).Item("Success"), 0) <> 0)
         End If
 
@@ -1304,7 +1306,7 @@ ErrHandler:
         dt = Nothing
 
         If ExecSQLDR(sql, dt) > 0 Then
-            strError = NZstr(dt.Rows(0).Item("ReturnMsg"))
+            strError &= NZstr(dt.Rows(0).Item("ReturnMsg"))
             Return (NZint(dt.Rows(0).Item("Success"), 0) <> 0)
         End If
 
@@ -1507,7 +1509,7 @@ ErrHandler:
 
         Dim dt As DataTable = Nothing
         If ExecSQLDR(sql, dt) > 0 Then
-            strError = NZstr(dt.Rows(0).Item("ReturnMsg"))
+            strError &= NZstr(dt.Rows(0).Item("ReturnMsg"))
             If NZint(dt.Rows(0).Item("Success"), 0) <> 0 Then  'send email if status changed is successfully
                 Dim bSendEmail As Boolean = False
 

@@ -50,6 +50,17 @@ Public Class ProjectRecordTests
         Assert.Equal(1, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
     End Sub
 
+    ' Another module's auto-ID create (no page makes it), run behind its template check: when only the security
+    ' copy fails (a template with no rows), the project row exists, so no further ID is tried.
+    <Fact>
+    Public Sub AutoIDCreateStopsWhenOnlyTheSecurityCopyFails()
+        Dim strTitle As String = NewText("No security")
+        Dim Args() As Object = {strTitle, "", "0", "GEN", "PRS", "1 Mar 2025", "Tmpl:None", "", "", "", "", "", ""}
+        Assert.Equal("", GetType(iProject).GetMethod("_CreateNewProjectAutoID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Args))
+        Assert.Contains("Error inserting records into tblPJTProjectSecurity.Error creating project record.<br>", CStr(Args(12)))
+        Assert.Equal(1, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
+    End Sub
+
     <Fact>
     Public Sub J15_ViewerOpensTheProjectTabs()
         Assert.Contains("'PJTViewer.aspx' + window.location.search", New Browser(2).GetPage("/iProject/Projects/PJTViewer.htm?PID=9001"))
@@ -216,6 +227,22 @@ Public Class ProjectRecordTests
         Assert.Contains(">Record status updated.<", b.Html)
         Assert.Equal(1, Count("tblBPRecMain WHERE RecID = 'I10-Q1' AND Status = 'Confirmed'"))
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-T' AND Status = 'QTD'"))
+    End Sub
+
+    <Fact>
+    Public Sub StageSaveKeepsTheErrorOfARelatedRecord()
+        ' A related record deleted after the page loaded cannot take its new status; the stage remarks still save.
+        Dim strRemarks As String = NewText("Stage note")
+        ExecSQLNonQuery("INSERT INTO tblBPRecMain (RecID, RecType, FinCenter, ProjectID, Status, LastModifiedDate) VALUES ('I16-Q', 'Q', 'SG', 'I10-T', 'Draft', '2099-01-01')")
+        ExecSQLNonQuery("INSERT INTO tblBPRecItems (RecID, ProjectID, Description, Amount) VALUES ('I16-Q', 'I10-T', 'Gone', 1)")
+        Dim b As New Browser(2)
+        b.GetPage("/iProject/Projects/PJTStatus.aspx?PID=I10-T")
+        ExecSQLNonQuery("DELETE FROM tblBPRecItems WHERE RecID = 'I16-Q'")
+        ExecSQLNonQuery("DELETE FROM tblBPRecMain WHERE RecID = 'I16-Q'")
+        b.PostBack("__EVENTTARGET", "btnUpdateSts", "GridViewRelRecords$ctl02$ddlStatus", "Confirmed", "txtRemarks", strRemarks)
+        Assert.Contains("Record I16-Q not found.", b.Html)
+        Assert.DoesNotContain("Record status updated.", b.Html)
+        Assert.Equal(1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-T' AND Remarks = " & SQLQuotes(strRemarks)))
     End Sub
 
     ' Project rights: a security target naming the login (ed edits, vw views, no has none), else the project admin;

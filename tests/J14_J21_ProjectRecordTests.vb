@@ -221,7 +221,7 @@ Public Class ProjectRecordTests
         Assert.Contains("Cannot generate X10 record as you do not have access to its templates. Please check with your security administrator.", b.Html)
         Assert.Equal("", TempID(b.Html))
         b.PostBack("GridViewRelRecords$ctl02$Gen1", "x")
-        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND ConvertFrom = 'I10-Q1' AND FinCenter = 'SG' AND ProjectID = 'I10-T'"))
+        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND ConvertFrom = 'I10-Q1' AND RecType = 'Y10' AND FinCenter = 'SG' AND ProjectID = 'I10-T'"))
 
         b.PostBack("__EVENTTARGET", "btnUpdateSts", "GridViewRelRecords$ctl02$ddlStatus", "Confirmed")
         Assert.Contains(">Record status updated.<", b.Html)

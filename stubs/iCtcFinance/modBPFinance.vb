@@ -66,8 +66,8 @@ Namespace iCtcFinance
             Return CheckOut(RecID, Nothing, AsNew, False, strError)
         End Function
 
-        ''' <summary>Checks record RecID out into a temp record for conversion into a new record under the
-        ''' finance center FinCenter (ConvertFrom = RecID); returns the TempID (0 on failure).</summary>
+        ''' <summary>Checks record RecID out into a temp record for conversion into a new record of the target
+        ''' type under the finance center FinCenter (ConvertFrom = RecID); returns the TempID (0 on failure).</summary>
         Public Function CheckOutAndConvertRecord(ByVal RecID As String, ByVal FinCenter As String, Optional ByRef strError As String = "") As Integer
             Return CheckOut(RecID, FinCenter, True, True, strError)
         End Function
@@ -106,13 +106,19 @@ Namespace iCtcFinance
                 End If
                 Dim dr As DataRow = dt.Rows(0)
                 Dim sKey As String = "TMP:" & Guid.NewGuid().ToString("N")
+                ' A conversion takes its target type: as the caller is not told which conversion was chosen, the
+                ' first conversion of the record's type (tblMainTabs 'BPConv.<RecType>', target in CustomData1) to
+                ' a type the login may add under FinCenter.
+                Dim RecType As Object = dr("RecType")
+                If Convert Then RecType = StubScalar("SELECT TOP 1 CustomData1 FROM tblMainTabs WHERE Module = " & StubQuote("BPConv." & StubStr(dr("RecType"))) &
+                    " AND LEN(dbo.fnBP_CanAccessRecType(CustomData1, " & StubQuote(FinCenter) & ", 2, " & StubLoginID() & ")) > 0 ORDER BY DispOrder, TabKey")
                 ' The stand-in of SQL Server returns no identity values, so the new row is found by a
                 ' unique key held in CheckOutKey.
                 StubExec("INSERT INTO tblBPRecMainTemp (CheckOutKey, SrcRecID, RecID, ConvertFrom, RecType, FinCenter, RecTitle, Recipient, ProjectID, Status, CheckedOutBy, CheckedOutDate) VALUES (" &
                     StubQuote(sKey) & ", " & StubQuote(RecID) & ", " &
                     IIf(AsNew, "N''", StubQuote(RecID)) & ", " &
                     IIf(Convert, StubQuote(RecID), "NULL") & ", " &
-                    StubQuote(dr("RecType")) & ", " &
+                    StubQuote(RecType) & ", " &
                     StubQuote(IIf(FinCenter Is Nothing, dr("FinCenter"), FinCenter)) & ", " &
                     StubQuote(dr("RecTitle")) & ", " & StubQuote(dr("Recipient")) & ", " & StubQuote(dr("ProjectID")) & ", " &
                     IIf(AsNew, "NULL", StubQuote(dr("Status"))) & ", " & StubLoginID() & ", GETDATE())")

@@ -27,7 +27,7 @@ Public Class ProjectRecordTests
         Assert.Equal(0, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
 
         ' Price (currency) and Code (caps only) are the T10 fields the admin's tag may edit.
-        b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "txtEstValue", "500", "txtDateEffFrom", "1 Mar 2025 10:00",
+        b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "txtEstValue", "500", "txtDateEffFrom", "1 Mar 2025 10:00", "txtRemarks", "Gamma notes",
                    "dgRoles$ctl01$txtRoleID$hfRoleID", "100", "dgRoles$ctl02$txtRoleID$hfRoleID", "1010",
                    "dgField$ctl02$txtTxt", "1234", "dgField$ctl03$txtTxt", "ab12")
         Assert.Contains("confirm('Record successfully saved.\nDo you wish to continue to edit this record?')", b.Html)
@@ -35,7 +35,7 @@ Public Class ProjectRecordTests
         Dim strWhere As String = " WHERE ProjectID = " & SQLQuotes(pid)
         Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Title = " & SQLQuotes(strTitle) & " AND Client = 'Acme Pte Ltd' AND CRoleID = 100" &
                               " AND EstValue = 500 AND Status = 'PRS' AND StatusDate = '2025-03-01 10:00:00'"))
-        Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'T10'"))
+        Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'T10' AND Remarks = 'Gamma notes'"))
         Assert.Equal(2, Count("tblPJTProjectRoles" & strWhere & " AND ((RoleID = 100 AND RoleType = 'Client') OR (RoleID = 1010 AND RoleType = 'SalesPerson'))"))
         Assert.Equal("$1,234.00", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Price'"))
         Assert.Equal("AB12", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Code'"))
@@ -50,10 +50,21 @@ Public Class ProjectRecordTests
         Assert.Equal(1, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
     End Sub
 
+    ' Another module's auto-ID create (no page makes it), run behind its template check: when only the security
+    ' copy fails (a template with no rows), the project row exists, so no further ID is tried.
+    <Fact>
+    Public Sub AutoIDCreateStopsWhenOnlyTheSecurityCopyFails()
+        Dim strTitle As String = NewText("No security")
+        Dim Args() As Object = {strTitle, "", "0", "GEN", "PRS", "1 Mar 2025", "Tmpl:None", "", "", "", "", "", ""}
+        Assert.Equal("", GetType(iProject).GetMethod("_CreateNewProjectAutoID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Args))
+        Assert.Contains("Error inserting records into tblPJTProjectSecurity.Error creating project record.<br>", CStr(Args(12)))
+        Assert.Equal(1, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
+    End Sub
+
     <Fact>
     Public Sub J15_ViewerOpensTheProjectTabs()
         Assert.Contains("'PJTViewer.aspx' + window.location.search", New Browser(2).GetPage("/iProject/Projects/PJTViewer.htm?PID=9001"))
-        For Each strQuery As String In {"?PID=9001", ""}
+        For Each strQuery As String In {"?PID=9001", "", "?PID=A%26B"}
             Dim req As HttpWebRequest = CType(WebRequest.Create(Browser.BaseUrl & "/iProject/Projects/PJTViewer.aspx" & strQuery), HttpWebRequest)
             req.AllowAutoRedirect = False
             req.Headers.Add(HttpRequestHeader.Cookie, "LoginID=2")
@@ -89,6 +100,12 @@ Public Class ProjectRecordTests
         Assert.Contains("alert('Project Details Successfully Saved!')", b.Html)
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND Title = " & SQLQuotes(strTitle)))
         Assert.Equal(intLogs + 1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2"))
+        ' Reloaded (as the page does), a save without a stage change logs no status.
+        b.GetPage("/iProject/Projects/PJTMain2.aspx?PID=I10-N")
+        b.PostBack("__EVENTTARGET", "btnPJTSave", "txtPJTTitle", strTitle & " 2")
+        Assert.Equal(intLogs + 1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2"))
+        ' A project without a client loads too.
+        Assert.Contains("value=""Zircon Bulk 9950""", New Browser(1).GetPage("/iProject/Projects/PJTMain2.aspx?PID=9950"))
     End Sub
 
     <Fact>
@@ -194,6 +211,9 @@ Public Class ProjectRecordTests
         Assert.Matches("<option[^>]*value=""I10-QT"">Ten quote</option>", b.Html)
         Assert.Contains("(&#39;../../iBiz/BPView.aspx?RecID=I10-Q1&#39;", b.Html)
         Assert.Contains("(&#39;../../iBiz/BPPrint.aspx?RecID=I10-Q1&#39;", b.Html)
+        ' Revision and duplicate open in windows of their own, not in the Edit window.
+        Assert.Contains("?RevRecID=I10-Q1&#39;,&#39;RevI10Q1&#39;", b.Html)
+        Assert.Contains("?DupRecID=I10-Q1&#39;,&#39;DupI10Q1&#39;", b.Html)
 
         b.PostBack("btnNew", "New", "ddlTemplates", "I10-QT")
         Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND SrcRecID = 'I10-QT' AND ProjectID = 'I10-T' AND TargetID = 100 AND CheckedOutBy = 2"))
@@ -201,12 +221,28 @@ Public Class ProjectRecordTests
         Assert.Contains("Cannot generate X10 record as you do not have access to its templates. Please check with your security administrator.", b.Html)
         Assert.Equal("", TempID(b.Html))
         b.PostBack("GridViewRelRecords$ctl02$Gen1", "x")
-        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND ConvertFrom = 'I10-Q1' AND FinCenter = 'SG' AND ProjectID = 'I10-T'"))
+        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND ConvertFrom = 'I10-Q1' AND RecType = 'Y10' AND FinCenter = 'SG' AND ProjectID = 'I10-T'"))
 
         b.PostBack("__EVENTTARGET", "btnUpdateSts", "GridViewRelRecords$ctl02$ddlStatus", "Confirmed")
         Assert.Contains(">Record status updated.<", b.Html)
         Assert.Equal(1, Count("tblBPRecMain WHERE RecID = 'I10-Q1' AND Status = 'Confirmed'"))
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-T' AND Status = 'QTD'"))
+    End Sub
+
+    <Fact>
+    Public Sub StageSaveKeepsTheErrorOfARelatedRecord()
+        ' A related record deleted after the page loaded cannot take its new status; the stage remarks still save.
+        Dim strRemarks As String = NewText("Stage note")
+        ExecSQLNonQuery("INSERT INTO tblBPRecMain (RecID, RecType, FinCenter, ProjectID, Status, LastModifiedDate) VALUES ('I16-Q', 'Q', 'SG', 'I10-T', 'Draft', '2099-01-01')")
+        ExecSQLNonQuery("INSERT INTO tblBPRecItems (RecID, ProjectID, Description, Amount) VALUES ('I16-Q', 'I10-T', 'Gone', 1)")
+        Dim b As New Browser(2)
+        b.GetPage("/iProject/Projects/PJTStatus.aspx?PID=I10-T")
+        ExecSQLNonQuery("DELETE FROM tblBPRecItems WHERE RecID = 'I16-Q'")
+        ExecSQLNonQuery("DELETE FROM tblBPRecMain WHERE RecID = 'I16-Q'")
+        b.PostBack("__EVENTTARGET", "btnUpdateSts", "GridViewRelRecords$ctl02$ddlStatus", "Confirmed", "txtRemarks", strRemarks)
+        Assert.Contains("Record I16-Q not found.", b.Html)
+        Assert.DoesNotContain("Record status updated.", b.Html)
+        Assert.Equal(1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-T' AND Remarks = " & SQLQuotes(strRemarks)))
     End Sub
 
     ' Project rights: a security target naming the login (ed edits, vw views, no has none), else the project admin;
@@ -237,6 +273,7 @@ Public Class ProjectRecordTests
         Assert.Contains(">Save the stage first to send its notification.<", b.Html)
         Assert.DoesNotContain("id=""hlNotify""", b.Html)
         Assert.Contains("<i>No related records for current project.</i>", b.Html)
+        Assert.Contains("Related records for <b>Quoted</b> status:", b.PostBack("__EVENTTARGET", "ddlPJTStatus", "ddlPJTStatus", "QTD"))
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-T' AND Status = 'QTD'"))
     End Sub
 

@@ -18,13 +18,13 @@ Namespace iCtcFinance
                 If Perm = SecPermission.ViewOnly Then
                     sPerm = "BPS.Permission IN (1, 2, 3)"
                 Else
-                    sPerm = "BPS.Permission = " & CInt(Perm)
+                    sPerm = "BPS.Permission = @p2"
                 End If
                 Return CInt(StubScalar("SELECT COUNT(*) FROM tblBPRecTypeSecurity BPS " &
                     "INNER JOIN tblCtcRoleTags RT ON RT.TagName = BPS.TagName " &
                     "INNER JOIN tblCtcRoles R ON R.RoleID = RT.RoleID " &
                     "INNER JOIN tblCtcPersons P ON P.PersonID = R.PersonID " &
-                    "WHERE BPS.RecType = " & StubQuote(RecType) & " AND " & sPerm & " AND P.LoginID = " & StubLoginID())) > 0
+                    "WHERE BPS.RecType = @p0 AND " & sPerm & " AND P.LoginID = @p1", RecType, StubLoginID(), CInt(Perm))) > 0
             Catch ex As Exception
                 Return False
             End Try
@@ -36,21 +36,22 @@ Namespace iCtcFinance
         Public Function UpdateStatus(ByVal RecID As String, ByVal NewStatus As String, ByVal EffDate As Object, ByVal Reserved As Object,
                                      ByVal Flag As Boolean, Optional ByRef strError As String = "") As Boolean
             Try
-                Dim RecType As Object = StubScalar("SELECT RecType FROM tblBPRecMain WHERE RecID = " & StubQuote(RecID))
+                Dim RecType As Object = StubScalar("SELECT RecType FROM tblBPRecMain WHERE RecID = @p0", RecID)
                 If RecType Is Nothing OrElse IsDBNull(RecType) Then
                     strError &= "Record " & RecID & " not found."
                     Return False
                 End If
-                If CInt(StubScalar("SELECT COUNT(*) FROM tblBPLookup WHERE LookupCat = " & StubQuote(CStr(RecType) & "Status") &
-                        " AND LookupKey = " & StubQuote(NewStatus))) = 0 Then
+                If CInt(StubScalar("SELECT COUNT(*) FROM tblBPLookup WHERE LookupCat = @p0" &
+                        " AND LookupKey = @p1", CStr(RecType) & "Status", NewStatus)) = 0 Then
                     strError &= "'" & NewStatus & "' is not a status of " & CStr(RecType) & " records."
                     Return False
                 End If
                 Dim sDate As String = "GETDATE()"
-                If EffDate IsNot Nothing AndAlso Not IsDBNull(EffDate) AndAlso IsDate(EffDate) Then sDate = "'" & Format(CDate(EffDate), "yyyy-MM-dd HH:mm:ss") & "'"
-                StubExec("UPDATE tblBPRecMain SET Status = " & StubQuote(NewStatus) & ", StatusDate = " & sDate &
-                    ", LastModifiedDate = GETDATE() WHERE RecID = " & StubQuote(RecID))
-                StubExec("UPDATE tblBPQuotes SET Status = " & StubQuote(NewStatus) & " WHERE RecID = " & StubQuote(RecID))
+                Dim dEff As Object = Nothing
+                If EffDate IsNot Nothing AndAlso Not IsDBNull(EffDate) AndAlso IsDate(EffDate) Then sDate = "@p2" : dEff = CDate(EffDate)
+                StubExec("UPDATE tblBPRecMain SET Status = @p0, StatusDate = " & sDate &
+                    ", LastModifiedDate = GETDATE() WHERE RecID = @p1", NewStatus, RecID, dEff)
+                StubExec("UPDATE tblBPQuotes SET Status = @p0 WHERE RecID = @p1", NewStatus, RecID)
                 Return True
             Catch ex As Exception
                 strError &= "UpdateStatus Err (" & RecID & "): " & ex.Message
@@ -79,16 +80,15 @@ Namespace iCtcFinance
                                           ByRef ProjectType As String, ByRef TargetObject As String, ByVal TargetID As Integer,
                                           Optional ByRef strError As String = "") As Boolean
             Try
-                ProjectType = StubStr(StubScalar("SELECT Type FROM tblPJTProjectJobs WHERE ProjectID = " & StubQuote(ProjectID) & " AND Job = N''"))
+                ProjectType = StubStr(StubScalar("SELECT Type FROM tblPJTProjectJobs WHERE ProjectID = @p0 AND Job = N''", ProjectID))
                 TargetObject = ""
-                If TargetID > 0 Then TargetObject = StubStr(StubScalar("SELECT DisplayName FROM vwCtcPRoles WHERE RoleID = " & TargetID))
-                If StubExec("UPDATE tblBPRecMainTemp SET ProjectID = " & StubQuote(ProjectID) & ", ProjectType = " & StubQuote(ProjectType) &
-                        ", TargetID = " & TargetID & ", TargetObject = " & StubQuote(TargetObject) &
-                        IIf(TargetID > 0, ", Recipient = " & StubQuote(TargetObject), "") & " WHERE TempID = " & CInt(TempID)) = 0 Then
+                If TargetID > 0 Then TargetObject = StubStr(StubScalar("SELECT DisplayName FROM vwCtcPRoles WHERE RoleID = @p0", TargetID))
+                If StubExec("UPDATE tblBPRecMainTemp SET ProjectID = @p0, ProjectType = @p1, TargetID = @p2, TargetObject = @p3" &
+                        IIf(TargetID > 0, ", Recipient = @p3", "") & " WHERE TempID = @p4", ProjectID, ProjectType, TargetID, TargetObject, TempID) = 0 Then
                     strError &= "Temp record " & TempID & " not found."
                     Return False
                 End If
-                StubExec("UPDATE tblBPRecItemsTemp SET ProjectID = " & StubQuote(ProjectID) & " WHERE TempID = " & CInt(TempID) & " AND ISNULL(ProjectID, N'') = N''")
+                StubExec("UPDATE tblBPRecItemsTemp SET ProjectID = @p0 WHERE TempID = @p1 AND ISNULL(ProjectID, N'') = N''", ProjectID, TempID)
                 Return True
             Catch ex As Exception
                 strError &= "TempRecordUpdate1 Err (" & TempID & "): " & ex.Message
@@ -99,7 +99,7 @@ Namespace iCtcFinance
         ' Copies the header and items of RecID into a new temp record. FinCenter Nothing = the record's own.
         Private Function CheckOut(ByVal RecID As String, ByVal FinCenter As String, ByVal AsNew As Boolean, ByVal Convert As Boolean, ByRef strError As String) As Integer
             Try
-                Dim dt As DataTable = StubTable("SELECT RecID, RecType, FinCenter, RecTitle, Recipient, ProjectID, Status FROM tblBPRecMain WHERE RecID = " & StubQuote(RecID))
+                Dim dt As DataTable = StubTable("SELECT RecID, RecType, FinCenter, RecTitle, Recipient, ProjectID, Status FROM tblBPRecMain WHERE RecID = @p0", RecID)
                 If dt.Rows.Count = 0 Then
                     strError &= "Record " & RecID & " not found."
                     Return 0
@@ -110,21 +110,17 @@ Namespace iCtcFinance
                 ' first conversion of the record's type (tblMainTabs 'BPConv.<RecType>', target in CustomData1) to
                 ' a type the login may add under FinCenter.
                 Dim RecType As Object = dr("RecType")
-                If Convert Then RecType = StubScalar("SELECT TOP 1 CustomData1 FROM tblMainTabs WHERE Module = " & StubQuote("BPConv." & StubStr(dr("RecType"))) &
-                    " AND LEN(dbo.fnBP_CanAccessRecType(CustomData1, " & StubQuote(FinCenter) & ", 2, " & StubLoginID() & ")) > 0 ORDER BY DispOrder, TabKey")
+                If Convert Then RecType = StubScalar("SELECT TOP 1 CustomData1 FROM tblMainTabs WHERE Module = @p0" &
+                    " AND LEN(dbo.fnBP_CanAccessRecType(CustomData1, @p1, 2, @p2)) > 0 ORDER BY DispOrder, TabKey", "BPConv." & StubStr(dr("RecType")), FinCenter, StubLoginID())
                 ' The stand-in of SQL Server returns no identity values, so the new row is found by a
                 ' unique key held in CheckOutKey.
                 StubExec("INSERT INTO tblBPRecMainTemp (CheckOutKey, SrcRecID, RecID, ConvertFrom, RecType, FinCenter, RecTitle, Recipient, ProjectID, Status, CheckedOutBy, CheckedOutDate) VALUES (" &
-                    StubQuote(sKey) & ", " & StubQuote(RecID) & ", " &
-                    IIf(AsNew, "N''", StubQuote(RecID)) & ", " &
-                    IIf(Convert, StubQuote(RecID), "NULL") & ", " &
-                    StubQuote(RecType) & ", " &
-                    StubQuote(IIf(FinCenter Is Nothing, dr("FinCenter"), FinCenter)) & ", " &
-                    StubQuote(dr("RecTitle")) & ", " & StubQuote(dr("Recipient")) & ", " & StubQuote(dr("ProjectID")) & ", " &
-                    IIf(AsNew, "NULL", StubQuote(dr("Status"))) & ", " & StubLoginID() & ", GETDATE())")
-                Dim TempID As Integer = CInt(StubScalar("SELECT TempID FROM tblBPRecMainTemp WHERE CheckOutKey = " & StubQuote(sKey)))
+                    "@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, GETDATE())",
+                    sKey, RecID, IIf(AsNew, "", RecID), IIf(Convert, RecID, Nothing), RecType, IIf(FinCenter Is Nothing, dr("FinCenter"), FinCenter),
+                    dr("RecTitle"), dr("Recipient"), dr("ProjectID"), IIf(AsNew, Nothing, dr("Status")), StubLoginID())
+                Dim TempID As Integer = CInt(StubScalar("SELECT TempID FROM tblBPRecMainTemp WHERE CheckOutKey = @p0", sKey))
                 StubExec("INSERT INTO tblBPRecItemsTemp (TempID, ProjectID, Description, Amount) " &
-                    "SELECT " & TempID & ", ProjectID, Description, Amount FROM tblBPRecItems WHERE RecID = " & StubQuote(RecID) & " ORDER BY ItemID")
+                    "SELECT @p0, ProjectID, Description, Amount FROM tblBPRecItems WHERE RecID = @p1 ORDER BY ItemID", TempID, RecID)
                 Return TempID
             Catch ex As Exception
                 strError &= "Check-out of " & RecID & " failed: " & ex.Message

@@ -55,6 +55,10 @@ Public Class TemplateSecurity
         btnSaveAsTemplate.Visible = btnSaveTemplate.Visible
     End Sub
 
+    Private Sub ddlSecTemplate_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ddlSecTemplate.SelectedIndexChanged
+        LoadData()
+    End Sub
+
     Private Sub dgProjectSec_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles dgProjectSec.ItemCreated
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
             ' The nested grid's handler is attached here because ItemCreated runs both on first

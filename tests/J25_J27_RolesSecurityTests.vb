@@ -104,6 +104,24 @@ Public Class RolesSecurityTests
         ExecSQLNonQuery("DELETE FROM tblPJTTemplateSecurity WHERE TemplateID = 'A11:Tours2'")
     End Sub
 
+    ' Issue 17: choosing another template shows its own targets, and Save writes them back to it, each to its permission.
+    <Fact>
+    Public Sub J27_ChosenTemplateShowsAndSavesItsOwnTargets()
+        ExecSQLNonQuery("DELETE FROM tblPJTTemplateSecurity WHERE TemplateID = 'A17:Cruise'")
+        ExecSQLNonQuery("INSERT INTO tblPJTTemplateSecurity (TemplateID, ModName, Permission, Target) VALUES ('A17:Cruise', 'iProject', 4, 'c{no}'), " &
+                        "('A17:Cruise', 'iProject', 3, 'c{vw}'), ('A17:Cruise', 'iProject', 2, 'c{ed}'), ('A17:Cruise', 'iProject', 1, 'c{tc4}')")
+        Dim b As New Browser(41)
+        b.GetPage("/iProject/Projects/TemplateSecurity.aspx")
+        b.PostBack("__EVENTTARGET", "ddlSecTemplate", "ddlSecTemplate", "A17:Cruise")
+        Assert.Contains("value=""c{no}""", b.Html)
+
+        b.PostBack("__EVENTTARGET", "btnSaveTemplate")
+        Assert.Contains("alert('A17:Cruise Saved Successfully')", b.Html)
+        Assert.Equal(1, Count("tblPJTTemplateSecurity WHERE TemplateID = 'A17:Cruise' AND Permission = 1 AND Target = 'c{tc4}'"))
+        Assert.Equal(1, Count("tblPJTTemplateSecurity WHERE TemplateID = 'A17:Cruise' AND Permission = 4 AND Target = 'c{no};c{vw};c{ed};c{tc4}'"))
+        ExecSQLNonQuery("DELETE FROM tblPJTTemplateSecurity WHERE TemplateID = 'A17:Cruise'")
+    End Sub
+
     ' Without Security on the template the grid is read-only and there is nothing to save with.
     <Fact>
     Public Sub J27_TemplateIsLockedWithoutSecurityOnIt()

@@ -21,7 +21,7 @@
     <asp:Label ID="lblError" runat="server" ForeColor="Red" EnableViewState="False" />
     <p>
       Template
-      <ic:iDropDownList ID="ddlSecTemplate" runat="server"
+      <ic:iDropDownList ID="ddlSecTemplate" runat="server" AutoPostBack="True"
         SQLString="SELECT DISTINCT TemplateID FROM tblPJTTemplateSecurity ORDER BY TemplateID" />
     </p>
     <asp:DataGrid ID="dgProjectSec" runat="server" AutoGenerateColumns="False" DataKeyField="ModName" ShowHeader="False">

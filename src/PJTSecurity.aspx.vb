@@ -61,7 +61,8 @@ Public Class PJTSecurity
             Dim strSQL As String = "SELECT Description, Target, Permission FROM tblPJTProjectSecurity" & _
                 " INNER JOIN tblPJTLookup ON tblPJTLookup.LookupCat = 'Permission' AND tblPJTLookup.LookupKey = tblPJTProjectSecurity.Permission" & _
                 " WHERE ProjectID = " & SQLQuotes(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), DBType.DBStringN) & _
-                " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN)
+                " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN) & _
+                " ORDER BY Permission"
 
             Dim dt As New DataTable
             ExecSQLDR(strSQL, dt, 240, False, "")

@@ -76,7 +76,8 @@ Public Class TemplateSecurity
             strSQL = "SELECT Description, Target, Permission FROM tblPJTTemplateSecurity " & _
                    "INNER JOIN tblPJTLookup ON tblPJTLookup.LookupCat = 'Permission' AND tblPJTLookup.LookupKey = tblPJTTemplateSecurity.Permission " & _
                    "WHERE TemplateID = " & SQLQuotes(ddlSecTemplate.SelectedValue, DBType.DBStringN) & _
-                   " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN)
+                   " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN) & _
+                   " ORDER BY Permission"
             dtSqlDR = New DataTable
             ExecSQLDR(strSQL, dtSqlDR, 240, False, "")
             dgModPermission = CType(e.Item.FindControl("dgModPermission"), DataGrid)

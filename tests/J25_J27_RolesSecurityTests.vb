@@ -52,6 +52,9 @@ Public Class RolesSecurityTests
 
     <Fact>
     Public Sub J26_ModuleSecurityIsSavedEachLevelWithTheOneAbove()
+        ' Issue 17: rows stored View first are still shown and saved in permission order.
+        ExecSQLNonQuery("DELETE FROM " & Sec9402 & "ModName = 'iProject'")
+        ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission) VALUES ('9402', 'iProject', 4), ('9402', 'iProject', 2), ('9402', 'iProject', 1)")
         ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET Target = N'c{tc4}' WHERE ProjectID = '9402'")
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTSecurity.aspx?PID=9402")

@@ -183,6 +183,8 @@ LoadDataErr:
             If Len(Trim(txtTo.Text)) > 0 Then
                 If SendEmailFromTemplateFilesAndContent(txtSubject.Text, New String() {"QuoteConfirmationToClient_Pre.txt", "Content:" + txtMsg.Text, "QuoteConfirmationToClient_Post.txt", "TCSignature.html"}, New String() {"««PaymentOptions»»", "««ProjectID»»", "««DownloadLink»»", "««copy of the itinerary quote and inclusions»»", "««ClientName»»", "««TCName»»", "««TCEmail»»", "««TCTel»»", "««PayAmount»»", "««TravelDetailsLink»»", "««Traveller's Details Form»»", "««TnCLink»»", "««Terms and Conditions»»", "««this list»»"}, New String() {strPayOptions, ProjectID, strLinks, strLinks, strToAccountName, strTCName, UCase(strTCEmail), strTCTel, "S$ " + Format(decAmt, "#,##0.00"), strDetails, strDetails, strTerms, strTerms, strList}, strTCEmail, txtTo.Text, txtCc.Text, strTCEmail, ctcRoleID, lblStatus.Text) Then
                     If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent! (Bcc to " & strTCEmail & ")"
+                    'update email address
+                    CheckUpdateEmail()
                 End If
             Else
                 lblStatus.Text = "Please enter in an email address to send to."
@@ -192,9 +194,6 @@ LoadDataErr:
                 If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent to TC only - please remember to contact the client!"
             End If
         End If
-
-        'update email address
-        CheckUpdateEmail()
     End Sub
 
     Private Function GetQuotientHASH_B64UE(Input As String) As String

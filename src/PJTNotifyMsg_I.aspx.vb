@@ -210,6 +210,7 @@ L0:
                         lblStatus.Text = "Email sent! (Bcc to " & TCEmail & ")"
                     End If
                     ' Do we need to update the email address using the one in the textbox? We are assuming the person sending out the email would want to have an action to want to update the email address if they decided to key in a different one.
+                    CheckUpdateEmail()
                 End If
             Else
                 lblStatus.Text = "Please enter in an email address to send to."
@@ -231,8 +232,6 @@ L0:
                 End If
             End If
         End If
-        ' This runs whatever the send outcome, and also on the to-me-only path.
-        CheckUpdateEmail()
     End Sub
 
     ' Validated for HandleErr

@@ -216,7 +216,7 @@ LoadDataErr:
     End Sub
 
     Private Function GetTCInfo(ByRef TCName As String, ByRef TCEmail As String, ByRef TCTel As String) As Boolean
-        Dim strSQL As String = "SELECT TOP(1) DisplayName,ISNULL(Tel1,Tel2) Tel,ISNULL(Email1,Email2) Email FROM vwCtcPRoles WHERE LoginID=" & GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
+        Dim strSQL As String = "SELECT TOP(1) DisplayName,ISNULL(NULLIF(Tel1,''),Tel2) Tel,ISNULL(NULLIF(Email1,''),Email2) Email FROM vwCtcPRoles WHERE LoginID=" & GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
 
         Dim dt As System.Data.DataTable = Nothing
         If ExecSQLDR(strSQL, dt) > 0 Then

@@ -262,9 +262,9 @@ L0:
 
     ' Validated for HandleErr
     Private Function GetTCInfo(ByRef TCName As String, ByRef TCEmail As String, ByRef TCTel As String) As Boolean
-        ' ISNULL falls back to Tel2 or Email2 only when the first value is NULL, not when it is
-        ' empty. Only roles of the current login with no Organisation match.
-        Dim SQL As String = "SELECT TOP(1) DisplayName,ISNULL(Tel1,Tel2) Tel,ISNULL(Email1,Email2) Email FROM vwCtcPRoles WHERE LoginID=" & Main.GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
+        ' Tel2 or Email2 is taken when the first value is NULL or empty. Only roles of the current
+        ' login with no Organisation match.
+        Dim SQL As String = "SELECT TOP(1) DisplayName,ISNULL(NULLIF(Tel1,''),Tel2) Tel,ISNULL(NULLIF(Email1,''),Email2) Email FROM vwCtcPRoles WHERE LoginID=" & Main.GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
         Dim dt As DataTable = Nothing
         If ExecSQLDR(SQL, dt, 240, False, "") > 0 Then
             TCName = NZStr(dt.Rows(0)("DisplayName"), "")

@@ -138,7 +138,7 @@ LoadDataErr:
 
         'get the ctcRoleID, strToAccountName, ClientEmail
         Dim strTerms As String = "<a href=""http://enterprise.example/App/ZensaTo/TravelConfirmationTnCv1.02.pdf"">Terms and Conditions</a>"
-        Dim strDetails As String = "<a href=""" + GetReqFullAppPath() + "/iContact/Contacts/QTravellerDetails.aspx?PID=" + HtmlEncode(ProjectID) + "&Chk=" + GetQuotientHASH_B64UE(ProjectID) + """>Traveller's Details Form</a>"
+        Dim strDetails As String = "<a href=""" + GetReqFullAppPath() + "/iContact/Contacts/QTravellerDetails.aspx?PID=" + UrlEncode(ProjectID) + "&Chk=" + GetQuotientHASH_B64UE(ProjectID) + """>Traveller's Details Form</a>"
         Dim strList As String = "<a href=""http://enterprise.example/App/ZensaTo/TravelInsurersv1.00.pdf"">this list</a>"
         Dim ctcRoleID As Integer = NZInt(ExecSQLScalar("SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID)))
         Dim strToAccountName As String = Trim(NZStr(ExecSQLScalar("SELECT TOP 1 DisplayName FROM vwCtcPRoles WHERE RoleID=" & ctcRoleID)))

@@ -146,7 +146,7 @@ L0:
         Dim Links() As String = Split(IssuedInvRecIDs, "|")
         Dim lnk As String = ""
         For i As Integer = 0 To UBound(IDs)
-            Links(i) = Main.GetReqFullAppPath() & "/vURL/Invoices/" & GetQuotientHASH_B64UE(IDs(i)) & "/" & HttpUtility.HtmlEncode(IDs(i)) & ".pdf"
+            Links(i) = Main.GetReqFullAppPath() & "/vURL/Invoices/" & GetQuotientHASH_B64UE(IDs(i)) & "/" & Uri.EscapeDataString(IDs(i)) & ".pdf"
             ' The first invoice gets "click here" and later ones get "&nbsp;and&nbsp;here", e.g.
             ' two IDs give "<a>click here</a>&nbsp;and&nbsp;<a>here</a>".
             If Len(lnk) > 0 Then

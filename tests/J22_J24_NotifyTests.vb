@@ -101,6 +101,37 @@ Public Class NotifyTests
         Assert.Equal(0, Count("tblCtcContacts WHERE Subject = " & SQLQuotes(strSubject)))
     End Sub
 
+    ' Issue 17: "Email me" takes the consultant's Tel2/Email2 where Tel1/Email1 are empty, URL-encodes the IDs in the
+    ' links and leaves the client's stored address alone though "save this address" is ticked.
+    <Fact>
+    Public Sub J23_J24_EmailMeFallsBackToTel2AndEmail2AndKeepsTheClientsAddress()
+        ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, CRoleID, Status, CreatedBy) VALUES ('T17 A&B', 'Zeta', 4110, 'QTD', 41)")
+        ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) VALUES ('T17 A&B', 'iProject', 2, 'c{tc4}')")
+        ExecSQLNonQuery("INSERT INTO tblBPRecMain (RecID, RecType, ProjectID, Status) VALUES ('Q17 A', 'Q', 'T17 A&B', 'Confirmed'), ('I17 A', 'I', 'T17 A&B', 'Issued')")
+        ExecSQLNonQuery("UPDATE tblCtcRoles SET Tel1 = '', Tel2 = Tel1, Email1 = '', Email2 = Email1 WHERE RoleID = 4101")
+        Dim strMails As String = ""
+        Try
+            For Each strPage As String In {"PJTNotifyMsg_C", "PJTNotifyMsg_I"}
+                Dim b As New Browser(41)
+                b.GetPage("/iProject/Projects/" & strPage & ".aspx?PID=T17%20A%26B&CurStatusTxt=Quoted")
+                Dim strSubject As String = "Zeta " & Issue11.Mark()
+                b.PostBack("btnEmailMe", "Send to me only", "txtSubject", strSubject, "txtDepositAmt", "300", "txtPayAmt", "300", "chkPayOptions$0", "Card",
+                           "chkUpdEmail", "on", "txtTo", "new@example.test")
+                Assert.Contains("Email sent to TC only - please remember to contact the client!", b.Html)
+                strMails &= Issue11.MailWith(strSubject)
+            Next
+        Finally
+            ExecSQLNonQuery("UPDATE tblCtcRoles SET Tel1 = Tel2, Tel2 = NULL, Email1 = Email2, Email2 = NULL WHERE RoleID = 4101")
+            ExecSQLNonQuery("DELETE FROM tblBPRecMain WHERE ProjectID = 'T17 A&B'")
+            ExecSQLNonQuery("DELETE FROM tblPJTProjectSecurity WHERE ProjectID = 'T17 A&B'")
+            ExecSQLNonQuery("DELETE FROM tblPJTProjects WHERE ProjectID = 'T17 A&B'")
+        End Try
+        Assert.Contains("+65 6000 4101", strMails)
+        Assert.Contains("QTravellerDetails.aspx?PID=T17+A%26B&Chk=", strMails)
+        Assert.Contains("/I17%20A.pdf", strMails)
+        Assert.Equal(1, Count("tblCtcRoles WHERE RoleID = 4110 AND Email1 = 'mary@example.test'"))
+    End Sub
+
     ' The pages open only with Edit rights and a confirmed quote (C) or an issued invoice (I).
     <Fact>
     Public Sub J23_J24_NeedEditRightsAndARecordToSendAbout()

@@ -75,13 +75,6 @@ Public Class OtherModules
             strSQL = "SELECT mt.Module, mt.TabKey, mt.TabName, mt.Url, mt.Disabled, mt.Css, mt.Js, mt.DispOrder, RIGHT(mt2.Module, LEN(mt2.Module) - CHARINDEX('.', mt2.Module)) AS MainMod FROM tblMainTabs mt INNER JOIN tblMainTabs mt2 ON LEFT(mt.Module, LEN(mt.Module) - CHARINDEX('.', REVERSE(mt.Module))) = mt2.Module INNER JOIN tblMainTabAC mta ON mt.Module = mta.Module INNER JOIN tblCtcRoleTags rt ON ((LEN(mta.TagName) = 0) OR (mta.TagName = rt.TagName)) INNER JOIN vwCtcPRoles vpr ON rt.RoleID = vpr.RoleID WHERE REPLACE(RIGHT(mt.Module, CHARINDEX('.', REVERSE(mt.Module))), '.', '') = " & SQLQuotes(tabKey, DBType.DBStringN) & " AND CAST(mt2.TabKey AS NVARCHAR) = " & SQLQuotes(tabKey, DBType.DBStringN) & " AND vpr.LoginID = " & IGWebAppSecure.Main.GetCurrentLoginID() & " GROUP BY mt.Module, mt.TabKey, mt.TabName, mt.Url, mt.Disabled, mt.Css, mt.Js, mt.DispOrder, mt2.Module ORDER BY mt.DispOrder ASC"
 
             If ExecSQLDR(strSQL, dt) > 1 Then
-                strSQL2 = "SELECT TOP 1 RoleID FROM tblPJTProjectRoles INNER JOIN tblPJTLookup lka ON lka.Description = tblPJTProjectRoles.RoleType AND lka.LookupCat = 'RTypeModule' AND lka.LookupKey = " & SQLQuotes(NZStr(dt.Rows(0).Item("MainMod"), ""), DBType.DBStringN) & " WHERE ProjectID = " & SQLQuotes(Request.QueryString("PID"), DBType.DBStringN)
-                hRoleID.Value = NZInt(ExecSQLScalar(strSQL2), 0)
-
-                If NZInt(hRoleID.Value, 0) <= 0 Then
-                    FileLog2("OtherModules", "LoadData2", "strSQL2: " & strSQL2)
-                End If
-
                 rptLinks.DataSource = dt
                 rptLinks.DataBind()
             Else
@@ -91,6 +84,13 @@ Public Class OtherModules
             End If
 
             If dt.Rows.Count > 0 Then
+                strSQL2 = "SELECT TOP 1 RoleID FROM tblPJTProjectRoles INNER JOIN tblPJTLookup lka ON lka.Description = tblPJTProjectRoles.RoleType AND lka.LookupCat = 'RTypeModule' AND lka.LookupKey = " & SQLQuotes(NZStr(dt.Rows(0).Item("MainMod"), ""), DBType.DBStringN) & " WHERE ProjectID = " & SQLQuotes(Request.QueryString("PID"), DBType.DBStringN)
+                hRoleID.Value = NZInt(ExecSQLScalar(strSQL2), 0)
+
+                If NZInt(hRoleID.Value, 0) <= 0 Then
+                    FileLog2("OtherModules", "LoadData2", "strSQL2: " & strSQL2)
+                End If
+
                 If Request.QueryString("OM") <> "" Then
                     Dim foundRows() As DataRow = dt.Select("TabName = " & SQLQuotes(Request.QueryString("OM"), DBType.DBString))
                     For Each drTemp In foundRows

@@ -88,6 +88,8 @@ Public Class FilesTabsTests
         Assert.Contains("src=""../../iProject/NoPermission.htm""", New Browser(2).GetPage("/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9411"))
         Assert.Contains("src=""../../iProject/NoPermission.htm""", New Browser(1).GetPage("/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9411"))
         Assert.Matches("PJID=9402&amp;RID=0""", New Browser(41).GetPage("/iProject/Projects/OtherModules.aspx?PID=9402&%C2%ABpnTabKey%C2%BB=9411"))
+        ' Issue 17: a module with a single tab gets the role too.
+        Assert.Matches("/iDoc/DocList\.aspx\?PJID=9401&amp;RID=4101""", New Browser(41).GetPage("/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9412"))
     End Sub
 
 End Class

@@ -63,6 +63,10 @@ INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES
     ('PJ.iTask4.9411', 1, 'Open', '/iTask/TaskList.aspx?Open=1', 1), ('PJ.iTask4.9411', 2, 'All', '/iTask/TaskList.aspx', 2);
 INSERT INTO tblMainTabAC (Module, TagName) VALUES ('PJ.iTask4.9411', 'Sales4');
 INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES ('RTypeModule', 'iTask4', 'SalesPerson', 1);
+-- Issue 17: module tab PJ.iDoc4 (tab key 9412) has a single sub-tab, Mine, for tag Sales4.
+INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES ('PJ.iDoc4', 9412, 'Docs', '/iDoc/Docs.aspx', 2), ('PJ.iDoc4.9412', 1, 'Mine', '/iDoc/DocList.aspx', 1);
+INSERT INTO tblMainTabAC (Module, TagName) VALUES ('PJ.iDoc4.9412', 'Sales4');
+INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES ('RTypeModule', 'iDoc4', 'SalesPerson', 2);
 -- Issue 9 (stage-tree grid, sales outlook, sales/project report, a contact's projects): login 941 zoe (person
 -- Zoe Zircon, role 941, no tags) is the sales person on 9941 and 9943; contact Zack Quartz (person 942, role 942 of
 -- Zircon Ltd) is the client on 9941-9946. Sales closures fall in 2091 (Jan: 9941 + 9942, Mar 31: 9943, Apr: 9945)

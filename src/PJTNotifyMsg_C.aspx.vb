@@ -138,7 +138,7 @@ LoadDataErr:
 
         'get the ctcRoleID, strToAccountName, ClientEmail
         Dim strTerms As String = "<a href=""http://enterprise.example/App/ZensaTo/TravelConfirmationTnCv1.02.pdf"">Terms and Conditions</a>"
-        Dim strDetails As String = "<a href=""" + GetReqFullAppPath() + "/iContact/Contacts/QTravellerDetails.aspx?PID=" + HtmlEncode(ProjectID) + "&Chk=" + GetQuotientHASH_B64UE(ProjectID) + """>Traveller's Details Form</a>"
+        Dim strDetails As String = "<a href=""" + GetReqFullAppPath() + "/iContact/Contacts/QTravellerDetails.aspx?PID=" + UrlEncode(ProjectID) + "&Chk=" + GetQuotientHASH_B64UE(ProjectID) + """>Traveller's Details Form</a>"
         Dim strList As String = "<a href=""http://enterprise.example/App/ZensaTo/TravelInsurersv1.00.pdf"">this list</a>"
         Dim ctcRoleID As Integer = NZInt(ExecSQLScalar("SELECT CRoleID FROM tblPJTProjects WHERE ProjectID=" & SQLQuotes(ProjectID)))
         Dim strToAccountName As String = Trim(NZStr(ExecSQLScalar("SELECT TOP 1 DisplayName FROM vwCtcPRoles WHERE RoleID=" & ctcRoleID)))
@@ -183,6 +183,8 @@ LoadDataErr:
             If Len(Trim(txtTo.Text)) > 0 Then
                 If SendEmailFromTemplateFilesAndContent(txtSubject.Text, New String() {"QuoteConfirmationToClient_Pre.txt", "Content:" + txtMsg.Text, "QuoteConfirmationToClient_Post.txt", "TCSignature.html"}, New String() {"««PaymentOptions»»", "««ProjectID»»", "««DownloadLink»»", "««copy of the itinerary quote and inclusions»»", "««ClientName»»", "««TCName»»", "««TCEmail»»", "««TCTel»»", "««PayAmount»»", "««TravelDetailsLink»»", "««Traveller's Details Form»»", "««TnCLink»»", "««Terms and Conditions»»", "««this list»»"}, New String() {strPayOptions, ProjectID, strLinks, strLinks, strToAccountName, strTCName, UCase(strTCEmail), strTCTel, "S$ " + Format(decAmt, "#,##0.00"), strDetails, strDetails, strTerms, strTerms, strList}, strTCEmail, txtTo.Text, txtCc.Text, strTCEmail, ctcRoleID, lblStatus.Text) Then
                     If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent! (Bcc to " & strTCEmail & ")"
+                    'update email address
+                    CheckUpdateEmail()
                 End If
             Else
                 lblStatus.Text = "Please enter in an email address to send to."
@@ -192,9 +194,6 @@ LoadDataErr:
                 If Len(lblStatus.Text) = 0 Then lblStatus.Text = "Email sent to TC only - please remember to contact the client!"
             End If
         End If
-
-        'update email address
-        CheckUpdateEmail()
     End Sub
 
     Private Function GetQuotientHASH_B64UE(Input As String) As String
@@ -217,7 +216,7 @@ LoadDataErr:
     End Sub
 
     Private Function GetTCInfo(ByRef TCName As String, ByRef TCEmail As String, ByRef TCTel As String) As Boolean
-        Dim strSQL As String = "SELECT TOP(1) DisplayName,ISNULL(Tel1,Tel2) Tel,ISNULL(Email1,Email2) Email FROM vwCtcPRoles WHERE LoginID=" & GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
+        Dim strSQL As String = "SELECT TOP(1) DisplayName,ISNULL(NULLIF(Tel1,''),Tel2) Tel,ISNULL(NULLIF(Email1,''),Email2) Email FROM vwCtcPRoles WHERE LoginID=" & GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
 
         Dim dt As System.Data.DataTable = Nothing
         If ExecSQLDR(strSQL, dt) > 0 Then

@@ -146,7 +146,7 @@ L0:
         Dim Links() As String = Split(IssuedInvRecIDs, "|")
         Dim lnk As String = ""
         For i As Integer = 0 To UBound(IDs)
-            Links(i) = Main.GetReqFullAppPath() & "/vURL/Invoices/" & GetQuotientHASH_B64UE(IDs(i)) & "/" & HttpUtility.HtmlEncode(IDs(i)) & ".pdf"
+            Links(i) = Main.GetReqFullAppPath() & "/vURL/Invoices/" & GetQuotientHASH_B64UE(IDs(i)) & "/" & Uri.EscapeDataString(IDs(i)) & ".pdf"
             ' The first invoice gets "click here" and later ones get "&nbsp;and&nbsp;here", e.g.
             ' two IDs give "<a>click here</a>&nbsp;and&nbsp;<a>here</a>".
             If Len(lnk) > 0 Then
@@ -210,6 +210,7 @@ L0:
                         lblStatus.Text = "Email sent! (Bcc to " & TCEmail & ")"
                     End If
                     ' Do we need to update the email address using the one in the textbox? We are assuming the person sending out the email would want to have an action to want to update the email address if they decided to key in a different one.
+                    CheckUpdateEmail()
                 End If
             Else
                 lblStatus.Text = "Please enter in an email address to send to."
@@ -231,8 +232,6 @@ L0:
                 End If
             End If
         End If
-        ' This runs whatever the send outcome, and also on the to-me-only path.
-        CheckUpdateEmail()
     End Sub
 
     ' Validated for HandleErr
@@ -263,9 +262,9 @@ L0:
 
     ' Validated for HandleErr
     Private Function GetTCInfo(ByRef TCName As String, ByRef TCEmail As String, ByRef TCTel As String) As Boolean
-        ' ISNULL falls back to Tel2 or Email2 only when the first value is NULL, not when it is
-        ' empty. Only roles of the current login with no Organisation match.
-        Dim SQL As String = "SELECT TOP(1) DisplayName,ISNULL(Tel1,Tel2) Tel,ISNULL(Email1,Email2) Email FROM vwCtcPRoles WHERE LoginID=" & Main.GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
+        ' Tel2 or Email2 is taken when the first value is NULL or empty. Only roles of the current
+        ' login with no Organisation match.
+        Dim SQL As String = "SELECT TOP(1) DisplayName,ISNULL(NULLIF(Tel1,''),Tel2) Tel,ISNULL(NULLIF(Email1,''),Email2) Email FROM vwCtcPRoles WHERE LoginID=" & Main.GetCurrentLoginID() & " AND LEN(ISNULL(Organisation,''))=0"
         Dim dt As DataTable = Nothing
         If ExecSQLDR(SQL, dt, 240, False, "") > 0 Then
             TCName = NZStr(dt.Rows(0)("DisplayName"), "")

@@ -55,6 +55,10 @@ Public Class TemplateSecurity
         btnSaveAsTemplate.Visible = btnSaveTemplate.Visible
     End Sub
 
+    Private Sub ddlSecTemplate_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ddlSecTemplate.SelectedIndexChanged
+        LoadData()
+    End Sub
+
     Private Sub dgProjectSec_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles dgProjectSec.ItemCreated
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
             ' The nested grid's handler is attached here because ItemCreated runs both on first
@@ -72,7 +76,8 @@ Public Class TemplateSecurity
             strSQL = "SELECT Description, Target, Permission FROM tblPJTTemplateSecurity " & _
                    "INNER JOIN tblPJTLookup ON tblPJTLookup.LookupCat = 'Permission' AND tblPJTLookup.LookupKey = tblPJTTemplateSecurity.Permission " & _
                    "WHERE TemplateID = " & SQLQuotes(ddlSecTemplate.SelectedValue, DBType.DBStringN) & _
-                   " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN)
+                   " AND ModName = " & SQLQuotes(e.Item.DataItem("ModName"), DBType.DBStringN) & _
+                   " ORDER BY Permission"
             dtSqlDR = New DataTable
             ExecSQLDR(strSQL, dtSqlDR, 240, False, "")
             dgModPermission = CType(e.Item.FindControl("dgModPermission"), DataGrid)

@@ -459,7 +459,7 @@ Public Property PickerViewPHeight() As Integer
 
                 ' Only projects whose security tags match one of the current user's roles are
                 ' listed.
-                actb.strWhere = "P.ProjectID IN (SELECT DISTINCT PS.ProjectID FROM tblPJTProjectSecurity PS INNER JOIN tblCtcRoleTags RT ON PS.TagName=RT.TagName WHERE " & GetRolecipientString2("RT.RoleID", -1) & ")"
+                actb.strWhere = "P.ProjectID IN (SELECT DISTINCT PS.ProjectID FROM tblPJTProjectSecurity PS WHERE PS.ModName = 'iProject' AND PS.Permission = " & Permission.View & " AND " & HttpContext.Current.Session("recipientstring") & ")"
             Case PickerReturnType.ReturnMyProjects
                 ' "My projects" means projects where the user holds a role. The filter is applied
                 ' as a join, not in strWhere.

@@ -180,6 +180,8 @@ Public Class PickerTests
     Public Sub J32_AutocompleteSuggestsVisibleActiveProjectsAndShowsTheViewButton()
         MakeProjects()
         Try
+            ' The module writes a project's security as Target only.
+            ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET TagName = NULL WHERE ProjectID LIKE 'T12%'")
             Dim b As New Browser(PK)
             Const Suggest As String = "/iProject/Pickers/TestPicker.aspx?__ACTB=test%24actb&__ACTBQ="
             Assert.Equal("[{""Txt"":""Kappa One, Kite Co"",""Val"":""T12A""},{""Txt"":""Kappa Two, Kite Co"",""Val"":""T12B""}]", b.GetPage(Suggest & "Kappa"))

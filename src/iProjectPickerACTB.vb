@@ -113,13 +113,6 @@ Public Class iProjectPickerACTB
             On Error Resume Next
             EnsureChildControls()
             ViewState("PickerType") = Value
-            If Value = PickerType.PickSales Then
-                ' The add URL is built now from the current AutoPostBack, ShowID and CookieID.
-                ' Setting those after Type leaves them out of this URL.
-                imgAdd.URL = Me.ResolveUrl("~/iProject/Projects/NewProject.aspx?PType=Sales&" & PopUpQueryString())
-            Else
-                imgAdd.URL = Me.ResolveUrl("~/iProject/Projects/NewProject.aspx?PType=Project&" & PopUpQueryString())
-            End If
 
         End Set
     End Property
@@ -416,6 +409,11 @@ Public Property PickerViewPHeight() As Integer
         ' This runs at render time so the script gets the buttons' final client IDs. It lets the
         ' client object reach the add and view buttons.
         actb.AppendScript = actb.JsID & ".AddNewBtn = document.getElementById('" & imgAdd.ClientID & "');" & actb.JsID & ".ViewBtn = document.getElementById('" & imgView.ClientID & "');"
+        If Type = PickerType.PickSales Then
+            imgAdd.URL = Me.ResolveUrl("~/iProject/Projects/NewProject.aspx?PType=Sales&" & PopUpQueryString())
+        Else
+            imgAdd.URL = Me.ResolveUrl("~/iProject/Projects/NewProject.aspx?PType=Project&" & PopUpQueryString())
+        End If
         ' The view button is shown only when a project is already selected.
         imgView.Style("display") = IIf(ProjectID <> "", "", "none")
 

@@ -191,6 +191,8 @@ Public Class PickerTests
             b.GetPage("/iProject/Pickers/TestPicker.aspx")
             Assert.Matches("id=""test_imgadd""[^>]*window.open\(&#39;/iProject/Projects/NewProject.aspx\?PType=Project&amp;tid=test_actb_txt&amp;hid=test_actb_hfld", b.Html)
             Assert.Matches("id=""test_imgview""[^>]*style=""display:none;""", b.Html)
+            ' The client object is made after the add and view buttons it reaches.
+            Assert.True(b.Html.IndexOf("var actb_test_actb=") > b.Html.IndexOf("id=""test_imgview"""))
             b.PostBack("test$actb", "Kappa One, Kite Co", "test$actb$hfld", "T12A")
             Dim strView As String = Regex.Match(b.Html, "<input type=""image"" name=""test\$imgview""[^>]*>").Value
             Assert.Contains("window.open(&#39;/iProject/Projects/PJTViewer.htm?PID=&#39;+escape(actb_test_actb.GetValue())", strView)

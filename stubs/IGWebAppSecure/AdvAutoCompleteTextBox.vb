@@ -178,7 +178,8 @@ Namespace IGWebAppSecure
             w.Write("<input type=""submit"" id=""" & PBbtn_ClientID & """ name=""" & UniqueID & "$pb"" value="""" style=""display:none"" />")
             w.Write("</span>")
             If ScriptPath <> "" Then w.Write("<script type=""text/javascript"" src=""" & ResolveUrl(ScriptPath) & """></script>")
-            w.Write("<script type=""text/javascript"">" & ClientScript() & AppendScript & "</script>")
+            ' After the form's other controls (e.g. the owner's add and view buttons that AppendScript reaches).
+            Page.ClientScript.RegisterStartupScript(GetType(AdvAutoCompleteTextBox), ClientID, ClientScript() & AppendScript, True)
         End Sub
 
         ' The client object: fetches suggestions while typing, shows them under the box, puts the chosen

@@ -138,7 +138,7 @@ Public Class iProjectPickerTextBox
 
             On Error Resume Next
 
-            Return ViewState("ShowTextbox")
+            If ViewState("ShowTextbox") IsNot Nothing Then Return ViewState("ShowTextbox")
             Return True
 
         End Get
@@ -456,7 +456,7 @@ Public Class iProjectPickerTextBox
     Public Property AutoWildCard() As Boolean
         Get
             On Error Resume Next
-            Return ViewState("AWC")
+            If ViewState("AWC") IsNot Nothing Then Return ViewState("AWC")
             Return True
         End Get
         Set(ByVal Value As Boolean)
@@ -548,6 +548,8 @@ Public Class iProjectPickerTextBox
         On Error Resume Next
 
         EnsureChildControls()
+        ' The clear script and the search window (PB=y) call __doPostBack on this page.
+        If AutoPostBack Then Page.ClientScript.GetPostBackEventReference(Me, "")
 
         If Width.IsEmpty = False Then
             Select Case Width.Type
@@ -563,9 +565,9 @@ Public Class iProjectPickerTextBox
         End If
         txtDisplay.Height = Height()
         txtDisplay.CssClass = CssClass()
-        ' An unset ShowTextbox reads as False here, so the display textbox is hidden unless
-        ' ShowTextbox is set to True.
-        If ViewState("ShowTextbox") Then
+        ' An unset ShowTextbox reads as True, so the display textbox is shown unless
+        ' ShowTextbox is set to False.
+        If ShowTextbox Then
             txtDisplay.Style.Remove("Display")
         Else
             txtDisplay.Style.Add("Display", "None")
@@ -751,7 +753,7 @@ Public Class iProjectPickerTextBox
                 ExecSQLNonQuery("DELETE FROM tblPJTShortlist WHERE (SearchID > 0 or SearchID = -1) AND LoginID = " & GetCurrentLoginID(), 240, False, "")
                 RaiseEvent OnChange(Me, EventArgs.Empty)
             Else
-                HttpContext.Current.Response.Write("<script>" & JSPopupWindowCall(HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/iProject/Pickers/Search.aspx?tid=" & TextboxClientID() & "&hid=" & HiddenFieldClientID & IIf(AutoPostBack, "&PB=y", "") & "&cid=" & CookieID & "&gsid=1" & "&Phase=" & [Enum].GetName(GetType(PhaseType), Phase) & "&dtb=" & DataTextBox.ClientID, "iProjectPicker", 800, 550, True, True, True, True) & "</script>") 'even in case of many, there might be another data textbox with conditional onChange event which will query single. single vs many is already check in search.aspx
+                HttpContext.Current.Response.Write("<script>" & JSPopupWindowCall(HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c) & "/iProject/Pickers/Search.aspx?tid=" & TextboxClientID() & "&hid=" & HiddenFieldClientID & IIf(AutoPostBack, "&PB=y", "") & "&disp=" & Display & "&cid=" & CookieID & "&gsid=1" & "&Phase=" & [Enum].GetName(GetType(PhaseType), Phase) & "&dtb=" & DataTextBox.ClientID, "iProjectPicker", 800, 550, True, True, True, True) & "</script>") 'even in case of many, there might be another data textbox with conditional onChange event which will query single. single vs many is already check in search.aspx
             End If
         End If
 

@@ -212,9 +212,11 @@ Public Class PickerTests
             b.GetPage("/iProject/Pickers/TestPicker.aspx")
             Assert.Contains("window.open(&#39;/iProject/Pickers/Search.aspx?tid=IProjectPickerTextBox1_txtDisplay&amp;hid=IProjectPickerTextBox1_hfld&amp;PB=y&amp;disp=0&amp;cid=IProjectPickerTextBox1&amp;Phase=All&amp;dtb=txtxt&#39;,&#39;iProjectPicker&#39;,&#39;width=800,height=550", b.Html)
             Assert.Contains("window.open(&#39;/iProject/Projects/NewProject.aspx?PType=Project&amp;tid=IProjectPickerTextBox1_txtDisplay&amp;", b.Html)
+            ' The page defines the __doPostBack that the clear image and the search window call.
+            Assert.Contains("window.__doPostBack = function", b.Html)
 
-            ' Text typed in the linked box + the search image: one match is picked at once.
-            b.PostBack("txtxt", "Kappa One", "IProjectPickerTextBox1$htxtxt", "1", "IProjectPickerTextBox1$img.x", "2", "IProjectPickerTextBox1$img.y", "2")
+            ' Part of a title typed in the linked box + the search image: one match is picked at once.
+            b.PostBack("txtxt", "Kappa On", "IProjectPickerTextBox1$htxtxt", "1", "IProjectPickerTextBox1$img.x", "2", "IProjectPickerTextBox1$img.y", "2")
             Assert.Matches("value=""T12A"" name=""IProjectPickerTextBox1\$hfld""", b.Html)
             Assert.Matches("value=""Kappa One \(T12A\)""[^>]*name=""IProjectPickerTextBox1\$txtDisplay""", b.Html)
             Assert.Matches("value=""Kappa One \(T12A\)"" name=""txtxt""", b.Html)
@@ -226,7 +228,7 @@ Public Class PickerTests
             ' Two matches: the search popup opens on them (gsid=1); ticking one returns it to the box and posts back.
             b.PostBack("txtxt", "Kappa One or Kappa Two", "IProjectPickerTextBox1$htxtxt", "1", "IProjectPickerTextBox1$img.x", "2", "IProjectPickerTextBox1$img.y", "2")
             Dim strUrl As String = Regex.Match(b.Html, "<script>var igwWin=window.open\('(/iProject/Pickers/Search.aspx\?[^']*gsid=1[^']*)'").Groups(1).Value
-            Assert.NotEqual("", strUrl)
+            Assert.Contains("&disp=0&", strUrl)
             Assert.Equal(2, Count("tblPJTShortlist WHERE LoginID = 1201 AND SearchID = 1"))
             b.GetPage(strUrl)
             Dim strBar As String = WebUtility.HtmlDecode(Regex.Match(b.Html, "<iframe[^>]*src=""([^""]+)""").Groups(1).Value)

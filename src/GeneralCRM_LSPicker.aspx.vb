@@ -83,8 +83,8 @@ Public Class LSPicker
     End Sub
 
     Private Sub btnSearch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSearch.Click
-        If ((ddlSearch1.SelectedValue <> "-1") And (Trim(txtSearch1.Text) <> "")) Or _
-         ((ddlSearch2.SelectedValue <> "-1") And (Trim(txtSearch2.Text) <> "")) Or Len(ddlSTitleFilter.SelectedValue) = 1 Or Len(ddlSPhaseFilter.SelectedValue) > 0 Then
+        If ((ddlSearch1.SelectedValue <> "") And (Trim(txtSearch1.Text) <> "")) Or _
+         ((ddlSearch2.SelectedValue <> "") And (Trim(txtSearch2.Text) <> "")) Or Len(ddlSTitleFilter.SelectedValue) = 1 Or Len(ddlSPhaseFilter.SelectedValue) > 0 Then
             Dim ddl As DropDownList
             Dim corev() As String
             Dim strWhere As String = String.Empty
@@ -95,7 +95,7 @@ Public Class LSPicker
             For ct = 1 To 2
                 ddl = Page.FindControl("ddlSearch" & ct)
                 txt = Page.FindControl("txtSearch" & ct)
-                If (ddl.SelectedValue <> "-1") And (Trim(txt.Text) <> "") Then
+                If (ddl.SelectedValue <> "") And (Trim(txt.Text) <> "") Then
                     Select Case Left(ddl.SelectedValue, 4)
                         Case "tlk|"
                             strWhere &= " AND " & GetStrWhere(Regex.Split(Mid(ddl.SelectedValue, 5), "\|"), txt.Text, iProjectPickerTextBox.Matching.LikeMatch, True, False)
@@ -163,7 +163,7 @@ Public Class LSPicker
             pnSearch.Style.Add("display", "none")
             pnTabs.Style.Add("display", "none")
             pnList.Style.Add("display", "none")
-            ClientScript.RegisterStartupScript(Me.GetType, "HidePanel", "<script>window.parent.document.getElementById('frmTop').style.height='39';</script>")
+            ClientScript.RegisterStartupScript(Me.GetType, "HidePanel", "<script>window.parent.document.getElementById('frmTop').style.height='39px';</script>")
         Else
             btnViewTog.Text = "Hide"
             pnSearch.Style.Remove("display")
@@ -175,10 +175,10 @@ Public Class LSPicker
     Private Sub SendData(Optional ByVal CSID As Integer = 0, Optional ByVal Hide As Boolean = False)
         UpdateDisplay(Hide)
         If CSID <> 0 Then
-            ClientScript.RegisterStartupScript(Me.GetType, "ShowResult", "<script>var newpage = window.parent.frames['SearchResult'].document.location.href.replace(/^([^?]+)\?.+$/,'$1').replace('PleaseWait.aspx','" & JavaScriptStringEncode(CStr(ViewState("BP"))) & "') + window.parent.frames['SearchBar'].document.location.search" _
+            ClientScript.RegisterStartupScript(Me.GetType, "ShowResult", "<script>var newpage = '" & JavaScriptStringEncode(CStr(ViewState("BP"))) & "' + window.parent.frames['SearchBar'].document.location.search" _
                             & IIf(CSID <> 0, " + '&csid=" & CSID & "'", "") & ";window.parent.frames['SearchResult'].document.location.href = ((newpage.indexOf('?')==-1)?newpage.replace(/\&/,'?'):newpage);</script>")
         Else
-            ClientScript.RegisterStartupScript(Me.GetType, "ShowResult", "<script>var newpage = window.parent.frames['SearchResult'].document.location.href.replace(/^([^?]+)\?.+$/,'$1').replace('PleaseWait.aspx','" & JavaScriptStringEncode(CStr(ViewState("BP"))) & "') + window.parent.frames['SearchBar'].document.location.search;window.parent.frames['SearchResult'].document.location.href = ((newpage.indexOf('?')==-1)?newpage.replace(/\&/,'?'):newpage);</script>")
+            ClientScript.RegisterStartupScript(Me.GetType, "ShowResult", "<script>var newpage = '" & JavaScriptStringEncode(CStr(ViewState("BP"))) & "' + window.parent.frames['SearchBar'].document.location.search;window.parent.frames['SearchResult'].document.location.href = ((newpage.indexOf('?')==-1)?newpage.replace(/\&/,'?'):newpage);</script>")
         End If
     End Sub
 

@@ -195,15 +195,12 @@ Public Class LSResult
             ExecSQLNonQuery(strSQL)
 
             If CInt(Me.ViewState("DISP")) < 2 Then
-                strValueToPick = dgResult.Items(dgIndex).Cells(3).Text &
+                ' The cell holds the title as HTML ("&amp;" for "&", "&nbsp;" for an empty title), so it is decoded.
+                strValueToPick = Trim(Replace(HttpUtility.HtmlDecode(dgResult.Items(dgIndex).Cells(3).Text), ChrW(160), " ")) &
                                     IIf(CInt(Me.ViewState("DISP")) = 0, " (" & dgResult.DataKeys(dgIndex) & ")", "")
             Else
                 strValueToPick = dgResult.DataKeys(dgIndex)
             End If
-
-            ' Purpose of line below = to handle posting of empty text box
-            ' Found that <FORM NAME runat="server"> made datagrid cells empty when page posts back
-            If strValueToPick = "&nbsp;" Then strValueToPick = ""
 
             Dim strTid As String = HttpUtility.JavaScriptStringEncode(HttpUtility.UrlDecode(Request.QueryString("Tid")), True)
             Dim strHid As String = HttpUtility.JavaScriptStringEncode(HttpUtility.UrlDecode(Request.QueryString("hid")), True)

@@ -80,6 +80,8 @@ Public Class PickerTests
 
             b.GetPage("/iProject/Pickers/" & strFrames(0))
             Assert.Contains("alert('Please select a search criteria to perform search')", b.PostBack("btnSearch", "Search"))
+            ' Text under the category prompt (value "") is no criterion either.
+            Assert.Contains("alert('Please select a search criteria to perform search')", b.PostBack("txtSearch1", "Kappa", "btnSearch", "Search"))
             b.PostBack("ddlSearch1", "tlk|Title", "txtSearch1", "Kappa One", "btnSearch", "Search")
             Assert.Contains("+ '&csid=1';", b.Html)
             Assert.Equal("T12A", NZStr(ExecSQLScalar("SELECT ProjectID FROM tblPJTShortlist WHERE LoginID = 1201 AND SearchID = 1")))
@@ -88,6 +90,12 @@ Public Class PickerTests
             b.GetPage("/iProject/Pickers/LSResult.aspx?" & strFrames(0).Split("?"c)(1) & "&csid=1")
             Assert.Contains("forms[0][""t""].value = 'Kappa One (T12A)';window.parent.opener.document.forms[0][""h""].value = 'T12A';}}window.parent.close();", b.Html)
             Assert.Equal(0, Count("tblPJTShortlist WHERE LoginID = 1201"))
+            ' The picked title is the cell's text: "&" as itself, a blank title as nothing.
+            ExecSQLNonQuery("UPDATE tblPJTProjects SET Title = CASE ProjectID WHEN 'T12A' THEN 'Kappa & One' ELSE '' END WHERE ProjectID IN ('T12A', 'T12C')")
+            For Each strPick As String() In {New String() {"T12A", "'Kappa & One (T12A)'"}, New String() {"T12C", "'(T12C)'"}}
+                ExecSQLNonQuery("INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) VALUES (1201, '" & strPick(0) & "', 1)")
+                Assert.Contains("forms[0][""t""].value = " & strPick(1) & ";", b.GetPage("/iProject/Pickers/LSResult.aspx?" & strFrames(0).Split("?"c)(1) & "&csid=1"))
+            Next
         Finally
             RemoveProjects()
         End Try

@@ -90,6 +90,18 @@ CROSS JOIN (VALUES ('iProject'), ('Sales')) AS M (ModName)
 CROSS JOIN (VALUES (1), (2), (3), (4)) AS P (Permission);
 
 -- ---------------------------------------------------------------------------------------------------------------
+-- The project's tabs (JSON.ashx GenProjectTabs reads Module 'PJ.' + the first ModName)
+-- ---------------------------------------------------------------------------------------------------------------
+INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES
+    ('PJ.iProject', 1, 'Main', '~/iProject/Projects/PJTMain.aspx', 1),
+    ('PJ.iProject', 2, 'Sales', '~/iProject/Projects/SalesInfo.aspx', 2),
+    ('PJ.iProject', 3, 'Status', '~/iProject/Projects/PJTStatus.aspx', 3),
+    ('PJ.iProject', 4, 'Roles', '~/iProject/Projects/PJTRoles.aspx', 4),
+    ('PJ.iProject', 5, 'Files', '~/iProject/Projects/PJTFiles.aspx', 5),
+    ('PJ.iProject', 6, 'Security', '~/iProject/Projects/PJTSecurity.aspx', 6),
+    ('PJ.iProject', 7, 'Other modules', '~/iProject/Projects/OtherModules.aspx', 7);
+
+-- ---------------------------------------------------------------------------------------------------------------
 -- Serial numbers (month rows of the sales outlook)
 -- ---------------------------------------------------------------------------------------------------------------
 INSERT INTO tblCtcSerialNo (sno) SELECT g FROM generate_series(1, 120) AS g;

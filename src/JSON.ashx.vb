@@ -107,11 +107,11 @@ ErrHandler:
             ' Two result sets in one batch: types first, then stages. Their order must match
             ' DS.Tables(0) and DS.Tables(1) below. Each set starts with a '- All -' row whose Val
             ' is empty. Stage counts take the raw pipe string to limit them to the chosen types.
-            SQL = "SELECT x.Val, x.Txt FROM (SELECT '' AS Val, '- All -' AS Txt UNION ALL SELECT LookupKey AS Val, [Description] AS Txt FROM tblPJTLookup WHERE LookupCat='ProjectType' AND LookupKey IN " & SQLPjtTypes & ") x ORDER BY CASE WHEN x.Val='All' THEN 0 ELSE 99 END, x.Txt; " & _
-                "SELECT A.Val, A.Txt FROM (SELECT '' AS Val,'- All -' AS Txt, 0 AS ItemID UNION ALL SELECT [ItemKey] AS Val,[Description]+' ('+CAST(dbo.fnPJT_GetPJTStatusCountByType(ItemKey, 1, 1, " & SQLQuotes(FilterProjectTypes, DBType.DBStringN) & ") AS nvarchar) + ')' AS Txt, ItemID FROM [tblPJTProjectStages])A ORDER BY CAST(A.ItemID AS NVARCHAR);"
+            SQL = "SELECT x.Val, x.Txt FROM (SELECT '' AS Val, '- All -' AS Txt UNION ALL SELECT LookupKey AS Val, [Description] AS Txt FROM tblPJTLookup WHERE LookupCat='ProjectType' AND LookupKey IN " & SQLPjtTypes & ") x ORDER BY CASE WHEN x.Val='' THEN 0 ELSE 99 END, x.Txt; " & _
+                "SELECT A.Val, A.Txt FROM (SELECT '' AS Val,'- All -' AS Txt, 0 AS ItemID UNION ALL SELECT [ItemKey] AS Val,[Description]+' ('+CAST(dbo.fnPJT_GetPJTStatusCountByType(ItemKey, 1, 1, " & SQLQuotes(FilterProjectTypes, DBType.DBStringN) & ") AS nvarchar) + ')' AS Txt, ItemID FROM [tblPJTProjectStages])A ORDER BY A.ItemID;"
         Else
-            SQL = "SELECT x.Val, x.Txt FROM (SELECT '' AS Val, '- All -' AS Txt UNION ALL SELECT LookupKey AS Val, [Description] AS Txt FROM tblPJTLookup WHERE LookupCat='ProjectType') x ORDER BY CASE WHEN x.Val='All' THEN 0 ELSE 99 END, x.Txt; " & _
-                  "SELECT A.Val, A.Txt FROM (SELECT '' AS Val,'- All -' AS Txt, 0 AS ItemID UNION ALL SELECT [ItemKey] AS Val,[Description]+' ('+CAST(dbo.fnPJT_GetPJTStatusCount(ItemKey, 1, 1) AS nvarchar) + ')' AS Txt, ItemID FROM [tblPJTProjectStages])A ORDER BY CAST(A.ItemID AS NVARCHAR);"
+            SQL = "SELECT x.Val, x.Txt FROM (SELECT '' AS Val, '- All -' AS Txt UNION ALL SELECT LookupKey AS Val, [Description] AS Txt FROM tblPJTLookup WHERE LookupCat='ProjectType') x ORDER BY CASE WHEN x.Val='' THEN 0 ELSE 99 END, x.Txt; " & _
+                  "SELECT A.Val, A.Txt FROM (SELECT '' AS Val,'- All -' AS Txt, 0 AS ItemID UNION ALL SELECT [ItemKey] AS Val,[Description]+' ('+CAST(dbo.fnPJT_GetPJTStatusCount(ItemKey, 1, 1) AS nvarchar) + ')' AS Txt, ItemID FROM [tblPJTProjectStages])A ORDER BY A.ItemID;"
         End If
 
         DS = Nothing

@@ -40,6 +40,8 @@ Public Class JsonHandlerTests
             Dim tabs As List(Of String) = Rows(a, "Tbl")
             Assert.Contains(tabs, Function(r) r.StartsWith("PJ.iProject|1201|Main12|") And r.EndsWith("|/iProject/Projects/PJTMain.aspx?PID=9001"))
             Assert.Contains(tabs, Function(r) r.StartsWith("PJ.iProject|1202|Ext12|") And r.EndsWith("|http://127.0.0.1/x.aspx?a=1&PID=9001"))
+            ' The seeded tabs of a first start.
+            Assert.Contains(tabs, Function(r) r.StartsWith("PJ.iProject|1|Main|") And r.EndsWith("|/iProject/Projects/PJTMain.aspx?PID=9001"))
 
             ' J41 through its caller: without the View right the tabs come, the title does not.
             a = Ask(4, "GenProjectTabs", "{""PID"":""9001""}")
@@ -56,9 +58,19 @@ Public Class JsonHandlerTests
 
     <Fact>
     Public Sub J36_OverviewListsTypesStagesWithCountsAndTheScopesOfTheLogin()
-        Dim a As XElement = Ask(1, "GetProjectOverview", "{}")
+        ' A type named before "- All -" and a stage numbered past 9.
+        ExecSQLNonQuery("INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description) VALUES ('ProjectType', 'T18', '(Abc)')")
+        ExecSQLNonQuery("INSERT INTO tblPJTProjectStages (ItemID, ItemKey, Description) VALUES (1801, 'T18S', 'Stage 18')")
+        Dim a As XElement
+        Try
+            a = Ask(1, "GetProjectOverview", "{}")
+        Finally
+            ExecSQLNonQuery("DELETE FROM tblPJTLookup WHERE LookupCat = 'ProjectType' AND LookupKey = 'T18'")
+            ExecSQLNonQuery("DELETE FROM tblPJTProjectStages WHERE ItemID = 1801")
+        End Try
         Assert.Equal("0", Val(a, "code"))
         Assert.Equal("|- All -", Rows(a, "PjtTypes")(0))
+        Assert.Equal("T18S|Stage 18 (0)", Rows(a, "PjtStatus").Last())
         Assert.Contains("GEN|General", Rows(a, "PjtTypes"))
         Assert.Equal("|- All -", Rows(a, "PjtStatus")(0))
         Assert.Contains("QTD|Quoted (" & Count("tblPJTProjects WHERE Status = 'QTD'") & ")", Rows(a, "PjtStatus"))

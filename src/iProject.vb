@@ -160,7 +160,7 @@ ErrHandler:
         End If
     End Function
 
-    Public Function GetProjectData(ByVal ProjectID As String, ByRef dt As DataTable, Optional ByVal strError As String = Nothing) As Integer
+    Public Function GetProjectData(ByVal ProjectID As String, ByRef dt As DataTable, Optional ByRef strError As String = Nothing) As Integer
         If HavePermission(ProjectID, "iProject", Permission.View) Then
             GetProjectData = _GetProjectData(ProjectID, dt)
         Else
@@ -1025,11 +1025,11 @@ ErrHandler:
         End If
     End Function
 
-    Public Sub GetJobDetails(ByVal ProjectID As String, ByVal Job As String, ByVal ModName As String, ByRef Type As String, ByRef Remarks As String, Optional strError As String = Nothing)
+    Public Sub GetJobDetails(ByVal ProjectID As String, ByVal Job As String, ByVal ModName As String, ByRef Type As String, ByRef Remarks As String, Optional ByRef strError As String = Nothing)
         If HavePermission(ProjectID, "iProject", Permission.Edit) Then
             _GetJobDetails(ProjectID, Job, ModName, Type, Remarks)
         Else
-            strError &= "You do not have sufficient permission to delete the job for the record.<br>"
+            strError &= "You do not have sufficient permission to view the job for the record.<br>"
         End If
     End Sub
 
@@ -1241,10 +1241,10 @@ ErrHandler:
         Dim sql As String
         Dim dt As DataTable
 
-        sql = "SELECT ProjectID, RoleID, PersonID, DisplayName, Organisation, RoleType, RoleTypeKey, PriContact FROM vwPJTProjectRoles WHERE ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN) & _
+        sql = "SELECT * FROM (SELECT ProjectID, RoleID, PersonID, DisplayName, Organisation, RoleType, RoleTypeKey, PriContact FROM vwPJTProjectRoles WHERE ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN) & _
             IIf(Job <> "" Or GetAll = False, " AND Job = " & SQLQuotes(Job, DBType.DBStringN) & _
-                    IIf(Job <> "", " UNION ALL SELECT ProjectID, RoleID, DisplayName, Organisation, vwPJTProjectRoles.Description, RoleType, RoleTypeKey FROM vwPJTProjectRoles INNER JOIN tblPJTLookup ON LookupCat = 'RTypeOverview' AND LookupKey = RoleTypeKey WHERE ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN) & " AND Job = N''", ""), "") & _
-                " ORDER BY PriContact DESC, CASE WHEN RoleTypeKey = 'Client' THEN 0 ELSE 1 END, RoleType, Organisation"
+                    IIf(Job <> "", " UNION ALL SELECT ProjectID, RoleID, PersonID, DisplayName, Organisation, RoleType, RoleTypeKey, PriContact FROM vwPJTProjectRoles INNER JOIN tblPJTLookup ON LookupCat = 'RTypeOverview' AND LookupKey = RoleTypeKey WHERE ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN) & " AND Job = N''", ""), "") & _
+                ") R ORDER BY PriContact DESC, CASE WHEN RoleTypeKey = 'Client' THEN 0 ELSE 1 END, RoleType, Organisation"
 
         dt = New DataTable
         If ExecSQLDR(sql, dt) = 0 Then
@@ -1467,8 +1467,10 @@ ErrHandler:
     Private Function _DuplicateJob(ByVal ProjectID As String, ByVal srcJS As String, ByVal targetJS As String, ByRef strError As String) As Integer
 
         Dim SQLstr As String
+        Dim strType As String = Nothing
 
-        _DuplicateJob = CreateJob(ProjectID, targetJS)
+        _GetJobDetails(ProjectID, srcJS, "iProject", strType, Nothing)
+        _DuplicateJob = CreateJob(ProjectID, targetJS, strType)
         SQLstr = "INSERT INTO tblPJTProjectRoles (ProjectID, RoleID, Job, Description, RoleType) SELECT ProjectID, RoleID, " & _
                     SQLQuotes(targetJS, DBType.DBStringN) & ", Description, RoleType FROM tblPJTProjectRoles WHERE ProjectID = " & _
                     SQLQuotes(ProjectID, DBType.DBStringN) & " AND Job = " & SQLQuotes(srcJS, DBType.DBStringN) & _

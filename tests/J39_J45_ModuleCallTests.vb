@@ -55,7 +55,10 @@ Public Class ModuleCallTests
         Dim strError As String = ""
         Assert.Null(iProject.GetProjectRoles2("9001", "iProject", strError))
         Assert.Equal("", iProject.GetProjectRolesRoleType("9001", "iProject", 2, strError))
-        Assert.Equal("You do not have sufficient permission to view the record.<br>You do not have sufficient permission to view the record.<br>", strError)
+        iProject.GetProjectData("9001", Nothing, strError)
+        iProject.GetJobDetails("9001", "", "iProject", Nothing, Nothing, strError)
+        Assert.Equal("You do not have sufficient permission to view the record.<br>You do not have sufficient permission to view the record.<br>" &
+                     "<li>You do not have sufficient permission to view the record.</li>You do not have sufficient permission to view the job for the record.<br>", strError)
         Dim dt As DataTable = iProject.GetOverviewRoleTypeKey()
         Assert.Equal("Contact", dt.Select("RoleTypeKey = 'Client'")(0)("PickerType"))
         ' GetProjectJobRoles through PJTRoles.aspx: the roles with their type names, only with the View right.
@@ -92,7 +95,21 @@ Public Class ModuleCallTests
             b.GetPage("/iProject/Projects/SalesInfo.aspx?PID=T12A")
             Assert.Contains("alert('Values have been saved successfully.')", b.PostBack("txtRemarks", "Kick-off 12", "__EVENTTARGET", "lbnSave"))
             Assert.Equal(1, Count("tblPJTProjectJobs WHERE ProjectID = 'T12A' AND Job = '' AND Remarks = 'Kick-off 12'"))
+
+            ' As a calling module signed in as Pia makes them (in-process the login is 0; her person stands for it here):
+            ' a job's roles come with the project's overview roles, and duplicating the job copies its type and roles.
+            ExecSQLNonQuery("UPDATE tblCtcPersons SET LoginID = 0 WHERE PersonID = 1201")
+            Assert.Equal(1, iProject.CreateJob("T12A", "J1", "GEN", strError))
+            ExecSQLNonQuery("INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('T12A', 'J1', 1201, 'PM'), ('T12A', '', 2, 'Client')")
+            strError = ""
+            Dim dt As DataTable = iProject.GetProjectJobRoles("T12A", "J1", "iProject", True, strError)
+            Assert.Equal("PM,Client", String.Join(",", dt.Rows.Cast(Of DataRow)().Select(Function(r) r("RoleTypeKey"))))
+            Assert.Equal(2, iProject.DuplicateJob("T12A", "J1", "J2", strError))
+            Assert.Equal("", strError)
+            Assert.Equal(1, Count("tblPJTProjectJobs WHERE ProjectID = 'T12A' AND Job = 'J2' AND Type = 'GEN'"))
+            Assert.Equal(1, Count("tblPJTProjectRoles WHERE ProjectID = 'T12A' AND Job = 'J2' AND RoleType = 'PM'"))
         Finally
+            ExecSQLNonQuery("UPDATE tblCtcPersons SET LoginID = 1201 WHERE PersonID = 1201")
             RemoveProjects()
         End Try
     End Sub

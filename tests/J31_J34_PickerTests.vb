@@ -80,6 +80,8 @@ Public Class PickerTests
 
             b.GetPage("/iProject/Pickers/" & strFrames(0))
             Assert.Contains("alert('Please select a search criteria to perform search')", b.PostBack("btnSearch", "Search"))
+            ' Text under the category prompt (value "") is no criterion either.
+            Assert.Contains("alert('Please select a search criteria to perform search')", b.PostBack("txtSearch1", "Kappa", "btnSearch", "Search"))
             b.PostBack("ddlSearch1", "tlk|Title", "txtSearch1", "Kappa One", "btnSearch", "Search")
             Assert.Contains("+ '&csid=1';", b.Html)
             Assert.Equal("T12A", NZStr(ExecSQLScalar("SELECT ProjectID FROM tblPJTShortlist WHERE LoginID = 1201 AND SearchID = 1")))
@@ -88,6 +90,12 @@ Public Class PickerTests
             b.GetPage("/iProject/Pickers/LSResult.aspx?" & strFrames(0).Split("?"c)(1) & "&csid=1")
             Assert.Contains("forms[0][""t""].value = 'Kappa One (T12A)';window.parent.opener.document.forms[0][""h""].value = 'T12A';}}window.parent.close();", b.Html)
             Assert.Equal(0, Count("tblPJTShortlist WHERE LoginID = 1201"))
+            ' The picked title is the cell's text: "&" as itself, a blank title as nothing.
+            ExecSQLNonQuery("UPDATE tblPJTProjects SET Title = CASE ProjectID WHEN 'T12A' THEN 'Kappa & One' ELSE '' END WHERE ProjectID IN ('T12A', 'T12C')")
+            For Each strPick As String() In {New String() {"T12A", "'Kappa & One (T12A)'"}, New String() {"T12C", "'(T12C)'"}}
+                ExecSQLNonQuery("INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) VALUES (1201, '" & strPick(0) & "', 1)")
+                Assert.Contains("forms[0][""t""].value = " & strPick(1) & ";", b.GetPage("/iProject/Pickers/LSResult.aspx?" & strFrames(0).Split("?"c)(1) & "&csid=1"))
+            Next
         Finally
             RemoveProjects()
         End Try
@@ -180,6 +188,8 @@ Public Class PickerTests
     Public Sub J32_AutocompleteSuggestsVisibleActiveProjectsAndShowsTheViewButton()
         MakeProjects()
         Try
+            ' The module writes a project's security as Target only.
+            ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET TagName = NULL WHERE ProjectID LIKE 'T12%'")
             Dim b As New Browser(PK)
             Const Suggest As String = "/iProject/Pickers/TestPicker.aspx?__ACTB=test%24actb&__ACTBQ="
             Assert.Equal("[{""Txt"":""Kappa One, Kite Co"",""Val"":""T12A""},{""Txt"":""Kappa Two, Kite Co"",""Val"":""T12B""}]", b.GetPage(Suggest & "Kappa"))
@@ -189,6 +199,8 @@ Public Class PickerTests
             b.GetPage("/iProject/Pickers/TestPicker.aspx")
             Assert.Matches("id=""test_imgadd""[^>]*window.open\(&#39;/iProject/Projects/NewProject.aspx\?PType=Project&amp;tid=test_actb_txt&amp;hid=test_actb_hfld", b.Html)
             Assert.Matches("id=""test_imgview""[^>]*style=""display:none;""", b.Html)
+            ' The client object is made after the add and view buttons it reaches.
+            Assert.True(b.Html.IndexOf("var actb_test_actb=") > b.Html.IndexOf("id=""test_imgview"""))
             b.PostBack("test$actb", "Kappa One, Kite Co", "test$actb$hfld", "T12A")
             Dim strView As String = Regex.Match(b.Html, "<input type=""image"" name=""test\$imgview""[^>]*>").Value
             Assert.Contains("window.open(&#39;/iProject/Projects/PJTViewer.htm?PID=&#39;+escape(actb_test_actb.GetValue())", strView)
@@ -208,9 +220,11 @@ Public Class PickerTests
             b.GetPage("/iProject/Pickers/TestPicker.aspx")
             Assert.Contains("window.open(&#39;/iProject/Pickers/Search.aspx?tid=IProjectPickerTextBox1_txtDisplay&amp;hid=IProjectPickerTextBox1_hfld&amp;PB=y&amp;disp=0&amp;cid=IProjectPickerTextBox1&amp;Phase=All&amp;dtb=txtxt&#39;,&#39;iProjectPicker&#39;,&#39;width=800,height=550", b.Html)
             Assert.Contains("window.open(&#39;/iProject/Projects/NewProject.aspx?PType=Project&amp;tid=IProjectPickerTextBox1_txtDisplay&amp;", b.Html)
+            ' The page defines the __doPostBack that the clear image and the search window call.
+            Assert.Contains("window.__doPostBack = function", b.Html)
 
-            ' Text typed in the linked box + the search image: one match is picked at once.
-            b.PostBack("txtxt", "Kappa One", "IProjectPickerTextBox1$htxtxt", "1", "IProjectPickerTextBox1$img.x", "2", "IProjectPickerTextBox1$img.y", "2")
+            ' Part of a title typed in the linked box + the search image: one match is picked at once.
+            b.PostBack("txtxt", "Kappa On", "IProjectPickerTextBox1$htxtxt", "1", "IProjectPickerTextBox1$img.x", "2", "IProjectPickerTextBox1$img.y", "2")
             Assert.Matches("value=""T12A"" name=""IProjectPickerTextBox1\$hfld""", b.Html)
             Assert.Matches("value=""Kappa One \(T12A\)""[^>]*name=""IProjectPickerTextBox1\$txtDisplay""", b.Html)
             Assert.Matches("value=""Kappa One \(T12A\)"" name=""txtxt""", b.Html)
@@ -222,7 +236,7 @@ Public Class PickerTests
             ' Two matches: the search popup opens on them (gsid=1); ticking one returns it to the box and posts back.
             b.PostBack("txtxt", "Kappa One or Kappa Two", "IProjectPickerTextBox1$htxtxt", "1", "IProjectPickerTextBox1$img.x", "2", "IProjectPickerTextBox1$img.y", "2")
             Dim strUrl As String = Regex.Match(b.Html, "<script>var igwWin=window.open\('(/iProject/Pickers/Search.aspx\?[^']*gsid=1[^']*)'").Groups(1).Value
-            Assert.NotEqual("", strUrl)
+            Assert.Contains("&disp=0&", strUrl)
             Assert.Equal(2, Count("tblPJTShortlist WHERE LoginID = 1201 AND SearchID = 1"))
             b.GetPage(strUrl)
             Dim strBar As String = WebUtility.HtmlDecode(Regex.Match(b.Html, "<iframe[^>]*src=""([^""]+)""").Groups(1).Value)

@@ -1073,7 +1073,7 @@ ErrHandler:
     Private Function GetPhaseFirstStatus(ByVal Phase As iProject.FunnelType) As String
         Dim strSQL As String = String.Empty
 
-        strSQL = "SELECT TOP 1 LookupKey FROM tblPJTLookup WHERE LookupCat = 'Status' " & IIf(Phase = iProject.FunnelType.Sales, "", "AND DispOrder >= 0 ") & _
+        strSQL = "SELECT TOP 1 LookupKey FROM tblPJTLookup WHERE LookupCat = 'Status' " & IIf(Phase = iProject.FunnelType.Productions, "AND DispOrder >= 0 ", "") & _
             "ORDER BY DispOrder"
 
         GetPhaseFirstStatus = NZstr(ExecSQLScalar(strSQL))

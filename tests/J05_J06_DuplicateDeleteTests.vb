@@ -19,7 +19,7 @@ Public Class J05_J06_DuplicateDeleteTests
     End Sub
 
     <Fact>
-    Public Sub DuplicateCopiesTheProjectAtTheFirstProductionStatus()
+    Public Sub DuplicateCopiesTheProjectAtTheFirstStatus()
         Try
             MakeProject("98D1", "Dupe Me", "(@, 'iProject', 2, 'c{dan8}'), (@, 'iProject', 4, 'c{dan8}'), (@, 'Sales', 4, 'c{dan8}')")
             Dim b As New Browser(84)
@@ -30,13 +30,13 @@ Public Class J05_J06_DuplicateDeleteTests
             Dim NewID As String = NZStr(ExecSQLScalar("SELECT ProjectID FROM tblPJTProjects WHERE Title = N'Dupe Me' AND ProjectID <> N'98D1'"))
             Dim strWhere As String = " WHERE ProjectID = " & SQLQuotes(NewID)
             Assert.Contains("PJTViewer.htm?PID=" & NewID & "'", html)
-            Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Status = 'WIP' AND EstValue = 10 AND CreatedBy = 84"))
+            Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Status = 'PRS' AND EstValue = 10 AND CreatedBy = 84"))
             Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'GEN'"))
             Assert.Equal(1, Count("tblPJTProjectData" & strWhere & " AND FieldData = '$9.00'"))
             Assert.Equal(1, Count("tblPJTProjectRoles" & strWhere & " AND RoleID = 8104"))
             Assert.Equal(3, Count("tblPJTProjectSecurity" & strWhere))
-            Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'WIP'"))
-            Assert.Equal(NewID, J03_ListingTests.Rows(New Browser(84).GetPage("/iProject/Projects/PJTListing.aspx")))
+            Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'PRS'"))
+            Assert.Equal(NewID & ",98D1", J03_ListingTests.Rows(New Browser(84).GetPage("/iProject/Projects/SalesListing.aspx")))   ' still a sale
 
             ' The Edit right is withdrawn while the page is open: the duplicate is refused
             ExecSQLNonQuery("DELETE FROM tblPJTProjectSecurity WHERE ProjectID = N'98D1' AND Permission = 2")

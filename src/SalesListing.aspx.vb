@@ -107,7 +107,7 @@ Partial Public Class SalesListing
         dg.strFrom = "(tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON P.ProjectID = J.ProjectID AND J.Job = '' INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType'" & IIf(Len(txtFilter.Text) > 0, " AND LKPT.Description LIKE " & SQLQuotes(txtFilter.Text & "%", DBType.DBStringN), "") &
                 " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & IIf(Len(hStatus.Value) > 0, " AND P.Status = " & SQLQuotes(hStatus.Value, DBType.DBStringN), getTypeCond(CType(ViewState("Type"), FunnelType), "LKPS", False)) &
                 " LEFT OUTER JOIN tblPJTLookup L ON P.EstSaleConfidence = L.LookupKey AND L.LookupCat = 'Confidence')" &
-                " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND " & GetRolecipientString2("RoleID", -1) &
+                " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND RoleType LIKE N'SalesP%' AND " & GetRolecipientString2("RoleID", -1) &
                 " LEFT OUTER JOIN tblPJTProjectSecurity PSE ON P.ProjectID = PSE.ProjectID AND PSE.ModName = 'iProject' AND PSE.Permission = " & Permission.Edit & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "PSE.Target") &
                 " LEFT OUTER JOIN tblPJTProjectSecurity PSS ON P.ProjectID = PSS.ProjectID AND PSS.ModName = 'iProject' AND PSS.Permission = " & Permission.Security & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "PSS.Target")
         dg.strWhere = Mid(IIf(Len(ddlProjectType.SelectedValue) > 0,

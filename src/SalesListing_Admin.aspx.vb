@@ -133,12 +133,12 @@ Public Class SalesListing_Admin
 
         If NZInt(ViewState("LID"), 0) > 0 Then
             strSQLAppend = " AND " & iContact.iContact.GenerateRolecipientString2(ViewState("LID"), "RoleID", -1, Nothing)
-            strInnerJoinAppend = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job" & strSQLAppend
+            strInnerJoinAppend = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND R.RoleType LIKE N'SalesP%'" & strSQLAppend
         End If
 
         ' Same access rule as the sidebar. It becomes a WHERE condition through strRepeaterSQL.
         If NZInt(ViewState("LID"), 0) <> Main.GetCurrentLoginID Then
-            strInnerJoinAppend = strInnerJoinAppend & " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " & SQLQuotes("Sales", DBType.DBStringN) & " AND Permission = " & 4 & " AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID(), "Target") & " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND " & iContact.iContact.GetRolecipientString2("MyRole.RoleID", -1)
+            strInnerJoinAppend = strInnerJoinAppend & " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " & SQLQuotes("Sales", DBType.DBStringN) & " AND Permission = " & 4 & " AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID(), "Target") & " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND MyRole.RoleType LIKE N'SalesP%' AND " & iContact.iContact.GetRolecipientString2("MyRole.RoleID", -1)
             strRepeaterSQL = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
         End If
 

@@ -177,8 +177,8 @@ Partial Public Class PJTListing
         Dim strSQLETItem As String = _
             "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT" & _
                 " FROM tblPJTProjectJobs J LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles" & _
-                " WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles WHERE EventStartDate IN (SELECT Min(EventStartDate)" & _
-                " FROM vwPJTEventRoles WHERE " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)) E" & _
+                " WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER WHERE EventStartDate IN (SELECT Min(EventStartDate)" & _
+                " FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)) E" & _
                 " ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" & _
                 " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE() AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) ODC" & _
                 " ON ODC.ProjectID = J.ProjectID AND ODC.Job = J.Job" & _

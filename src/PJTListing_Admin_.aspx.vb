@@ -192,8 +192,8 @@ Partial Class PJTListing_Admin
         'Determine OD Items
         strSQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT" & _
             " FROM tblPJTProjectJobs J" & _
-            " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles" & _
-                " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles" & Replace(strMyRole, " AND ", " WHERE ", 1, 1, CompareMethod.Text) & " GROUP BY ProjectID, Job)" & strMyRole & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" & _
+            " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER" & _
+                " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job" & strMyRole & " GROUP BY ProjectID, Job)" & strMyRole & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" & _
             " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job" & _
             " FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE()" & strMyRole & _
             " GROUP BY ProjectID, Job) ODC ON ODC.ProjectID = J.ProjectID AND ODC.Job = J.Job" & _

@@ -140,9 +140,9 @@ Public Class PLADownload
                 & " FROM tblPJTProjectJobs J" _
                 & " LEFT OUTER JOIN (" _
                 & "SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN" _
-                    & " (SELECT MIN(ContactID) FROM vwPJTEventRoles" _
-                    & " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles" _
-                        & Replace(strMainCond, " AND ", " WHERE ", 1, 1, CompareMethod.Text) _
+                    & " (SELECT MIN(ContactID) FROM vwPJTEventRoles ER" _
+                    & " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job" _
+                        & strMainCond _
                     & " GROUP BY ProjectID, Job)" & strMainCond & " GROUP BY ProjectID, Job)" _
                 & ") E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" _
                 & " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles" _
@@ -154,8 +154,7 @@ Public Class PLADownload
                 & " WHERE J.Job = '' AND J.ProjectID IN " & strKeys
         ' Per project and job, the next event is the earliest start date, and among those the
         ' lowest ContactID. OD counts open tasks past due and AT counts all open tasks, excluding
-        ' X and C; both default to 0. The first " AND " of strMainCond becomes " WHERE " in the
-        ' innermost subquery, which has no WHERE of its own.
+        ' X and C; both default to 0. The innermost subquery is tied to the row's project and job.
         dtETItem = New DataTable
         ExecSQLDR(strSQL, dtETItem, 240, False, "")
 

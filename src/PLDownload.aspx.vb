@@ -82,8 +82,8 @@ Partial Public Class PLDownload
                         " FROM tblPJTProjectJobs J" & _
                             " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job" & _
                                                 " FROM vwPJTEventRoles WHERE ContactID IN " & _
-                                                "(SELECT MIN(ContactID) FROM vwPJTEventRoles WHERE EventStartDate IN " & _
-                                                   "(SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & _
+                                                "(SELECT MIN(ContactID) FROM vwPJTEventRoles ER WHERE EventStartDate IN " & _
+                                                   "(SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & _
                                                     " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" & _
                             " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job" & _
                                                 " FROM vwPJTTaskRoles" & _

@@ -116,16 +116,15 @@ Public Class SLADownload
 
         'Events, Tasks & Survey
         SQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT FROM tblPJTProjectJobs J" &
-              " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles" &
-              Replace(CondFilter, " AND ", " WHERE ", 1, 1, CompareMethod.Text) & " GROUP BY ProjectID, Job)" & CondFilter & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" &
+              " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job" &
+              CondFilter & " GROUP BY ProjectID, Job)" & CondFilter & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" &
               " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE()" & CondFilter & " GROUP BY ProjectID, Job) ODC ON ODC.ProjectID = J.ProjectID AND ODC.Job = J.Job" &
               " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS AT, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C'" & CondFilter & " GROUP BY ProjectID, Job) ATC ON ATC.ProjectID = J.ProjectID AND ATC.Job = J.Job" &
               " WHERE J.Job = '' AND J.ProjectID IN " & KeysString
 
-        ' The query above takes the earliest event per project and job. Replace turns the first "
-        ' AND " of CondFilter into WHERE for the innermost subquery; an empty CondFilter leaves it
-        ' unchanged. OD counts open tasks past their due date, AT counts all tasks not in status X
-        ' or C.
+        ' The query above takes the earliest event per project and job; the innermost subquery is
+        ' tied to the row's ProjectID and Job. OD counts open tasks past their due date, AT counts
+        ' all tasks not in status X or C.
         dtETItem = New DataTable
         ExecSQLDR(SQL, dtETItem, 240, False, "")
 

@@ -138,8 +138,8 @@ Partial Public Class SalesListing
         strSQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT" &
                  " FROM tblPJTProjectJobs J" &
                  " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles" &
-                                 " WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles" &
-                                                     " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)" &
+                                 " WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER" &
+                                                     " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job AND " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)" &
                                                      " AND " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job))" &
                                  " E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" &
                  " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE() AND " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)" &

@@ -183,12 +183,11 @@ Public Class SalesListing_Admin
             strProjectIDs = "('')"
         End If
 
-        ' The innermost subquery has no WHERE, so only the first " AND " of the role filter
-        ' becomes " WHERE ". With no LID the filter is empty and all roles count. The next event
-        ' is taken from the earliest start date per project and job, then the lowest ContactID
+        ' With no LID the role filter is empty and all roles count. The next event is taken from
+        ' the earliest start date of the row's project and job, then the lowest ContactID
         ' there. OD counts open tasks (status not X or C) that are past due. AT counts all open
         ' tasks. ISNULL turns "no tasks" into 0.
-        strSQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT FROM tblPJTProjectJobs J LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles" & Replace(strSQLAppend, " AND ", " WHERE ", 1, 1, CompareMethod.Text) & " GROUP BY ProjectID, Job)" & strSQLAppend & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE()" & strSQLAppend & " GROUP BY ProjectID, Job) ODC ON ODC.ProjectID = J.ProjectID AND ODC.Job = J.Job LEFT OUTER JOIN (SELECT COUNT(RoleID) AS AT, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C'" & strSQLAppend & " GROUP BY ProjectID, Job) ATC ON ATC.ProjectID = J.ProjectID AND ATC.Job = J.Job WHERE J.Job = '' AND J.ProjectID IN " & strProjectIDs
+        strSQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT FROM tblPJTProjectJobs J LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job" & strSQLAppend & " GROUP BY ProjectID, Job)" & strSQLAppend & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE()" & strSQLAppend & " GROUP BY ProjectID, Job) ODC ON ODC.ProjectID = J.ProjectID AND ODC.Job = J.Job LEFT OUTER JOIN (SELECT COUNT(RoleID) AS AT, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C'" & strSQLAppend & " GROUP BY ProjectID, Job) ATC ON ATC.ProjectID = J.ProjectID AND ATC.Job = J.Job WHERE J.Job = '' AND J.ProjectID IN " & strProjectIDs
 
         dtETItem = New DataTable
         ExecSQLDR(strSQL, dtETItem, 240, False, "")

@@ -91,4 +91,27 @@ Public Class J03_ListingTests
         Assert.DoesNotContain("9812", New Browser(81).GetPage("/iProject/Projects/SalesListing.aspx"))
     End Sub
 
+    ' sam8's events: 9801 on 1 Feb ("Sooner") and 1 Mar 2091 ("Later"), 9802 on 1 Mar 2091.
+    Friend Const AddEvents As String = "INSERT INTO tblPJTEvents (ContactID, RoleID, Event, EventStartDate, ProjectID, Job) VALUES " & _
+        "(98001, 8101, 'Later', '2091-03-01', '9801', ''), (98002, 8101, 'Sooner', '2091-02-01', '9801', ''), (98003, 8101, 'Other', '2091-03-01', '9802', '');"
+    Friend Const DropEvents As String = "DELETE FROM tblPJTEvents WHERE ContactID BETWEEN 98001 AND 98003;"
+
+    <Fact>
+    Public Sub SalesGridsTakeSalesPersonRolesAndEachRowsOwnNextEvent()
+        Try
+            ExecSQLNonQuery(AddEvents & "INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('9801', '', 8103, 'PM')")
+            Dim html As String = New Browser(83).GetPage("/iProject/Projects/SalesListing.aspx")    ' pat8 is no sales person on 9801
+            Assert.Contains(">All Active (0)<", html)
+            Assert.Contains("No projects found.", html)
+            Assert.Contains("No projects found.", New Browser(82).GetPage("/iProject/Projects/SalesListing(Admin).aspx?Type=Sales&LID=83"))
+
+            Assert.Contains(">Sooner</a>", New Browser(81).GetPage("/iProject/Projects/SalesListing.aspx"))
+            html = New Browser(82).GetPage("/iProject/Projects/SalesListing(Admin).aspx?Type=Sales&LID=81")
+            Assert.Contains(">Sooner</a>", html)
+            Assert.DoesNotContain(">Later</a>", html)
+        Finally
+            ExecSQLNonQuery(DropEvents & "DELETE FROM tblPJTProjectRoles WHERE ProjectID = '9801' AND RoleID = 8103")
+        End Try
+    End Sub
+
 End Class

@@ -40,7 +40,7 @@ Partial Public Class PLDownload
             Dim htw As New HtmlTextWriter(sb)
             rptProjects.RenderControl(htw)
 
-            System.Web.HttpContext.Current.Response.AddHeader("Content-Length", Len(sb.ToString))
+            System.Web.HttpContext.Current.Response.AddHeader("Content-Length", Encoding.UTF8.GetByteCount(sb.ToString))
             System.Web.HttpContext.Current.Response.Write(sb.ToString)
         End If
     End Sub
@@ -67,13 +67,15 @@ Partial Public Class PLDownload
                                    IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")
 
         Dim strKeys As String = GetKeysString("SELECT DISTINCT P.ProjectID" & strSQL)
+        Dim strSortBy As String = SafeSortBy(System.Web.HttpUtility.UrlDecode(Request.QueryString("SortBy")))
+        If strSortBy = "" Then strSortBy = "P.ProjectID"
 
         strSQL = "SELECT P.ProjectID, Title, Remarks, Client, CRoleID, LKPT.Description AS PType, LKPS.Description AS PStatus" & strSQL & _
                                 " GROUP BY " & _
                                         "P.ProjectID, Title, Remarks, Client, CRoleID, LKPT.Description, LKPS.Description" & _
-                            " ORDER BY " & SafeSortBy(System.Web.HttpUtility.UrlDecode(Request.QueryString("SortBy"))) & _
+                            " ORDER BY " & strSortBy & _
                                         SafeSortDir(System.Web.HttpUtility.UrlDecode(Request.QueryString("SortDir"))) & _
-                                        IIf(Request.QueryString("SortBy") = "P.ProjectID", "", ", P.ProjectID" & SafeSortDir(System.Web.HttpUtility.UrlDecode(Request.QueryString("SortDir"))))
+                                        IIf(strSortBy = "P.ProjectID", "", ", P.ProjectID" & SafeSortDir(System.Web.HttpUtility.UrlDecode(Request.QueryString("SortDir"))))
 
         Dim dt As New DataTable
         ExecSQLDR(strSQL, dt, 240, False, "")
@@ -165,7 +167,7 @@ Partial Public Class PLDownload
         If ExecSQLDR(strSQL, dt, 240, False, "") > 0 Then
             For Each rst In dt.Rows
                 If IsNumeric(rst(0)) Then
-                    strKeys = strKeys & ", " & SQLQuotes(rst(0), DBType.DBNumeric)
+                    strKeys = strKeys & ", " & SQLQuotes(rst(0), DBType.DBStringN)
                 ElseIf IsDate(rst(0)) Then
                     strKeys = strKeys & ", " & SQLQuotes(rst(0), DBType.DBDateTime)
                 Else

@@ -149,8 +149,8 @@ Public Class SLADownload
     End Sub
 
     ''' <summary>
-    ''' Builds a SQL IN list from the first column, quoting each value by its kind, e.g. "(12, 15,
-    ''' 40)". When rows exist but yield nothing, it returns "(N'')".
+    ''' Builds a SQL IN list from the first column, quoting each value as a date or string (numbers
+    ''' too), e.g. "(N'12', N'DG-100')". When rows exist but yield nothing, it returns "(N'')".
     ''' </summary>
     Public Function GetKeysString(ByVal strSQL As String, Optional ByVal DefaultKey As Object = Nothing) As String
         GetKeysString = ""
@@ -159,7 +159,7 @@ Public Class SLADownload
             Dim dr As DataRow
             For Each dr In dt.Rows
                 If IsNumeric(dr(0)) Then
-                    GetKeysString &= ", " & SQLQuotes(dr(0), DBType.DBNumeric)
+                    GetKeysString &= ", " & SQLQuotes(dr(0), DBType.DBStringN)
                 ElseIf IsDate(dr(0)) Then
                     GetKeysString &= ", " & SQLQuotes(dr(0), DBType.DBDateTime)
                 Else

@@ -56,7 +56,7 @@ Partial Public Class SLDownload
             Dim htmlWrite As New HtmlTextWriter(stringWrite)
             Me.rptProjects.RenderControl(htmlWrite)
 
-            Web.HttpContext.Current.Response.AddHeader("Content-Length", Len(stringWrite.ToString))
+            Web.HttpContext.Current.Response.AddHeader("Content-Length", System.Text.Encoding.UTF8.GetByteCount(stringWrite.ToString))
             Web.HttpContext.Current.Response.Write(stringWrite.ToString)
         End If
     End Sub
@@ -139,7 +139,7 @@ Partial Public Class SLDownload
 
     ''' <summary>
     ''' Builds a parenthesised IN list from the first column of each row, quoting each value as a
-    ''' number, date or string, joined by ", ". When the query gives no rows, only DefaultKey is
+    ''' date or string (numbers too), joined by ", ". When the query gives no rows, only DefaultKey is
     ''' quoted into the list.
     ''' </summary>
     Public Function GetKeysString(ByVal strSQL As String, Optional DefaultKey As Object = Nothing) As String
@@ -150,7 +150,7 @@ Partial Public Class SLDownload
         If ExecSQLDR(strSQL, dtKItem, 240, False, "") > 0 Then
             For Each drKItem In dtKItem.Rows()
                 If IsNumeric(drKItem(0)) Then
-                    strKeys &= ", " & SQLQuotes(drKItem(0), DBType.DBNumeric)
+                    strKeys &= ", " & SQLQuotes(drKItem(0), DBType.DBStringN)
                 ElseIf IsDate(drKItem(0)) Then
                     strKeys &= ", " & SQLQuotes(drKItem(0), DBType.DBDateTime)
                 Else

@@ -58,4 +58,26 @@ Public Class J04_DownloadTests
         Assert.Equal("application/vnd.ms-excel", b.ContentType)
     End Sub
 
+    <Fact>
+    Public Sub SheetsComeWholeWithNonAsciiTitlesMixedIDsAndEachRowsOwnEvent()
+        Try
+            ' DG-98 "Crème 東京": a quoted sale with a manual ID; sam8 is its sales person, pat8 its project manager
+            ExecSQLNonQuery(J03_ListingTests.AddEvents & "INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, CreatedBy) VALUES ('DG-98', N'Crème 東京', 'QTD', '2090-01-01', 81);" & _
+                "INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type) VALUES ('DG-98', '', 'GEN');" & _
+                "INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('DG-98', '', 8101, 'SalesPerson'), ('DG-98', '', 8103, 'PM')")
+            Dim html As String = New Browser(81).GetPage("/iProject/Projects/SLDownload.aspx?Type=2&Status=QTD&SortBy=P.ProjectID")
+            Assert.Equal("9801,9802,9803,DG-98", String.Join(",", Regex.Matches(html, "<tr><td>([^<]+)</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
+            Assert.Contains("<td>Cr&#232;me 東京</td>", html)
+            Assert.Contains("<td>Sooner<br", html)
+            Assert.Equal(4, Regex.Matches(html, "<td>Sales Person</td></tr>").Count)
+            Assert.EndsWith("</table></body></html>", html)
+
+            html = New Browser(83).GetPage("/iProject/Projects/PLDownload.aspx?Type=3&Status=QTD")     ' no SortBy
+            Assert.Contains("<tr><td>DG-98</td><td>Cr&#232;me 東京</td>", html)
+            Assert.EndsWith("</table></body></html>", html)
+        Finally
+            ExecSQLNonQuery(J03_ListingTests.DropEvents & "EXECUTE spPJT_DeleteProject 'DG-98'")
+        End Try
+    End Sub
+
 End Class

@@ -47,8 +47,8 @@ Public Class SalesFunnel
 
         ' MaxCount is the largest per-status project count, repeated on every row, so each bar can
         ' be scaled against it. ISNULL gives 0 when no project matches.
-        sSQL = "SELECT Count(P.ProjectID) AS ProjectCount, L.LookupKey as StatusKey, L.Description as Status," & _
-               " (SELECT ISNULL(MAX(MaxCount),0) FROM (SELECT DISTINCT COUNT(P.ProjectID) AS MaxCount " & _
+        sSQL = "SELECT Count(DISTINCT P.ProjectID) AS ProjectCount, L.LookupKey as StatusKey, L.Description as Status," & _
+               " (SELECT ISNULL(MAX(MaxCount),0) FROM (SELECT DISTINCT COUNT(DISTINCT P.ProjectID) AS MaxCount " & _
                "FROM tblPJTProjects P INNER JOIN tblPJTProjectJobs JS ON P.ProjectID = JS.ProjectID AND Job = ''" & _
                IIf(Len(ddlProjectType.SelectedValue) > 0, " AND Type = " & SQLQuotes(ddlProjectType.SelectedValue, DBType.DBStringN), _
                IIf(Len(txtFilter.Text) > 0, " INNER JOIN tblPJTLookup LKPT ON JS.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType' AND LKPT.Description LIKE " & SQLQuotes(txtFilter.Text & "%", DBType.DBStringN), ""))

@@ -56,4 +56,23 @@ Public Class J02_FunnelTests
         Assert.Equal("5% 0", Bar(html, "PRS"))
     End Sub
 
+    <Fact>
+    Public Sub FunnelsCountAProjectOnceThoughTheLoginHoldsTwoRolesOnIt()
+        Try
+            ' sam8's second (company) role is sales person on prospect 9804 too
+            ExecSQLNonQuery("INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1) VALUES (8105, 8101, 'Seller Co', 'sales@seller.test');" & _
+                "INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('9804', '', 8105, 'SalesPerson')")
+            Dim html As String = New Browser(81).GetPage("/iProject/Projects/SalesFunnel.aspx?Type=Sales")
+            Assert.Equal("100% 8", Bar(html, "PRS"))
+            Assert.Equal("40.625% 3", Bar(html, "QTD"))
+            Dim b As New Browser(82)
+            b.GetPage("/iProject/Projects/SalesFunnel(Admin).aspx?Type=Sales")
+            html = b.PostBack("__EVENTTARGET", "ddlStaffs", "ddlStaffs", "81")
+            Assert.Equal("100% 8", Bar(html, "PRS"))
+            Assert.Equal("40.625% 3", Bar(html, "QTD"))
+        Finally
+            ExecSQLNonQuery("DELETE FROM tblPJTProjectRoles WHERE RoleID = 8105; DELETE FROM tblCtcRoles WHERE RoleID = 8105")
+        End Try
+    End Sub
+
 End Class

@@ -38,9 +38,9 @@ Public Class SalesOutlook
             ' Moves back to the first day of the current month and keeps the time of day. On
             ' the 17th, for example, it subtracts 16 days.
             txtStartDate.SelectedDate = DateAdd(DateInterval.Day, 0 - Now.Day + 1, Now)
-            ' The end date is the day before the start date plus three months, so a start of 1
-            ' Jan gives an end of 31 Mar.
-            txtEndDate.SelectedDate = DateAdd(DateInterval.Month, 3, DateAdd(DateInterval.Day, -1, CDate(txtStartDate.SelectedDate)))
+            ' The end date is the start date plus three months less one day, so a start of 1
+            ' Mar gives an end of 31 May.
+            txtEndDate.SelectedDate = DateAdd(DateInterval.Day, -1, DateAdd(DateInterval.Month, 3, CDate(txtStartDate.SelectedDate)))
 
             ddlProjectType.ConnectionString = ConnStr
             ddlProjectType.Populate(True, "All", "")
@@ -50,12 +50,11 @@ Public Class SalesOutlook
         End If
 
         LoadData()
-
-        lblError.Text = ""
     End Sub
 
 
     Private Sub LoadData()
+        lblError.Text = ""
         If txtEndDate.SelectedDate < txtStartDate.SelectedDate Then
             lblError.Text &= "Error! You cannot choose an end date earlier than the start date!"
             Exit Sub

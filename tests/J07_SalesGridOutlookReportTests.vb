@@ -95,13 +95,14 @@ Public Class SalesGridOutlookReportTests
         Dim months = Regex.Matches(html, "<th class=""cellOutLine"">(\w{3} \d{4})</th>")
         Assert.Equal(3, months.Count)
         Assert.Equal(Today.ToString("MMM yyyy", Globalization.CultureInfo.InvariantCulture), months(0).Groups(1).Value)
+        Assert.Contains("name=""txtEndDate"" value=""" & Format(New Date(Today.Year, Today.Month, 1).AddMonths(3).AddDays(-1), "d MMM yyyy") & """", html)
         ' 2091: Jan holds 9941 and 9942, Feb only a production project (left out), Mar 9943 without drag-on.
         html = b.PostBack("txtStartDate", "1 Jan 2091", "txtEndDate", "31 Mar 2091")
         Assert.Contains(">Jan 2091</th><th class=""cellOutLine"">Feb 2091</th><th class=""cellOutLine"">Mar 2091<", html)
         Assert.Equal("$150.00,(-),$70.00|$15.00,(-),(-)", OutlookCells(html))
-        ' Mistake: an end before the start. A date change alone shows nothing; a filter change shows the error.
-        Assert.DoesNotContain("Error!", b.PostBack("txtEndDate", "1 Dec 2090"))
-        Assert.Contains("Error! You cannot choose an end date earlier than the start date!", b.PostBack("ddlConfidence", "50", "__EVENTTARGET", "ddlConfidence"))
+        ' Mistake: an end before the start shows the error once, on a date change as on a filter change.
+        Assert.Contains(">Error! You cannot choose an end date earlier than the start date!<", b.PostBack("txtEndDate", "1 Dec 2090"))
+        Assert.Contains(">Error! You cannot choose an end date earlier than the start date!<", b.PostBack("ddlConfidence", "50", "__EVENTTARGET", "ddlConfidence"))
     End Sub
 
     <Fact>

@@ -45,31 +45,29 @@ Partial Class SalesProjectReport
         End If
     End Sub
     ''' <summary>
-    ''' With no rows the grid is not rebound, so it keeps the previous results from view state.
+    ''' The grid is rebound even with no rows, so it does not keep the previous results.
     ''' </summary>
     Private Sub btnGenerate_Click(sender As Object, e As EventArgs) Handles btnGenerate.Click
         Dim dt As DataTable = Nothing
 
         Dim strSQL As String = GenSQLQuery()
         Dim strError As String = ""
-        If ExecSQLDR(strSQL, dt, 240, False, strError) > 0 Then
-            dgReport.DataSource = dt
-            dgReport.DataBind()
-        End If
+        ExecSQLDR(strSQL, dt, 240, False, strError)
+        dgReport.DataSource = dt
+        dgReport.DataBind()
     End Sub
 
     ''' <summary>
-    ''' Uses the same query builder as the grid, so the export follows the current filters; nothing
-    ''' is sent when no rows return.
+    ''' Uses the same query builder as the grid, so the export follows the current filters; with no
+    ''' rows the sheet holds only the header.
     ''' </summary>
     Private Sub btnExcel_Click(sender As Object, e As EventArgs) Handles btnExcel.Click
         Dim dt As DataTable = Nothing
 
         Dim strSQL As String = GenSQLQuery()
         Dim strError As String = ""
-        If ExecSQLDR(strSQL, dt, 240, False, strError) > 0 Then
-            SendHTML(dt, "SPExport.xls")
-        End If
+        ExecSQLDR(strSQL, dt, 240, False, strError)
+        SendHTML(dt, "SPExport.xls")
     End Sub
 
     ''' <summary>

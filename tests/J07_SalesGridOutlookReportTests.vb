@@ -126,8 +126,8 @@ Public Class SalesGridOutlookReportTests
         Assert.Equal("9941,9942,9943,9944,9945,9946", ReportIDs(b.PostBack("txtID", "994", "btnGenerate", "Generate")))
         Assert.Equal("9941,9942,9943,9945", ReportIDs(b.PostBack("chkProjects", Nothing, "btnGenerate", "Generate")))
         Assert.Equal("9941,9943", ReportIDs(b.PostBack("ddlPersons", "Zoe Zircon", "btnGenerate", "Generate")))
-        ' Mistake: nothing matches; the grid keeps the last result.
-        Assert.Equal("9941,9943", ReportIDs(b.PostBack("txtID", "nomatch", "btnGenerate", "Generate")))
+        ' Mistake: nothing matches; the grid empties.
+        Assert.Equal("", ReportIDs(b.PostBack("txtID", "nomatch", "btnGenerate", "Generate")))
     End Sub
 
     <Fact>
@@ -139,6 +139,12 @@ Public Class SalesGridOutlookReportTests
         Assert.StartsWith("application/vnd.ms-excel", b.ContentType)
         Assert.Equal("9943,9945", String.Join(",", Regex.Matches(xls, "<tr><td>(\d+)</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
         Assert.Contains("<th>ProjectID</th><th>Title</th>", xls)
+        ' Nothing matches: the sheet holds the header only
+        b.GetPage(Report)
+        xls = b.PostBack("txtID", "nomatch", "btnExcel", "Excel")
+        Assert.StartsWith("application/vnd.ms-excel", b.ContentType)
+        Assert.Contains("<th>ProjectID</th>", xls)
+        Assert.DoesNotContain("<td>", xls)
     End Sub
 
     <Fact>

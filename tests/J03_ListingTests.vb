@@ -114,4 +114,12 @@ Public Class J03_ListingTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PagesAnswerInUtf8AndKeepTypedText()
+        Dim b As New Browser(81)
+        b.GetPage("/iProject/Projects/SalesListing.aspx")
+        Assert.Equal("text/html; charset=utf-8", b.ContentType)
+        Assert.Contains("value=""Crème 東京""", b.PostBack("txtFilter", "Crème 東京", "btnFilter", "Filter"))
+    End Sub
+
 End Class

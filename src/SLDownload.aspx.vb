@@ -56,7 +56,7 @@ Partial Public Class SLDownload
             Dim htmlWrite As New HtmlTextWriter(stringWrite)
             Me.rptProjects.RenderControl(htmlWrite)
 
-            Web.HttpContext.Current.Response.AddHeader("Content-Length", Len(stringWrite.ToString))
+            Web.HttpContext.Current.Response.AddHeader("Content-Length", System.Text.Encoding.UTF8.GetByteCount(stringWrite.ToString))
             Web.HttpContext.Current.Response.Write(stringWrite.ToString)
         End If
     End Sub
@@ -105,7 +105,7 @@ Partial Public Class SLDownload
 
         '   Get ETs
         strSQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT" &
-            " FROM tblPJTProjectJobs J LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" &
+            " FROM tblPJTProjectJobs J LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)) E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" &
             " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE() AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) ODC ON ODC.ProjectID = J.ProjectID AND ODC.Job = J.Job" &
             " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS AT, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job) ATC ON ATC.ProjectID = J.ProjectID AND ATC.Job = J.Job" &
             " WHERE J.Job = '' AND J.ProjectID IN " & strKeysT
@@ -139,7 +139,7 @@ Partial Public Class SLDownload
 
     ''' <summary>
     ''' Builds a parenthesised IN list from the first column of each row, quoting each value as a
-    ''' number, date or string, joined by ", ". When the query gives no rows, only DefaultKey is
+    ''' date or string (numbers too), joined by ", ". When the query gives no rows, only DefaultKey is
     ''' quoted into the list.
     ''' </summary>
     Public Function GetKeysString(ByVal strSQL As String, Optional DefaultKey As Object = Nothing) As String
@@ -150,7 +150,7 @@ Partial Public Class SLDownload
         If ExecSQLDR(strSQL, dtKItem, 240, False, "") > 0 Then
             For Each drKItem In dtKItem.Rows()
                 If IsNumeric(drKItem(0)) Then
-                    strKeys &= ", " & SQLQuotes(drKItem(0), DBType.DBNumeric)
+                    strKeys &= ", " & SQLQuotes(drKItem(0), DBType.DBStringN)
                 ElseIf IsDate(drKItem(0)) Then
                     strKeys &= ", " & SQLQuotes(drKItem(0), DBType.DBDateTime)
                 Else

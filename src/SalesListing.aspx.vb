@@ -107,7 +107,7 @@ Partial Public Class SalesListing
         dg.strFrom = "(tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON P.ProjectID = J.ProjectID AND J.Job = '' INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType'" & IIf(Len(txtFilter.Text) > 0, " AND LKPT.Description LIKE " & SQLQuotes(txtFilter.Text & "%", DBType.DBStringN), "") &
                 " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & IIf(Len(hStatus.Value) > 0, " AND P.Status = " & SQLQuotes(hStatus.Value, DBType.DBStringN), getTypeCond(CType(ViewState("Type"), FunnelType), "LKPS", False)) &
                 " LEFT OUTER JOIN tblPJTLookup L ON P.EstSaleConfidence = L.LookupKey AND L.LookupCat = 'Confidence')" &
-                " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND " & GetRolecipientString2("RoleID", -1) &
+                " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND RoleType LIKE N'SalesP%' AND " & GetRolecipientString2("RoleID", -1) &
                 " LEFT OUTER JOIN tblPJTProjectSecurity PSE ON P.ProjectID = PSE.ProjectID AND PSE.ModName = 'iProject' AND PSE.Permission = " & Permission.Edit & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "PSE.Target") &
                 " LEFT OUTER JOIN tblPJTProjectSecurity PSS ON P.ProjectID = PSS.ProjectID AND PSS.ModName = 'iProject' AND PSS.Permission = " & Permission.Security & " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "PSS.Target")
         dg.strWhere = Mid(IIf(Len(ddlProjectType.SelectedValue) > 0,
@@ -138,8 +138,8 @@ Partial Public Class SalesListing
         strSQL = "SELECT J.ProjectID, Event, EventStartDate, ISNULL(OD,0) AS OD, ISNULL(AT,0) AS AT" &
                  " FROM tblPJTProjectJobs J" &
                  " LEFT OUTER JOIN (SELECT DISTINCT Event, EventStartDate, ProjectID, Job FROM vwPJTEventRoles" &
-                                 " WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles" &
-                                                     " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)" &
+                                 " WHERE ContactID IN (SELECT MIN(ContactID) FROM vwPJTEventRoles ER" &
+                                                     " WHERE EventStartDate IN (SELECT Min(EventStartDate) FROM vwPJTEventRoles WHERE ProjectID = ER.ProjectID AND Job = ER.Job AND " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)" &
                                                      " AND " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job))" &
                                  " E ON E.ProjecTID = J.ProjectID AND E.Job = J.Job" &
                  " LEFT OUTER JOIN (SELECT COUNT(RoleID) AS OD, ProjectID, Job FROM vwPJTTaskRoles WHERE OStatus <> 'X' AND OStatus <> 'C' AND TaskDueDate < GETDATE() AND " & GetRolecipientString2("RoleID", -1) & " GROUP BY ProjectID, Job)" &

@@ -144,13 +144,14 @@ Public Class SalesGridOutlookReportTests
         Dim months = Regex.Matches(html, "<th class=""cellOutLine"">(\w{3} \d{4})</th>")
         Assert.Equal(3, months.Count)
         Assert.Equal(Today.ToString("MMM yyyy", Globalization.CultureInfo.InvariantCulture), months(0).Groups(1).Value)
+        Assert.Contains("name=""txtEndDate"" value=""" & Format(New Date(Today.Year, Today.Month, 1).AddMonths(3).AddDays(-1), "d MMM yyyy") & """", html)
         ' 2091: Jan holds 9941 and 9942, Feb only a production project (left out), Mar 9943 without drag-on.
         html = b.PostBack("txtStartDate", "1 Jan 2091", "txtEndDate", "31 Mar 2091")
         Assert.Contains(">Jan 2091</th><th class=""cellOutLine"">Feb 2091</th><th class=""cellOutLine"">Mar 2091<", html)
         Assert.Equal("$150.00,(-),$70.00|$15.00,(-),(-)", OutlookCells(html))
-        ' Mistake: an end before the start. A date change alone shows nothing; a filter change shows the error.
-        Assert.DoesNotContain("Error!", b.PostBack("txtEndDate", "1 Dec 2090"))
-        Assert.Contains("Error! You cannot choose an end date earlier than the start date!", b.PostBack("ddlConfidence", "50", "__EVENTTARGET", "ddlConfidence"))
+        ' Mistake: an end before the start shows the error once, on a date change as on a filter change.
+        Assert.Contains(">Error! You cannot choose an end date earlier than the start date!<", b.PostBack("txtEndDate", "1 Dec 2090"))
+        Assert.Contains(">Error! You cannot choose an end date earlier than the start date!<", b.PostBack("ddlConfidence", "50", "__EVENTTARGET", "ddlConfidence"))
     End Sub
 
     <Fact>
@@ -174,8 +175,8 @@ Public Class SalesGridOutlookReportTests
         Assert.Equal("9941,9942,9943,9944,9945,9946", ReportIDs(b.PostBack("txtID", "994", "btnGenerate", "Generate")))
         Assert.Equal("9941,9942,9943,9945", ReportIDs(b.PostBack("chkProjects", Nothing, "btnGenerate", "Generate")))
         Assert.Equal("9941,9943", ReportIDs(b.PostBack("ddlPersons", "Zoe Zircon", "btnGenerate", "Generate")))
-        ' Mistake: nothing matches; the grid keeps the last result.
-        Assert.Equal("9941,9943", ReportIDs(b.PostBack("txtID", "nomatch", "btnGenerate", "Generate")))
+        ' Mistake: nothing matches; the grid empties.
+        Assert.Equal("", ReportIDs(b.PostBack("txtID", "nomatch", "btnGenerate", "Generate")))
     End Sub
 
     <Fact>
@@ -187,6 +188,12 @@ Public Class SalesGridOutlookReportTests
         Assert.StartsWith("application/vnd.ms-excel", b.ContentType)
         Assert.Equal("9943,9945", String.Join(",", Regex.Matches(xls, "<tr><td>(\d+)</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
         Assert.Contains("<th>ProjectID</th><th>Title</th>", xls)
+        ' Nothing matches: the sheet holds the header only
+        b.GetPage(Report)
+        xls = b.PostBack("txtID", "nomatch", "btnExcel", "Excel")
+        Assert.StartsWith("application/vnd.ms-excel", b.ContentType)
+        Assert.Contains("<th>ProjectID</th>", xls)
+        Assert.DoesNotContain("<td>", xls)
     End Sub
 
     <Fact>

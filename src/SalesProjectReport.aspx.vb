@@ -50,9 +50,10 @@ Partial Class SalesProjectReport
     Private Sub btnGenerate_Click(sender As Object, e As EventArgs) Handles btnGenerate.Click
         Dim dt As DataTable = Nothing
 
-        Dim strSQL As String = GenSQLQuery()
+        Dim Params As New List(Of Object)
+        Dim strSQL As String = GenSQLQuery(Params)
         Dim strError As String = ""
-        ExecSQLDR(strSQL, dt, 240, False, strError)
+        ExecSQLDR(strSQL, dt, 240, False, strError, Params.ToArray())
         dgReport.DataSource = dt
         dgReport.DataBind()
     End Sub
@@ -64,29 +65,32 @@ Partial Class SalesProjectReport
     Private Sub btnExcel_Click(sender As Object, e As EventArgs) Handles btnExcel.Click
         Dim dt As DataTable = Nothing
 
-        Dim strSQL As String = GenSQLQuery()
+        Dim Params As New List(Of Object)
+        Dim strSQL As String = GenSQLQuery(Params)
         Dim strError As String = ""
-        ExecSQLDR(strSQL, dt, 240, False, strError)
+        ExecSQLDR(strSQL, dt, 240, False, strError, Params.ToArray())
         SendHTML(dt, "SPExport.xls")
     End Sub
 
     ''' <summary>
     ''' The report's SELECT from the filters: ID and title, sales (stages below 0) and/or projects (0 and
     ''' above; both or neither give all), a person holding a role on it, and its stage date within the dates.
+    ''' The filters' values go into Params, as @p0, @p1... in order.
     ''' </summary>
-    Private Function GenSQLQuery() As String
+    Private Function GenSQLQuery(ByVal Params As List(Of Object)) As String
         Dim strWhere As String = ""
 
-        If Len(txtID.Text) > 0 Then strWhere &= " AND P.ProjectID LIKE " & SQLQuotes(txtID.Text & "%", DBType.DBStringN)
-        If Len(txtTitle.Text) > 0 Then strWhere &= " AND P.Title LIKE " & SQLQuotes("%" & txtTitle.Text & "%", DBType.DBStringN)
+        If Len(txtID.Text) > 0 Then strWhere &= " AND P.ProjectID LIKE @p" & Params.Count : Params.Add(txtID.Text & "%")
+        If Len(txtTitle.Text) > 0 Then strWhere &= " AND P.Title LIKE @p" & Params.Count : Params.Add("%" & txtTitle.Text & "%")
         If chkSales.Checked <> chkProjects.Checked Then strWhere &= IIf(chkSales.Checked, " AND LKPS.DispOrder < 0", " AND LKPS.DispOrder >= 0")
         If Len(ddlPersons.SelectedValue) > 0 Then
             strWhere &= " AND EXISTS (SELECT 1 FROM tblPJTProjectRoles PR INNER JOIN tblCtcRoles R ON R.RoleID = PR.RoleID" & _
                 " INNER JOIN tblCtcPersons PER ON PER.PersonID = R.PersonID WHERE PR.ProjectID = P.ProjectID" & _
-                " AND PER.DisplayName = " & SQLQuotes(ddlPersons.SelectedValue, DBType.DBStringN) & ")"
+                " AND PER.DisplayName = @p" & Params.Count & ")"
+            Params.Add(ddlPersons.SelectedValue)
         End If
-        If dteFrom.SelectedDate.HasValue Then strWhere &= " AND P.StatusDate >= " & SQLQuotes(dteFrom.SelectedDate, DBType.DBDate)
-        If dteTo.SelectedDate.HasValue Then strWhere &= " AND P.StatusDate < " & SQLQuotes(dteTo.SelectedDate.Value.AddDays(1), DBType.DBDate)
+        If dteFrom.SelectedDate.HasValue Then strWhere &= " AND P.StatusDate >= @p" & Params.Count : Params.Add(dteFrom.SelectedDate.Value.Date)
+        If dteTo.SelectedDate.HasValue Then strWhere &= " AND P.StatusDate < @p" & Params.Count : Params.Add(dteTo.SelectedDate.Value.Date.AddDays(1))
 
         Return "SELECT P.ProjectID, P.Title, P.Client, LKPT.Description AS Type, LKPS.Description AS Status, P.StatusDate, " & _
             "P.EstValue, P.DragOnSales, P.EstSaleClosure, P.EstSaleConfidence " & _

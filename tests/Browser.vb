@@ -81,8 +81,8 @@ End Class
 
 ' Test helper: counts rows through modData, as the app reads them.
 Public Module InProcess
-    Public Function Count(ByVal SQL As String) As Integer
-        Return NZInt(ExecSQLScalar("SELECT COUNT(*) FROM " & SQL))
+    Public Function Count(ByVal SQL As String, ByVal ParamArray Params() As Object) As Integer
+        Return NZInt(ExecSQLScalar("SELECT COUNT(*) FROM " & SQL, Params:=Params))
     End Function
 End Module
 

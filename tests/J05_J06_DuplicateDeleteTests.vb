@@ -3,39 +3,39 @@
 Public Class J05_J06_DuplicateDeleteTests
 
     Private Shared Sub MakeProject(ByVal PID As String, ByVal Title As String, ByVal Targets As String)
-        ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, EstValue, CreatedBy) VALUES (" & SQLQuotes(PID) & ", " & SQLQuotes(Title) & ", 'QTD', '2090-01-01', 10, 84);" & _
-            "INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type) VALUES (" & SQLQuotes(PID) & ", '', 'GEN');" & _
-            "INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES (" & SQLQuotes(PID) & ", '', 'Info\Budget', '$9.00', 84);" & _
-            "INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES (" & SQLQuotes(PID) & ", '', 8104, 'SalesPerson');" & _
-            "INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) VALUES " & Targets.Replace("@", SQLQuotes(PID)))
+        ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, EstValue, CreatedBy) VALUES (@p0, @p1, 'QTD', '2090-01-01', 10, 84);" & _
+            "INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type) VALUES (@p0, '', 'GEN');" & _
+            "INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES (@p0, '', 'Info\Budget', '$9.00', 84);" & _
+            "INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES (@p0, '', 8104, 'SalesPerson');" & _
+            "INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) VALUES " & Targets, Params:={PID, Title})
     End Sub
 
     Private Shared Sub RemoveProjects(ByVal Title As String)
         Dim dt As DataTable = Nothing
-        ExecSQLDR("SELECT ProjectID FROM tblPJTProjects WHERE Title = " & SQLQuotes(Title), dt)
+        ExecSQLDR("SELECT ProjectID FROM tblPJTProjects WHERE Title = @p0", dt, Params:={Title})
         For Each r As DataRow In dt.Rows
-            ExecSQLNonQuery("EXECUTE spPJT_DeleteProject " & SQLQuotes(r(0)))
+            ExecSQLNonQuery("EXECUTE spPJT_DeleteProject @p0", Params:={r(0)})
         Next
     End Sub
 
     <Fact>
     Public Sub DuplicateCopiesTheProjectAtTheFirstStatus()
         Try
-            MakeProject("98D1", "Dupe Me", "(@, 'iProject', 2, 'c{dan8}'), (@, 'iProject', 4, 'c{dan8}'), (@, 'Sales', 4, 'c{dan8}')")
+            MakeProject("98D1", "Dupe Me", "(@p0, 'iProject', 2, 'c{dan8}'), (@p0, 'iProject', 4, 'c{dan8}'), (@p0, 'Sales', 4, 'c{dan8}')")
             Dim b As New Browser(84)
             Dim html As String = b.GetPage("/iProject/Projects/SalesListing.aspx?Type=Sales")
             Assert.Equal("", J03_ListingTests.RowTarget(html, "98D1", "lbnDelete"))   ' no Security right, no Delete
             html = b.PostBack("__EVENTTARGET", J03_ListingTests.RowTarget(html, "98D1", "lbnDuplicate"))
 
             Dim NewID As String = NZStr(ExecSQLScalar("SELECT ProjectID FROM tblPJTProjects WHERE Title = N'Dupe Me' AND ProjectID <> N'98D1'"))
-            Dim strWhere As String = " WHERE ProjectID = " & SQLQuotes(NewID)
+            Dim strWhere As String = " WHERE ProjectID = @p0"
             Assert.Contains("PJTViewer.htm?PID=" & NewID & "'", html)
-            Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Status = 'PRS' AND EstValue = 10 AND CreatedBy = 84"))
-            Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'GEN'"))
-            Assert.Equal(1, Count("tblPJTProjectData" & strWhere & " AND FieldData = '$9.00'"))
-            Assert.Equal(1, Count("tblPJTProjectRoles" & strWhere & " AND RoleID = 8104"))
-            Assert.Equal(3, Count("tblPJTProjectSecurity" & strWhere))
-            Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'PRS'"))
+            Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Status = 'PRS' AND EstValue = 10 AND CreatedBy = 84", NewID))
+            Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'GEN'", NewID))
+            Assert.Equal(1, Count("tblPJTProjectData" & strWhere & " AND FieldData = '$9.00'", NewID))
+            Assert.Equal(1, Count("tblPJTProjectRoles" & strWhere & " AND RoleID = 8104", NewID))
+            Assert.Equal(3, Count("tblPJTProjectSecurity" & strWhere, NewID))
+            Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'PRS'", NewID))
             Assert.Equal(NewID & ",98D1", J03_ListingTests.Rows(New Browser(84).GetPage("/iProject/Projects/SalesListing.aspx")))   ' still a sale
 
             ' The Edit right is withdrawn while the page is open: the duplicate is refused
@@ -51,8 +51,8 @@ Public Class J05_J06_DuplicateDeleteTests
     <Fact>
     Public Sub DeleteNeedsTheSecurityRight()
         Try
-            MakeProject("98E1", "Drop Me", "(@, 'iProject', 1, 'c{dan8}'), (@, 'iProject', 4, 'c{dan8}'), (@, 'Sales', 4, 'c{dan8}'), " & _
-                        "(@, 'iProject', 1, 't{PJTAdmin}'), (@, 'Sales', 4, 't{PJTAdmin}')")
+            MakeProject("98E1", "Drop Me", "(@p0, 'iProject', 1, 'c{dan8}'), (@p0, 'iProject', 4, 'c{dan8}'), (@p0, 'Sales', 4, 'c{dan8}'), " & _
+                        "(@p0, 'iProject', 1, 't{PJTAdmin}'), (@p0, 'Sales', 4, 't{PJTAdmin}')")
             Dim b As New Browser(84)
             Dim html As String = b.GetPage("/iProject/Projects/SalesListing.aspx?Type=Sales")
             Dim target As String = J03_ListingTests.RowTarget(html, "98E1", "lbnDelete")

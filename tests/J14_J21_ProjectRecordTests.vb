@@ -6,8 +6,8 @@ Imports System.Text.RegularExpressions
 
 Public Class ProjectRecordTests
 
-    Private Shared Function Value(ByVal SQL As String) As String
-        Return NZStr(ExecSQLScalar(SQL))
+    Private Shared Function Value(ByVal SQL As String, ByVal ParamArray Params() As Object) As String
+        Return NZStr(ExecSQLScalar(SQL, Params:=Params))
     End Function
 
     Private Shared Function NewText(ByVal Prefix As String) As String
@@ -24,7 +24,7 @@ Public Class ProjectRecordTests
         Assert.Contains("alert('\'Client\' is required.')", b.Html)
         b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "dgRoles$ctl01$txtRoleID$hfRoleID", "100", "txtDateEffFrom", "")
         Assert.Contains("Status date is required.", b.Html)
-        Assert.Equal(0, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
+        Assert.Equal(0, Count("tblPJTProjects WHERE Title = @p0", strTitle))
 
         ' Price (currency) and Code (caps only) are the T10 fields the admin's tag may edit.
         b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "txtEstValue", "500", "txtDateEffFrom", "1 Mar 2025 10:00", "txtRemarks", "Gamma notes",
@@ -32,22 +32,22 @@ Public Class ProjectRecordTests
                    "dgField$ctl02$txtTxt", "1234", "dgField$ctl03$txtTxt", "ab12")
         Assert.Contains("confirm('Record successfully saved.\nDo you wish to continue to edit this record?')", b.Html)
         Dim pid As String = Regex.Match(b.Html, "'\.\./\.\./BCMain/tabs\.htm\?Prefix=PJ&Type=iProjectSum&PID=(\w+)&RoleID=100'").Groups(1).Value
-        Dim strWhere As String = " WHERE ProjectID = " & SQLQuotes(pid)
-        Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Title = " & SQLQuotes(strTitle) & " AND Client = 'Acme Pte Ltd' AND CRoleID = 100" &
-                              " AND EstValue = 500 AND Status = 'PRS' AND StatusDate = '2025-03-01 10:00:00'"))
-        Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'T10' AND Remarks = 'Gamma notes'"))
-        Assert.Equal(2, Count("tblPJTProjectRoles" & strWhere & " AND ((RoleID = 100 AND RoleType = 'Client') OR (RoleID = 1010 AND RoleType = 'SalesPerson'))"))
-        Assert.Equal("$1,234.00", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Price'"))
-        Assert.Equal("AB12", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Code'"))
-        Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'PRS' AND CreatedBy = 1"))
-        Assert.True(Count("tblPJTProjectSecurity" & strWhere & " AND Target LIKE '%c{admin}%'") > 0)
+        Dim strWhere As String = " WHERE ProjectID = @p0"
+        Assert.Equal(1, Count("tblPJTProjects" & strWhere & " AND Title = @p1 AND Client = 'Acme Pte Ltd' AND CRoleID = 100" &
+                              " AND EstValue = 500 AND Status = 'PRS' AND StatusDate = '2025-03-01 10:00:00'", pid, strTitle))
+        Assert.Equal(1, Count("tblPJTProjectJobs" & strWhere & " AND Job = '' AND Type = 'T10' AND Remarks = 'Gamma notes'", pid))
+        Assert.Equal(2, Count("tblPJTProjectRoles" & strWhere & " AND ((RoleID = 100 AND RoleType = 'Client') OR (RoleID = 1010 AND RoleType = 'SalesPerson'))", pid))
+        Assert.Equal("$1,234.00", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Price'", pid))
+        Assert.Equal("AB12", Value("SELECT FieldData FROM tblPJTProjectData" & strWhere & " AND FieldName = 'Spec\Code'", pid))
+        Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'PRS' AND CreatedBy = 1", pid))
+        Assert.True(Count("tblPJTProjectSecurity" & strWhere & " AND Target LIKE '%c{admin}%'", pid) > 0)
 
         ' ed may not use the default security template.
         b = New Browser(2)
         b.GetPage("/iProject/Projects/NewProject.aspx?PType=Sales")
         b.PostBack("__EVENTTARGET", "btnSave", "txtTitle", strTitle, "dgRoles$ctl01$txtRoleID$hfRoleID", "100")
         Assert.Contains("<li>You do not have sufficient permission to use that security template.</li>", b.Html)
-        Assert.Equal(1, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
+        Assert.Equal(1, Count("tblPJTProjects WHERE Title = @p0", strTitle))
     End Sub
 
     ' Another module's auto-ID create (no page makes it), run behind its template check: when only the security
@@ -58,7 +58,7 @@ Public Class ProjectRecordTests
         Dim Args() As Object = {strTitle, "", "0", "GEN", "PRS", "1 Mar 2025", "Tmpl:None", "", "", "", "", "", ""}
         Assert.Equal("", GetType(iProject).GetMethod("_CreateNewProjectAutoID", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Args))
         Assert.Contains("Error inserting records into tblPJTProjectSecurity.Error creating project record.<br>", CStr(Args(12)))
-        Assert.Equal(1, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
+        Assert.Equal(1, Count("tblPJTProjects WHERE Title = @p0", strTitle))
     End Sub
 
     <Fact>
@@ -82,7 +82,7 @@ Public Class ProjectRecordTests
         b.GetPage("/iProject/Projects/PJTMain.aspx?PID=I10-M")
         b.PostBack("btnSave", "Save", "btnRevert", Nothing, "txtTitle", strTitle)
         Assert.Contains("You do not have sufficient permission to edit the record.", b.Html)
-        Assert.Equal(0, Count("tblPJTProjects WHERE Title = " & SQLQuotes(strTitle)))
+        Assert.Equal(0, Count("tblPJTProjects WHERE Title = @p0", strTitle))
 
         b = New Browser(2)
         b.GetPage("/iProject/Projects/PJTMain.aspx?PID=I10-M")
@@ -90,15 +90,15 @@ Public Class ProjectRecordTests
         Assert.Contains("alert('Project has been updated successfully.')", b.Html)
         Assert.Contains("value=""" & strTitle & """", b.Html)
         Assert.Equal(1, Count("tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON J.ProjectID = P.ProjectID AND J.Job = ''" &
-                              " WHERE P.ProjectID = 'I10-M' AND P.CRoleID = 100 AND J.Type = 'T10' AND P.Title = " & SQLQuotes(strTitle) &
-                              " AND J.Remarks = " & SQLQuotes(strTitle & " remarks")))
+                              " WHERE P.ProjectID = 'I10-M' AND P.CRoleID = 100 AND J.Type = 'T10' AND P.Title = @p0" &
+                              " AND J.Remarks = @p1", strTitle, strTitle & " remarks"))
 
         ' PJTMain2 also saves the status, and says so.
         Dim intLogs As Integer = Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2")
         b.GetPage("/iProject/Projects/PJTMain2.aspx?PID=I10-N")
         b.PostBack("__EVENTTARGET", "btnPJTSave", "txtPJTTitle", strTitle, "ddlPJTStatus", "PRS")
         Assert.Contains("alert('Project Details Successfully Saved!')", b.Html)
-        Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND Title = " & SQLQuotes(strTitle)))
+        Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND Title = @p0", strTitle))
         Assert.Equal(intLogs + 1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2"))
         ' Reloaded (as the page does), a save without a stage change logs no status.
         b.GetPage("/iProject/Projects/PJTMain2.aspx?PID=I10-N")
@@ -110,7 +110,7 @@ Public Class ProjectRecordTests
 
     <Fact>
     Public Sub J17_CustomFieldsAreCheckedByTypeAndFormatted()
-        Dim Data As Func(Of String, String) = Function(Name) Value("SELECT FieldData FROM tblPJTProjectData WHERE ProjectID = 'I10-M' AND Job = '' AND FieldName = " & SQLQuotes("Spec\" & Name))
+        Dim Data As Func(Of String, String) = Function(Name) Value("SELECT FieldData FROM tblPJTProjectData WHERE ProjectID = 'I10-M' AND Job = '' AND FieldName = @p0", "Spec\" & Name)
         Dim strColour As String = If(Data("Colour") = "Red", "Blue", "Red")
         Dim b As New Browser(2)
         b.GetPage("/iProject/Projects/PJTMain.aspx?PID=I10-M")
@@ -149,7 +149,7 @@ Public Class ProjectRecordTests
         b.PostBack("__EVENTTARGET", "btnPJTCommsSave", "btnRevert", Nothing, "rblPJTComType", "Email", "txtPJTComms", strNote)
         Assert.Equal(1, Count("tblCtcContacts C INNER JOIN tblCtcContactInfo I ON I.ContactID = C.ContactID AND I.RoleID = 100 AND I.RefType = 'P'" &
                               " WHERE C.ProjectID = 'I10-M' AND C.RefType = 'P' AND C.UserID = 2 AND C.ComType = 'Email'" &
-                              " AND C.Subject = 'Communication via Email' AND C.Remarks = " & SQLQuotes(strNote)))
+                              " AND C.Subject = 'Communication via Email' AND C.Remarks = @p0", strNote))
         Assert.Equal(strNote, Regex.Match(b.Html, "<td>Communication via \w+</td>\s*<td>([^<]*)</td>\s*<td>Ed Editor</td>").Groups(1).Value)
         Assert.Matches("id=""txtPJTComms"">\s*</textarea>", b.Html)
     End Sub
@@ -158,7 +158,7 @@ Public Class ProjectRecordTests
     Public Sub J19_EstimatesAreSavedAndFilledFromQuotes()
         Dim strRemarks As String = NewText("Estimate")
         Dim strSaved As String = "tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON J.ProjectID = P.ProjectID AND J.Job = '' WHERE P.ProjectID = 'I10-S'" &
-                                 " AND J.Remarks = " & SQLQuotes(strRemarks)
+                                 " AND J.Remarks = @p0"
         Dim b As New Browser(3)
         b.GetPage("/iProject/Projects/SalesInfo.aspx?PID=I10-S")
         b.PostBack("__EVENTTARGET", "lbnSave", "txtEstValue", "999", "txtDateClosure", "3 Mar 2020", "txtRemarks", strRemarks)
@@ -172,14 +172,14 @@ Public Class ProjectRecordTests
         Assert.Contains("<li>Estimated value must be a number.</li>", b.Html)
         b.PostBack("__EVENTTARGET", "lbnSave", "txtEstValue", "1500", "txtDateClosure", "", "txtRemarks", strRemarks)
         Assert.Contains("Invalid Estimated Closure of Sales Date", b.Html)
-        Assert.Equal(0, Count(strSaved))
+        Assert.Equal(0, Count(strSaved, strRemarks))
 
         b.PostBack("__EVENTTARGET", "lbnSave", "txtEstValue", "1500", "txtDragOn", "$1,234.50", "txtDateClosure", "3 Mar 2020",
                    "ddlConfidence", "75", "txtSource", "Fair", "txtRemarks", strRemarks)
         Assert.Contains("alert('Values have been saved successfully.')", b.Html)
         Assert.Contains("value=""$1,500.00"" name=""txtEstValue""", b.Html)
         Assert.Equal(1, Count(strSaved & " AND P.EstValue = 1500 AND P.DragOnSales = 1234.5 AND P.EstSaleClosure = '2020-03-03'" &
-                              " AND P.Source = 'Fair' AND P.EstSaleConfidence = 75"))
+                              " AND P.Source = 'Fair' AND P.EstSaleConfidence = 75", strRemarks))
     End Sub
 
     <Fact>
@@ -188,18 +188,18 @@ Public Class ProjectRecordTests
             Assert.Equal("You do not have permission to access this page for ProjectID I10-U", New Browser(LoginID).GetPage("/iProject/Projects/PJTStatus.aspx?PID=I10-U"))
         Next
         Dim strRemarks As String = NewText("kick-off")
-        Dim strLog As String = "tblPJTStatusLog WHERE ProjectID = 'I10-U' AND Status = 'DONE' AND CreatedBy = 2 AND Remarks = " & SQLQuotes(strRemarks)
+        Dim strLog As String = "tblPJTStatusLog WHERE ProjectID = 'I10-U' AND Status = 'DONE' AND CreatedBy = 2 AND Remarks = @p0"
         Dim b As New Browser(2)
         b.GetPage("/iProject/Projects/PJTStatus.aspx?PID=I10-U")
         b.PostBack("__EVENTTARGET", "ddlPJTStatus", "ddlPJTStatus", "DONE")
         b.PostBack("__EVENTTARGET", "btnUpdateSts", "txtRemarks", strRemarks, "dtpStatus", "")
         Assert.DoesNotContain("Record status updated.", b.Html)
-        Assert.Equal(0, Count(strLog))
+        Assert.Equal(0, Count(strLog, strRemarks))
 
         b.PostBack("__EVENTTARGET", "btnUpdateSts", "txtRemarks", strRemarks, "dtpStatus", "20 Jan 2025 10:15 AM")
         Assert.Contains(">Record status updated.<", b.Html)
         Assert.Matches("<td>Completed</td><td>20 Jan 2025 10:15 AM</td><td>Ed Editor</td><td>Changed on [^<]*: " & Regex.Escape(strRemarks) & "</td>", b.Html)
-        Assert.Equal(1, Count(strLog & " AND DateEffFrom = '2025-01-20 10:15:00'"))
+        Assert.Equal(1, Count(strLog & " AND DateEffFrom = '2025-01-20 10:15:00'", strRemarks))
         Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'I10-U' AND Status = 'DONE' AND StatusDate = '2025-01-20 10:15:00'"))
     End Sub
 
@@ -216,12 +216,12 @@ Public Class ProjectRecordTests
         Assert.Contains("?DupRecID=I10-Q1&#39;,&#39;DupI10Q1&#39;", b.Html)
 
         b.PostBack("btnNew", "New", "ddlTemplates", "I10-QT")
-        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND SrcRecID = 'I10-QT' AND ProjectID = 'I10-T' AND TargetID = 100 AND CheckedOutBy = 2"))
+        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = @p0 AND SrcRecID = 'I10-QT' AND ProjectID = 'I10-T' AND TargetID = 100 AND CheckedOutBy = 2", NZInt(TempID(b.Html))))
         b.PostBack("GridViewRelRecords$ctl02$Gen0", "x")
         Assert.Contains("Cannot generate X10 record as you do not have access to its templates. Please check with your security administrator.", b.Html)
         Assert.Equal("", TempID(b.Html))
         b.PostBack("GridViewRelRecords$ctl02$Gen1", "x")
-        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = " & NZInt(TempID(b.Html)) & " AND ConvertFrom = 'I10-Q1' AND RecType = 'Y10' AND FinCenter = 'SG' AND ProjectID = 'I10-T'"))
+        Assert.Equal(1, Count("tblBPRecMainTemp WHERE TempID = @p0 AND ConvertFrom = 'I10-Q1' AND RecType = 'Y10' AND FinCenter = 'SG' AND ProjectID = 'I10-T'", NZInt(TempID(b.Html))))
 
         b.PostBack("__EVENTTARGET", "btnUpdateSts", "GridViewRelRecords$ctl02$ddlStatus", "Confirmed")
         Assert.Contains(">Record status updated.<", b.Html)
@@ -242,7 +242,7 @@ Public Class ProjectRecordTests
         b.PostBack("__EVENTTARGET", "btnUpdateSts", "GridViewRelRecords$ctl02$ddlStatus", "Confirmed", "txtRemarks", strRemarks)
         Assert.Contains("Record I16-Q not found.", b.Html)
         Assert.DoesNotContain("Record status updated.", b.Html)
-        Assert.Equal(1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-T' AND Remarks = " & SQLQuotes(strRemarks)))
+        Assert.Equal(1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-T' AND Remarks = @p0", strRemarks))
     End Sub
 
     ' Project rights: a security target naming the login (ed edits, vw views, no has none), else the project admin;

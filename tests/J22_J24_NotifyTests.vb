@@ -24,7 +24,7 @@ Public Class NotifyTests
         Assert.Matches("(?m)^To: mary@example\.test\r?$", strMail)
         Assert.Matches("(?m)^Cc: tina@example\.test, boss@example\.test\r?$", strMail)
         Assert.Contains("Project Delta (9401) is now at stage Quoted.", strMail)
-        Assert.Equal(1, Count("tblCtcContacts WHERE RoleID = 4110 AND Subject = " & SQLQuotes(strSubject)))
+        Assert.Equal(1, Count("tblCtcContacts WHERE RoleID = 4110 AND Subject = @p0", strSubject))
     End Sub
 
     ' Who is on To and Cc: a role type row names every role of that type; "email me" sends to the sender only.
@@ -76,7 +76,7 @@ Public Class NotifyTests
         Assert.Matches("QTravellerDetails\.aspx\?PID=9401&Chk=[A-Za-z0-9+/=]+"">Traveller's Details Form</a>", strMail)
         Assert.Contains("TINA CONSULTANT", strMail)
         Assert.DoesNotContain(CStr(ChrW(171)), strMail)
-        Assert.Equal(1, Count("tblCtcContacts WHERE RoleID = 4110 AND Subject = " & SQLQuotes(strSubject)))
+        Assert.Equal(1, Count("tblCtcContacts WHERE RoleID = 4110 AND Subject = @p0", strSubject))
     End Sub
 
     <Fact>
@@ -98,7 +98,7 @@ Public Class NotifyTests
         Assert.Matches("1\. By credit card through Citibank: click <a href=""http://[^""]*/ZensaTo/OnlinePayment\.aspx\?GW=CyberSource&PID=9401&Type=D&Amt=1200\.00"">here</a>", strMail)
         Assert.Matches("<a href=""http://[^""]*/vURL/Invoices/[A-Za-z0-9+/=]+/I9401\.pdf"">click here</a>", strMail)
         Assert.DoesNotContain(CStr(ChrW(171)), strMail)
-        Assert.Equal(0, Count("tblCtcContacts WHERE Subject = " & SQLQuotes(strSubject)))
+        Assert.Equal(0, Count("tblCtcContacts WHERE Subject = @p0", strSubject))
     End Sub
 
     ' Issue 17: "Email me" takes the consultant's Tel2/Email2 where Tel1/Email1 are empty, URL-encodes the IDs in the

@@ -32,7 +32,7 @@ Public Class FilesTabsTests
         Assert.Contains("Downloaded <B>1</B> times;<BR>Last D/L by <B>Tina Consultant</B>", b.Html)
 
         b.PostFile(FileRow(b.Html, "hello11.txt", "qafUpdate$fuFile"), "hello11.txt", "Hello again", FileRow(b.Html, "hello11.txt", "qafUpdate$btnUpload"), "Upload")
-        Assert.Equal(1, Count(strFile & " AND F.FileID = " & intFileID & " AND F.TotalDLs = 1"))
+        Assert.Equal(1, Count(strFile & " AND F.FileID = @p0 AND F.TotalDLs = 1", intFileID))
         b.PostBack("__EVENTTARGET", FileRow(b.Html, "hello11.txt", "lbnDownload"))
         Assert.Equal("Hello again", Text.Encoding.UTF8.GetString(b.Body))
         Assert.Equal(1, Count(strFile & " AND F.TotalDLs = 2 AND F.LastDLBy = 41"))

@@ -11,10 +11,9 @@ Friend Module Issue12
 
     Public Sub MakeProjects()
         RemoveProjects()
-        Dim d As String = SQLQuotes(Now, DBType.DBDateTime)
         ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, Client, CRoleID, Status, StatusDate, EstSaleClosure, CreatedBy) VALUES " &
-            "('T12A', 'Kappa One', 'Kite Co', 1201, 'PRS', " & d & ", " & d & ", 1201), ('T12B', 'Kappa Two', 'Kite Co', 1201, 'WIP', " & d & ", NULL, 1201), " &
-            "('T12C', 'Kappa Done', 'Kite Co', 1201, 'DONE', " & d & ", NULL, 1201), ('T12D', 'Kappa Void', 'Kite Co', 1201, 'CX', " & d & ", NULL, 1201)")
+            "('T12A', 'Kappa One', 'Kite Co', 1201, 'PRS', @p0, @p0, 1201), ('T12B', 'Kappa Two', 'Kite Co', 1201, 'WIP', @p0, NULL, 1201), " &
+            "('T12C', 'Kappa Done', 'Kite Co', 1201, 'DONE', @p0, NULL, 1201), ('T12D', 'Kappa Void', 'Kite Co', 1201, 'CX', @p0, NULL, 1201)", Params:={Now})
         ExecSQLNonQuery("INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type) SELECT ProjectID, '', CASE WHEN ProjectID = 'T12B' THEN 'EVT' ELSE 'GEN' END FROM tblPJTProjects WHERE ProjectID LIKE 'T12%'")
         ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target, TagName) SELECT ProjectID, 'iProject', 4, 't{Pick12}', 'Pick12' FROM tblPJTProjects WHERE ProjectID LIKE 'T12%'")
         ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) VALUES ('T12A', 'iProject', 2, 't{Pick12}')")
@@ -93,7 +92,7 @@ Public Class PickerTests
             ' The picked title is the cell's text: "&" as itself, a blank title as nothing.
             ExecSQLNonQuery("UPDATE tblPJTProjects SET Title = CASE ProjectID WHEN 'T12A' THEN 'Kappa & One' ELSE '' END WHERE ProjectID IN ('T12A', 'T12C')")
             For Each strPick As String() In {New String() {"T12A", "'Kappa & One (T12A)'"}, New String() {"T12C", "'(T12C)'"}}
-                ExecSQLNonQuery("INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) VALUES (1201, '" & strPick(0) & "', 1)")
+                ExecSQLNonQuery("INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) VALUES (1201, @p0, 1)", Params:={strPick(0)})
                 Assert.Contains("forms[0][""t""].value = " & strPick(1) & ";", b.GetPage("/iProject/Pickers/LSResult.aspx?" & strFrames(0).Split("?"c)(1) & "&csid=1"))
             Next
         Finally

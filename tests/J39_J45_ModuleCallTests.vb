@@ -118,7 +118,7 @@ Public Class ModuleCallTests
     Public Sub J43_StatusLogKeepsItsCurrentEntry()
         MakeProjects()
         Try
-            ExecSQLNonQuery("INSERT INTO tblPJTStatusLog (ProjectID, Status, DateEffFrom, CreatedBy) SELECT 'T12A', 'QTD', " & SQLQuotes(Today.AddDays(-3), DBType.DBDateTime) & ", 1201")
+            ExecSQLNonQuery("INSERT INTO tblPJTStatusLog (ProjectID, Status, DateEffFrom, CreatedBy) SELECT 'T12A', 'QTD', @p0, 1201", Params:={Today.AddDays(-3)})
             ExecSQLNonQuery("INSERT INTO tblPJTStatusLog (ProjectID, Status, DateEffFrom, CreatedBy) SELECT ProjectID, Status, StatusDate, 1201 FROM tblPJTProjects WHERE ProjectID = 'T12A'")
             Dim iOld As Integer = NZInt(ExecSQLScalar("SELECT LogID FROM tblPJTStatusLog WHERE ProjectID = 'T12A' AND Status = 'QTD'"))
             Dim iCur As Integer = NZInt(ExecSQLScalar("SELECT LogID FROM tblPJTStatusLog WHERE ProjectID = 'T12A' AND Status = 'PRS'"))
@@ -132,7 +132,7 @@ Public Class ModuleCallTests
             Assert.Equal(-1, CallPrivate("_DeleteStatus", args))
             Assert.Equal("Cannot delete current status.<br>", args(2))
             Assert.Equal(1, CallPrivate("_SetStatusCurrent", {"T12A", CStr(iOld), ""}))
-            Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'T12A' AND Status = 'QTD' AND StatusDate = " & SQLQuotes(Today.AddDays(-3), DBType.DBDateTime)))
+            Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = 'T12A' AND Status = 'QTD' AND StatusDate = @p0", Today.AddDays(-3)))
             Assert.Equal(1, CallPrivate("_DeleteStatus", {"T12A", CStr(iCur), ""}))
             args = {"T12A", CStr(iCur), ""}
             Assert.Equal(0, CallPrivate("_DeleteStatus", args))

@@ -204,10 +204,13 @@ ErrHandler:
         ''------------------------------------------
         ''Get Scope (Pending, Full,...)
         ''------------------------------------------
+        ' The scopes are those GetProjectOverview offers: All (1) to admins only, Team (2) with the
+        ' team setting and the default template's View right. Any other request is narrowed as My (3).
+        If Not IsProjectAdmin(GetCurrentLoginID()) AndAlso Not (Scope = 2 AndAlso CheckTeamPermission AndAlso HaveTemplatePermission("Tmpl:DefaultPJT", Permission.View)) Then Scope = 3
         Select Case Scope
             Case 3
                 ' Only Scope 3 narrows the rows, to projects fnPJT_IsMyProject reports for the
-                ' current role. Other Scope values add no condition.
+                ' current role. The scopes left to admins and team users add no condition.
                 SQLWhere = SQLWhere & IIf(Len(SQLWhere) > 0, " AND ", "") & "dbo.fnPJT_IsMyProject(ProjectID, " & MyCRoleID & ", '') = 1"
 
         End Select

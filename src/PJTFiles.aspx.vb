@@ -29,6 +29,8 @@ Public Class PJTFiles
         'Put user code to initialize the page here
         lblError.Text = ""
         If Not IsPostBack Then
+            ' The files are the project's: only those with the View right on it see them.
+            If Not HavePermission(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), "iProject", Permission.View) Then qafAdd.Visible = False : lblError.Text = "You do not have permission to view this record." : Exit Sub
             LoadData()
         End If
     End Sub

@@ -28,6 +28,8 @@ Public Class PJTFiles2
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         lblError.Text = ""
         If Not IsPostBack Then
+            ' The files are the project's: only those with the View right on it see them.
+            If Not HavePermission(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), "iProject", Permission.View) Then qafAdd.Visible = False : lblError.Text = "You do not have permission to view this record." : Exit Sub
             LoadData()
             If Len(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), ""))) > 0 Then LoadInvoice(litInvErr.Text, litRecID.Text)
         End If

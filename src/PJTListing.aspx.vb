@@ -339,7 +339,7 @@ Partial Public Class PJTListing
                         lbnAT.Text = "/" & modData.NZInt(.Item("AT"), 0)
                         If IsDate(.Item("EventStartDate")) Then
                             litEventDate.Text = "<br>" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            lbnEvent.Text = modData.NZStr(.Item("Event"), "")
+                            lbnEvent.Text = HttpUtility.HtmlEncode(modData.NZStr(.Item("Event"), ""))
                         Else
                             lbnEvent.Text = "(nil)"
                         End If
@@ -383,7 +383,7 @@ Partial Public Class PJTListing
                                         End If
                                     Case Else 'String & Email
                                         sAlign = ""
-                                        sText = modData.NZStr(.Item("FieldData"), "&nbsp;")
+                                        sText = If(IsDBNull(.Item("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(.Item("FieldData"))))
                                 End Select
                             End With
                         Else

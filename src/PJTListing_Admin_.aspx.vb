@@ -368,7 +368,7 @@ Partial Class PJTListing_Admin
 
                         If IsDate(.Item("EventStartDate")) Then
                             litEventDate.Text = "<br>" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            lbnEvent.Text = NZStr(.Item("Event"), "")
+                            lbnEvent.Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
                             lbnEvent.Text = "(nil)"
                         End If
@@ -406,7 +406,7 @@ Partial Class PJTListing_Admin
                                 End If
                             Case Else
                                 strODAlign = ""
-                                strODData = NZStr(drODArray(0)("FieldData"), "&nbsp;")
+                                strODData = If(IsDBNull(drODArray(0)("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(drODArray(0)("FieldData"))))
                         End Select
                     Else
                         strODAlign = ""

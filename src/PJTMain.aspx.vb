@@ -76,7 +76,7 @@ Partial Class PJTMain
                 lblCustMobile.Text = NZStr(.Item("Mobile"), "")
                 lblCustTel.Text = NZStr(.Item("Tel"), "")
                 lblCustEmail.Text = NZStr(.Item("Email"), "")
-                Me.ClientScript.RegisterClientScriptBlock(GetType(System.Web.UI.Page), "SetTbTitle", "if (window.parent && window.parent.SetPageTitle && window.parent.SetPageSubTitle) { window.parent.SetPageTitle(""" & Replace(Replace(Replace(txtTitle.Text, "\", "\\"), "'", "\'"), """", "\""") & """); window.parent.SetPageSubTitle(""" & Replace(Replace(Replace(PID, "\", "\\"), "'", "\'"), """", "\""") & """); }", True)
+                Me.ClientScript.RegisterClientScriptBlock(GetType(System.Web.UI.Page), "SetTbTitle", "if (window.parent && window.parent.SetPageTitle && window.parent.SetPageSubTitle) { window.parent.SetPageTitle(""" & HttpUtility.JavaScriptStringEncode(txtTitle.Text) & """); window.parent.SetPageSubTitle(""" & HttpUtility.JavaScriptStringEncode(PID) & """); }", True)
             End With
         End If
         hHaveChanged.Value = 0
@@ -125,6 +125,7 @@ Partial Class PJTMain
             End If
         Catch ex As Exception
             FileLog2("PJTMain2", "btnPJTCommsSave_Click", "ex.Message: " & ex.Message, 0)
+            lblError.Text &= "Error saving the communication entry."
         End Try
     End Sub
 #End Region

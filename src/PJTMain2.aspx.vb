@@ -73,7 +73,7 @@ Partial Public Class PJTMain2
                     lblCustTel.Text = NZStr(.Item("Tel"), "")
                     lblCustEmail.Text = NZStr(.Item("Email"), "")
 
-                    ClientScript.RegisterClientScriptBlock(GetType(System.Web.UI.Page), "SetTbTitle", "if (window.parent && window.parent.SetPageTitle && window.parent.SetPageSubTitle) { window.parent.SetPageTitle(""" & Replace(Replace(Replace(txtPJTTitle.Text, "\", "\\"), "'", "\'"), """", "\""") & """); window.parent.SetPageSubTitle(""" & Replace(Replace(Replace(ProjectID, "\", "\\"), "'", "\'"), """", "\""") & """); }", True)
+                    ClientScript.RegisterClientScriptBlock(GetType(System.Web.UI.Page), "SetTbTitle", "if (window.parent && window.parent.SetPageTitle && window.parent.SetPageSubTitle) { window.parent.SetPageTitle(""" & HttpUtility.JavaScriptStringEncode(txtPJTTitle.Text) & """); window.parent.SetPageSubTitle(""" & HttpUtility.JavaScriptStringEncode(ProjectID) & """); }", True)
                 End With
 
             Else

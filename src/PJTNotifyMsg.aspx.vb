@@ -21,7 +21,8 @@ Public Class PJTNotifyMsg
         CurStatus = NZStr(Request.QueryString("CurStatus"), "")
         lblStatus.Text = ""
 
-        If Not Page.IsPostBack Then
+        ' The Edit right is checked on every request: a postback sends mail for this project.
+        If Not Page.IsPostBack OrElse HavePermission(ProjectID, IGWebAppSecure.Main.GetCurrentLoginID(), Permission.Edit) = False Then
             ' Response.End stops the request here, so the lists are never filled for users without
             ' edit rights.
             If HavePermission(ProjectID, IGWebAppSecure.Main.GetCurrentLoginID(), Permission.Edit) = False Then

@@ -34,7 +34,8 @@ Public Class PJTNotifyMsg_C_Quotient
         ProjectID = NZStr(Request.QueryString("PID"))
         CurStatus = NZStr(Request.QueryString("CurStatus"))
         ConfirmedRecIDs = GetConfirmedRecIDs()
-        If Not Page.IsPostBack Then
+        ' The Edit right is checked on every request: a postback sends mail for this project.
+        If Not Page.IsPostBack OrElse HavePermission(ProjectID, GetCurrentLoginID(), Permission.Edit) = False Then
             If HavePermission(ProjectID, GetCurrentLoginID(), Permission.Edit) = False Then
                 Response.Clear()
                 Response.Write("You do not have permission to access this page for ProjectID " + HtmlEncode(ProjectID))

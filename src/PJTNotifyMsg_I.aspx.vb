@@ -22,9 +22,10 @@ Public Class PJTNotifyMsg_I_Quotient
         ProjectID = NZStr(Request.QueryString("PID"), "")
         CurStatus = NZStr(Request.QueryString("CurStatus"), "")
         IssuedInvRecIDs = GetIssuedInvRecIDs()
-        ' The permission and issued-invoice checks run on the first load. Response.End stops the
-        ' page before PopulatePage and LoadData run.
-        If Not Page.IsPostBack Then
+        ' The permission and issued-invoice checks run on the first load, and the permission check on
+        ' every postback too, which sends mail for this project. Response.End stops the page before
+        ' PopulatePage and LoadData run.
+        If Not Page.IsPostBack OrElse Not HavePermission(ProjectID, Main.GetCurrentLoginID(), Permission.Edit) Then
             If Not HavePermission(ProjectID, Main.GetCurrentLoginID(), Permission.Edit) Then
                 Response.Clear()
                 Response.Write("You do not have permission to access this page for ProjectID " & HttpUtility.HtmlEncode(ProjectID))

@@ -57,6 +57,7 @@ Public Class PLADownload
 
             ' Length is the UTF-8 byte count, matching ContentEncoding, not the character count.
             System.Web.HttpContext.Current.Response.AddHeader("Content-Length", CStr(System.Text.Encoding.UTF8.GetByteCount(stringWrite.ToString)))
+            System.Web.HttpContext.Current.Response.End()
 
         End If
 
@@ -110,7 +111,7 @@ Public Class PLADownload
                 & " INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType'" _
                         & IIf(Len(Request.QueryString("PJTypeF")) > 0, " AND LKPT.Description LIKE " & SQLQuotes(HttpUtility.UrlDecode(Request.QueryString("PJTypeF")) & "%", DBType.DBStringN), "") _
                 & " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" _
-                        & IIf(Len(Request.QueryString("Status")) > 0, " AND LKPS.LookupKey = " & SQLQuotes(HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CInt(HttpUtility.UrlDecode(Request.QueryString("Type"))), "LKPS", False)) & ")" _
+                        & If(Len(Request.QueryString("Status")) > 0, " AND LKPS.LookupKey = " & SQLQuotes(HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CInt(HttpUtility.UrlDecode(Request.QueryString("Type"))), "LKPS", False)) & ")" _
                 & strJoin _
                 & IIf(Len(strCond) > 0, " WHERE " & strCond, "")
 
@@ -123,7 +124,7 @@ Public Class PLADownload
         If strSortBy Is Nothing OrElse Not Regex.IsMatch(strSortBy, "^[\w\.\[\], ]+$") Then strSortBy = "P.ProjectID"
         ' SortDir is appended with no separator, so it must carry its own leading space, as in "
         ' DESC"; anything rejected sorts ascending.
-        If strSortDir Is Nothing OrElse Not Regex.IsMatch(strSortDir, "^\s*(ASC|DESC)?\s*$", RegexOptions.IgnoreCase) Then strSortDir = ""
+        If strSortDir Is Nothing OrElse Not Regex.IsMatch(strSortDir, "^(\s+(ASC|DESC))?\s*$", RegexOptions.IgnoreCase) Then strSortDir = ""
 
         ' GROUP BY collapses the duplicate rows that the role and security joins produce into one
         ' per project.
@@ -257,7 +258,7 @@ Public Class PLADownload
                             ' This style keeps the line break inside one Excel cell rather than
                             ' starting a new row.
                             litEventDate.Text = "<br style=""mso-data-placement:same-cell;"">" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            litEvent.Text = NZStr(.Item("Event"), "")
+                            litEvent.Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
                             litEvent.Text = "(nil)"
                         End If
@@ -304,7 +305,7 @@ Public Class PLADownload
 
                                 Case Else
                                     strAlign = ""
-                                    strText = NZStr(dr(0).Item("FieldData"), "&nbsp;")
+                                    strText = If(IsDBNull(dr(0).Item("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(dr(0).Item("FieldData"))))
                             End Select
 
                         Else

@@ -42,6 +42,7 @@ Partial Public Class PLDownload
 
             System.Web.HttpContext.Current.Response.AddHeader("Content-Length", Encoding.UTF8.GetByteCount(sb.ToString))
             System.Web.HttpContext.Current.Response.Write(sb.ToString)
+            System.Web.HttpContext.Current.Response.End()
         End If
     End Sub
 
@@ -62,7 +63,7 @@ Partial Public Class PLDownload
                         " INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType'" & _
                               IIf(Len(Request.QueryString("PJTypeF")) > 0, " AND LKPT.Description LIKE " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("PJTypeF")) & "%", DBType.DBStringN), "") & _
                         " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & _
-                              IIf(Len(Request.QueryString("Status")) > 0, " AND LKPS.LookupKey = " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(System.Web.HttpUtility.UrlDecode(Request.QueryString("Type")), "LKPS", False)) & _
+                              If(Len(Request.QueryString("Status")) > 0, " AND LKPS.LookupKey = " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(System.Web.HttpUtility.UrlDecode(Request.QueryString("Type")), "LKPS", False)) & _
                                    ") INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) & _
                                    IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")
 
@@ -218,7 +219,7 @@ Partial Public Class PLDownload
                         litAT.Text = "/" & NZInt(.Item("AT"), 0)
                         If IsDate(.Item("EventStartDate")) Then
                             litEventDate.Text = "<br style=""mso-data-placement:same-cell;"">" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            litEvent.Text = NZStr(.Item("Event"), "")
+                            litEvent.Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
                             litEvent.Text = "(nil)"
                         End If
@@ -253,7 +254,7 @@ Partial Public Class PLDownload
                                     End If
                                 Case Else
                                     strAlign = ""
-                                    strData = NZStr(r(0).Item("FieldData"), "&nbsp;")
+                                    strData = If(IsDBNull(r(0).Item("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(r(0).Item("FieldData"))))
                             End Select
                         Else
                             strAlign = ""

@@ -73,13 +73,14 @@ Public Class Prjhome
             rptActiveProjects.DataBind()
         End If
 
+        ' The pending list takes the pending count's Sales module and sales-person roles.
         sSQL = "SELECT DISTINCT Top 5 P.ProjectID, tblPJTLookup.Description as Status " &
                "FROM tblPJTProjects P " &
-               "INNER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = P.ProjectID And ModName = 'iProject' AND Permission = 4" &
+               "INNER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = P.ProjectID And ModName = 'Sales' AND Permission = 4" &
                " AND " & Session("recipientstring") & " " &
                "LEFT OUTER JOIN tblPJTProjectRoles PR ON P.ProjectID = PR.ProjectID " &
                "INNER JOIN tblPJTLookup ON P.Status = tblPJTLookup.LookupKey AND tblPJTLookup.LookupCat = 'Status' " &
-               "WHERE (" & GetRolecipientString2("RoleID", -1) & " " &
+               "WHERE ((" & GetRolecipientString2("RoleID", -1) & " AND RoleType LIKE N'SalesP%') " &
                " OR EXISTS (SELECT TOP 1 LookupKey FROM tblPJTLookup WHERE LookupKey = 'ViewAll' AND LookupCat = 'ProjectSecSetting' AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Description") & ")) " &
                "AND DispOrder < 0"
         If ExecSQLDR(sSQL, DT2, 240, False, "") > 0 Then
@@ -136,11 +137,11 @@ Public Class Prjhome
         Dim cnt As Integer = ProjStatusCount("Active")
 
         If cnt <= 0 Then
-            litProjActive.Text = "You have currently no Pending Projects"
+            litProjActive.Text = "You have currently no Active Projects"
         ElseIf cnt <= 5 Then
-            litProjActive.Text = "There are " & cnt.ToString & " Pending Projects."
+            litProjActive.Text = "There are " & cnt.ToString & " Active Projects."
         Else
-            litProjActive.Text = "There are " & cnt.ToString & " Pending Projects.<br>These are your top 5:"
+            litProjActive.Text = "There are " & cnt.ToString & " Active Projects.<br>These are your top 5:"
         End If
     End Sub
 

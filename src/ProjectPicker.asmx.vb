@@ -87,6 +87,8 @@ Public Class ProjectPicker
                     strWhere2 = strWhere2 & " AND StatusIndex<0"
                 ElseIf Projects And Not Sales Then
                     strWhere2 = strWhere2 & " AND StatusIndex>=0 AND StatusIndex<=99"
+                ElseIf Sales And Projects Then
+                    strWhere2 = strWhere2 & " AND StatusIndex<=99"
                 End If
             End If
 

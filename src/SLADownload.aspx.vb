@@ -51,6 +51,7 @@ Public Class SLADownload
             ' use the same encoding as ContentEncoding, or the length will not match the body.
             Web.HttpContext.Current.Response.AddHeader("Content-Length", System.Text.Encoding.UTF8.GetByteCount(SWriter.ToString).ToString())
             Web.HttpContext.Current.Response.Write(SWriter.ToString)
+            Web.HttpContext.Current.Response.End()
         End If
     End Sub
 
@@ -88,7 +89,7 @@ Public Class SLADownload
         SQL = " FROM (tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON P.ProjectID = J.ProjectID AND J.Job = '' INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType'" & _
         IIf(Len(Request.QueryString("PJTypeF")) > 0, " AND LKPT.Description LIKE " & SQLQuotes(Web.HttpUtility.UrlDecode(Request.QueryString("PJTypeF")) & "%", DBType.DBStringN), "") & _
         " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & _
-        IIf(Len(Request.QueryString("Status")) > 0, " AND Status = " & SQLQuotes(Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CType(CInt(Web.HttpUtility.UrlDecode(Request.QueryString("Type"))), FunnelType), "LKPS", False)) & _
+        If(Len(Request.QueryString("Status")) > 0, " AND Status = " & SQLQuotes(Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CType(CInt(Web.HttpUtility.UrlDecode(Request.QueryString("Type"))), FunnelType), "LKPS", False)) & _
         " LEFT OUTER JOIN tblPJTLookup L ON P.EstSaleConfidence = L.LookupKey AND L.LookupCat = 'Confidence')" & _
         Role & IIf(Len(ProjectCond) > 0, " WHERE " & ProjectCond, "")
 
@@ -208,7 +209,7 @@ Public Class SLADownload
                             ' mso-data-placement:same-cell makes Excel keep the line break inside
                             ' one cell instead of starting a new row.
                             litEventDate.Text = "<br style=""mso-data-placement:same-cell;"">" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            litEvent.Text = NZStr(.Item("Event"), "")
+                            litEvent.Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
                             litEvent.Text = "(nil)"
                         End If
@@ -244,7 +245,7 @@ Public Class SLADownload
                                 End If
                             Case Else
                                 sAlign = ""
-                                sValue = NZStr(drArr(0)("FieldData"), "&nbsp;")
+                                sValue = If(IsDBNull(drArr(0)("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(drArr(0)("FieldData"))))
                         End Select
                     Else
                         sAlign = ""

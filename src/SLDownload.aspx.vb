@@ -58,6 +58,7 @@ Partial Public Class SLDownload
 
             Web.HttpContext.Current.Response.AddHeader("Content-Length", System.Text.Encoding.UTF8.GetByteCount(stringWrite.ToString))
             Web.HttpContext.Current.Response.Write(stringWrite.ToString)
+            Web.HttpContext.Current.Response.End()
         End If
     End Sub
 
@@ -75,12 +76,11 @@ Partial Public Class SLDownload
         ' directly, e.g. " AND Type = ..." becomes "Type = ...". With no PJType it stays empty and
         ' no WHERE is added.
         strCond = Mid(IIf(Len(Request.QueryString("PJType")) > 0, " AND Type = " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("PJType")), DBType.DBStringN), ""), 6)
-        ' This FROM clause is built once and reused for both the key query and the listing. IIf
-        ' evaluates both branches, so Type must convert to an integer even when Status is given,
-        ' or CInt throws.
+        ' This FROM clause is built once and reused for both the key query and the listing. Type
+        ' is read only when no Status is given.
         strSQL = " FROM (tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON P.ProjectID = J.ProjectID AND J.Job = '' INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType'" &
             IIf(Len(Request.QueryString("PJTypeF")) > 0, " AND LKPT.Description LIKE " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("PJTypeF")) & "%", DBType.DBStringN), "") &
-            " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & IIf(Len(Request.QueryString("Status")) > 0, " AND Status = " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CType(CInt(System.Web.HttpUtility.UrlDecode(Request.QueryString("Type"))), FunnelType), "LKPS", False)) &
+            " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & If(Len(Request.QueryString("Status")) > 0, " AND Status = " & SQLQuotes(System.Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CType(CInt(System.Web.HttpUtility.UrlDecode(Request.QueryString("Type"))), FunnelType), "LKPS", False)) &
             " LEFT OUTER JOIN tblPJTLookup L ON P.EstSaleConfidence = L.LookupKey AND L.LookupCat = 'Confidence')" &
             " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND RoleType LIKE N'SalesP%' AND " & iContact.iContact.GetRolecipientString2("RoleID", -1) &
             IIf(Len(strCond) > 0, " WHERE " & strCond, "")

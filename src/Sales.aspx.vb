@@ -95,13 +95,14 @@ Public Class SalesHome
             rptActiveProjects.DataBind()
         End If
 
-        ' Pending list uses the same joins with negative display orders.
+        ' Pending list uses the same joins with negative display orders, and the pending count's
+        ' Sales module and sales-person roles.
         strSQL = "SELECT DISTINCT Top 5 P.ProjectID, tblPJTLookup.Description as Status FROM tblPJTProjects P " & _
             "INNER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = P.ProjectID " & _
-            "And ModName = 'iProject' AND Permission = " & 4 & " AND " & Session.Item("recipientstring") & _
+            "And ModName = 'Sales' AND Permission = " & 4 & " AND " & Session.Item("recipientstring") & _
             " LEFT OUTER JOIN tblPJTProjectRoles PR ON P.ProjectID = PR.ProjectID " & _
             "INNER JOIN tblPJTLookup ON P.Status = tblPJTLookup.LookupKey AND tblPJTLookup.LookupCat = 'Status' " & _
-            "WHERE (" & GetRolecipientString2("RoleID", -1) & _
+            "WHERE ((" & GetRolecipientString2("RoleID", -1) & " AND RoleType LIKE N'SalesP%')" & _
             "  OR EXISTS (SELECT TOP 1 LookupKey FROM tblPJTLookup WHERE LookupKey = 'ViewAll' AND LookupCat = 'ProjectSecSetting' AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID, "Description") & "))" & _
             " AND DispOrder < 0"
 
@@ -162,11 +163,11 @@ Public Class SalesHome
     Private Sub GenActiveCount()
         Dim iCount As Integer = ProjStatusCount("Active")
         If iCount <= 0 Then
-            litProjActive.Text = "You have currently no Pending Projects"
+            litProjActive.Text = "You have currently no Active Projects"
         ElseIf iCount <= 5 Then
-            litProjActive.Text = "There are " & iCount.ToString() & " Pending Projects."
+            litProjActive.Text = "There are " & iCount.ToString() & " Active Projects."
         Else
-            litProjActive.Text = "There are " & iCount.ToString() & " Pending Projects.<br>These are your top 5:"
+            litProjActive.Text = "There are " & iCount.ToString() & " Active Projects.<br>These are your top 5:"
         End If
     End Sub
     ''' <summary>

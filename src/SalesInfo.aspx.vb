@@ -49,17 +49,17 @@ Public Class SalesInfo
             dtr = dt.Rows(0)
             ' Values are shown as "$#,##0.00", e.g. 1234.5 as $1,234.50. Save reads this text back
             ' through IsNumeric and NZDec, so the format must stay parseable.
-            If IsNumeric(dtr("EstValue")) Then txtEstValue.Text = Format(dtr("EstValue"), "$#,##0.00")
-            If IsNumeric(dtr("DragOnSales")) Then txtDragOn.Text = Format(dtr("DragOnSales"), "$#,##0.00")
-            If IsDate(dtr("EstSaleClosure")) Then txtDateClosure.SelectedDate = CDate(Format(dtr("EstSaleClosure"), "d MMM yyyy"))
-            If Len(NZStr(dtr("Source"), "")) > 0 Then txtSource.Text = dtr("Source")
+            If IsNumeric(dtr("EstValue")) Then txtEstValue.Text = Format(dtr("EstValue"), "$#,##0.00") Else txtEstValue.Text = ""
+            If IsNumeric(dtr("DragOnSales")) Then txtDragOn.Text = Format(dtr("DragOnSales"), "$#,##0.00") Else txtDragOn.Text = ""
+            If IsDate(dtr("EstSaleClosure")) Then txtDateClosure.SelectedDate = CDate(Format(dtr("EstSaleClosure"), "d MMM yyyy")) Else txtDateClosure.SelectedDate = Nothing
+            If Len(NZStr(dtr("Source"), "")) > 0 Then txtSource.Text = dtr("Source") Else txtSource.Text = ""
             AssignDDLValue(dtr("EstSaleConfidence"), ddlConfidence, True, "", 0)
             dtr = Nothing
         End If
         'Get the remarks
         sSQL = "SELECT Remarks FROM tblPJTProjectJobs WHERE Job = N'' AND ProjectID = " & SQLQuotes(hProjectID.Value, DBType.DBStringN)
         sRemarks = NZStr(ExecSQLScalar(sSQL, 240, False, ""), "")
-        If Len(sRemarks) > 0 Then txtRemarks.Text = sRemarks
+        If Len(sRemarks) > 0 Then txtRemarks.Text = sRemarks Else txtRemarks.Text = ""
     End Sub
     Private Sub lbnSave_Click(sender As Object, e As EventArgs) Handles lbnSave.Click
         Me.Page.Validate()

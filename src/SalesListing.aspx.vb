@@ -274,7 +274,7 @@ Partial Public Class SalesListing
                         lbnAT.Text = "/" & NZInt(.Item("AT"), 0)
                         If IsDate(.Item("EventStartDate")) Then
                             litEventDate.Text = "<br>" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            lbnEvent.Text = NZStr(.Item("Event"), "")
+                            lbnEvent.Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
                             lbnEvent.Text = "(nil)"
                         End If
@@ -293,7 +293,7 @@ Partial Public Class SalesListing
                             Case 3 'Currency
                                 strAlign = "right" : strData = If(IsNumeric(drDT(0)("FieldData")), Format(NZDec(drDT(0)("FieldData"), 0), "$#,##0.00"), "&nbsp;")
                             Case Else '0/Text
-                                strAlign = "" : strData = NZStr(drDT(0)("FieldData"), "&nbsp;")
+                                strAlign = "" : strData = If(IsDBNull(drDT(0)("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(drDT(0)("FieldData"))))
                         End Select
                     Else
                         strAlign = "" : strData = "&nbsp;"

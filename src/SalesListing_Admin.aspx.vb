@@ -342,7 +342,7 @@ Public Class SalesListing_Admin
 
                         If IsDate(.Item("EventStartDate")) Then
                             litEventDate.Text = "<br>" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            CType(lbnEvent, LinkButton).Text = NZStr(.Item("Event"), "")
+                            CType(lbnEvent, LinkButton).Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
                             CType(lbnEvent, LinkButton).Text = "(nil)"
                         End If
@@ -386,7 +386,7 @@ Public Class SalesListing_Admin
 
                                 Case Else
                                     strColDirection = ""
-                                    strColData = NZStr(dr(0).Item("FieldData"), "&nbsp;")
+                                    strColData = If(IsDBNull(dr(0).Item("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(dr(0).Item("FieldData"))))
                             End Select
                         Else
                             strColDirection = ""

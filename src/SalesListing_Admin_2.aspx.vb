@@ -278,7 +278,7 @@ Partial Public Class SalesListing_Admin_2
         Dim strErr As String = String.Empty
 
         Try
-            FileLog2("SalesListing(Admin)2->fpsProjects_UpdateCommand->1 Line inside Try block,timestamp:" & Format(Date.Now, "ddMMMyyyy HH:mm:ss.ms"), 0)
+            FileLog2("SalesListing(Admin)2->fpsProjects_UpdateCommand->1 Line inside Try block,timestamp:" & Format(Date.Now, "ddMMMyyyy HH:mm:ss.fff"), 0)
             alDBCols = ViewState("DBCols")
             alUpdateSPs = ViewState("UpdateSPs")
             ' The command argument is the spread row being saved.

@@ -22,16 +22,16 @@ Public Class Search
         Dim key, strTop, strBottom As String
 
         If Not IsPostBack Then
-            ' expected parameters are tp & bp for iFrame URLs
-            If Request.QueryString("tp") <> "" Then frmTop.Attributes("src") = HttpUtility.UrlDecode(Request.QueryString("tp"))
-            If Request.QueryString("bp") <> "" Then frmBottom.Attributes("src") = HttpUtility.UrlDecode(Request.QueryString("bp"))
+            ' expected parameters are tp & bp for iFrame URLs, taken only when they stay on this site
+            If Request.QueryString("tp") <> "" AndAlso OnThisSite(HttpUtility.UrlDecode(Request.QueryString("tp"))) Then frmTop.Attributes("src") = HttpUtility.UrlDecode(Request.QueryString("tp"))
+            If Request.QueryString("bp") <> "" AndAlso OnThisSite(HttpUtility.UrlDecode(Request.QueryString("bp"))) Then frmBottom.Attributes("src") = HttpUtility.UrlDecode(Request.QueryString("bp"))
 
             strTop = frmTop.Attributes("src")
             strBottom = frmBottom.Attributes("src")
 
             ' allow each frame to have access to the URL of the other
-            frmTop.Attributes("src") &= "&bp=" & strBottom
-            frmBottom.Attributes("src") &= "&tp=" & strTop
+            frmTop.Attributes("src") &= "&bp=" & Server.UrlEncode(strBottom)
+            frmBottom.Attributes("src") &= "&tp=" & Server.UrlEncode(strTop)
 
             For Each key In Request.QueryString.Keys
                 Select Case key
@@ -44,10 +44,16 @@ Public Class Search
                 End Select
             Next
 
-            ' only use the FIRST question mark as a delimiter for the query string
-            frmTop.Attributes("src") = Replace(frmTop.Attributes("src"), "&", "?", 1, 1)
-            frmBottom.Attributes("src") = Replace(frmBottom.Attributes("src"), "&", "?", 1, 1)
+            ' the first "&" starts the query string, unless the URL already has one
+            If InStr(frmTop.Attributes("src"), "?") = 0 Then frmTop.Attributes("src") = Replace(frmTop.Attributes("src"), "&", "?", 1, 1)
+            If InStr(frmBottom.Attributes("src"), "?") = 0 Then frmBottom.Attributes("src") = Replace(frmBottom.Attributes("src"), "&", "?", 1, 1)
         End If
     End Sub
+
+    ' A frame URL on this site: relative, or with this request's scheme and host.
+    Private Function OnThisSite(ByVal Url As String) As Boolean
+        Dim u As Uri = Nothing
+        Return Uri.TryCreate(Request.Url, Url, u) AndAlso u.Scheme = Request.Url.Scheme AndAlso u.Authority = Request.Url.Authority
+    End Function
 
 End Class

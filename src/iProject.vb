@@ -384,6 +384,7 @@ ErrHandler:
             End If
         Catch ex As Exception
             FileLog2("iProject> CreateNewProjectAutoGenID_SP> ex.Message> " & ex.Message, 0)
+            strError &= "<li>Error creating project record! Please contact software support</li>"
             _CreateNewProjectAutoGenIDSP = ""
         End Try
 
@@ -401,6 +402,7 @@ ErrHandler:
 
         Catch ex As Exception
             FileLog2("iProject> _DeleteProject> ex.Message> " & ex.Message, 0)
+            strError &= "<li>Error deleting project record! Please contact software support</li>"
         End Try
     End Function
 
@@ -442,7 +444,7 @@ ErrHandler:
         Catch ex As Exception
             FileLog2("iProject->_GetProjectDetails3->ex.Message=" & ex.Message, 0)
         Finally
-            dt.Dispose()
+            If dt IsNot Nothing Then dt.Dispose()
         End Try
 
     End Sub
@@ -802,6 +804,7 @@ ErrHandler:
         Next
 
         ' Move selected table to the very end
+        If SelectedTableIndex = -1 Then Exit Sub
         Dim SelectedTable As HtmlControls.HtmlTable
         SelectedTable = panelNum.Controls(SelectedTableIndex)
         SelectedTable.Attributes("class") = "pnLastMTabs"
@@ -1115,7 +1118,7 @@ ErrHandler:
             ' -3: the project row exists and only its security failed, so another ID would make another project.
         Loop Until r > 0 Or r = -3 Or c >= 6
 
-        If c >= 6 Or r = -3 Then
+        If r <= 0 Then
             strError &= "Error creating project record.<br>"
         Else
             _CreateNewProjectAutoID = NewProjectID
@@ -1127,7 +1130,7 @@ ErrHandler:
 
         _DuplicateProject = ""
         Dim NewProjectID As String
-        Dim c As Integer
+        Dim c, r As Integer
 
         ' get project type and CRoleID
         Dim sqlPJT As String = "SELECT PJ.Type, P.CRoleID FROM tblPJTProjects P INNER JOIN tblPJTProjectJobs PJ ON P.ProjectID = PJ.ProjectID AND PJ.Job = '' AND P.ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN)
@@ -1166,9 +1169,10 @@ ErrHandler:
                 "INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) " & _
                 "SELECT " & SQLQuotes(NewProjectID, DBType.DBStringN) & ", ModName, Permission, Target FROM tblPJTProjectSecurity WHERE ProjectID = " & SQLQuotes(ProjectID, DBType.DBStringN)
 
-        Loop Until ExecSQLNonQuery(sqlPJT) > 0 Or c >= 6
+            r = ExecSQLNonQuery(sqlPJT)
+        Loop Until r > 0 Or c >= 6
 
-        If c >= 6 Then
+        If r <= 0 Then
             strError &= "Error creating project record.<br>"
         Else
             _DuplicateProject = NewProjectID
@@ -1198,7 +1202,8 @@ ErrHandler:
 
             _UpdateProject2 = ExecSQLNonQuery(sql)
         Else
-            _UpdateProject2 = 0
+            ' A status alone has no column to set here: it goes on to ChangeStatus below.
+            _UpdateProject2 = IIf(Status Is Nothing, 0, 1)
         End If
 
         Select Case _UpdateProject2

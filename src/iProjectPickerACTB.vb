@@ -145,7 +145,7 @@ Public Class iProjectPickerACTB
     Public Property ShowID() As Boolean
         Get
             On Error Resume Next
-            Return ViewState("ShowID")
+            If ViewState("ShowID") IsNot Nothing Then Return ViewState("ShowID")
             ShowID = True
         End Get
         Set(ByVal Value As Boolean)
@@ -422,9 +422,9 @@ Public Property PickerViewPHeight() As Integer
 
     End Sub
     Private Function PopUpQueryString() As String
-        ' The result sits inside a single-quoted JavaScript string. The closing "'+id.value+'"
-        ' splices in the textbox text at click time, e.g. "...&PName='+x_actb.value+'" sends
-        ' whatever is typed when the button is clicked.
+        ' The result sits inside a single-quoted JavaScript string. The closing
+        ' "'+encodeURIComponent(id.value)+'" splices in the textbox text, URL-escaped, at click
+        ' time, so "...&PName=" sends whatever is typed when the button is clicked.
         PopUpQueryString = _
             "tid=" & TextboxClientID & _
             "&hid=" & HiddenFieldClientID & _
@@ -432,8 +432,8 @@ Public Property PickerViewPHeight() As Integer
             "&shid=" & IIf(ShowID, 1, 0) & _
             "&cid=" & CookieID & _
                "&lid=" & hLID.ClientID & _
-            "&PName='+" & actb.Actb_ClientID & _
-            ".value+'"
+            "&PName='+encodeURIComponent(" & actb.Actb_ClientID & _
+            ".value)+'"
 
 
     End Function
@@ -464,7 +464,7 @@ Public Property PickerViewPHeight() As Integer
                 actb.strFrom = actb.strFrom & " INNER JOIN tblPJTProjectRoles PR ON PR.ProjectID = P.ProjectID AND " & GetRolecipientString2("PR.RoleID", -1)
         End Select
 
-        If Len(actb.strWhere) > 0 Then
+        If Len(actb.strWhere) > 0 And Type <> PickerType.PickAll Then
             actb.strWhere = actb.strWhere & " AND "
         End If
         ' These are the phase bands. Phase 0 counts as both a sale and a project, and phase 100 or

@@ -508,6 +508,8 @@ Public Class iProjectPickerTextBox
         ' Both and Title sort below ProjectID in DisplayType, so reordering that enum changes
         ' which branch runs.
         If Display < DisplayType.ProjectID Then
+            ' An ID that is not found leaves no text of an earlier project behind.
+            DispOutput = ""
             cmd = New SqlCommand("SELECT Title FROM vwPJTProjects WHERE (ProjectID=" & SQLQuotes(strProjectID, DBType.DBStringN) & ")", cn)
             cn.Open()
             dr = cmd.ExecuteReader(CommandBehavior.SingleRow)
@@ -530,6 +532,7 @@ Public Class iProjectPickerTextBox
 
         Exit_:
 
+        If cn IsNot Nothing Then cn.Close()
         dr = Nothing
         cmd = Nothing
         cn = Nothing
@@ -663,6 +666,7 @@ Public Class iProjectPickerTextBox
     End Function
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
+        MyBase.OnLoad(e)
 
         ' The display textbox is read-only, so a project can only be chosen through the window, a
         ' search or the clear button.
@@ -760,6 +764,7 @@ Public Class iProjectPickerTextBox
     End Sub
 
     Protected Overrides Sub OnInit(ByVal e As System.EventArgs)
+        MyBase.OnInit(e)
 
         EnsureChildControls()
         img.CausesValidation = False 'Priliminary test indicates that Search button will trigger entire page validators; if control is inside another usercontrol.

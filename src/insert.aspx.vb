@@ -88,7 +88,7 @@ Public Class NewProject
             dgRoles.DataSource = dt
             dgRoles.DataBind()
         Else
-            lblError.Text = Request.QueryString("PType") & " Roles are not configure properly."
+            lblError.Text = HttpUtility.HtmlEncode(Request.QueryString("PType")) & " Roles are not configure properly."
         End If
         dt = Nothing
     End Sub

@@ -112,6 +112,25 @@ Public Class J03_ListingTests
         End Try
     End Sub
 
+    ' Stored text (an event name, a text field) is shown as text, in the grid and in the sheet.
+    <Fact>
+    Public Sub StoredTextIsShownAsText()
+        Try
+            ExecSQLNonQuery(AddEvents & "UPDATE tblPJTEvents SET Event = 'Tea & cake' WHERE ContactID = 98002;" &
+                            "INSERT INTO tblPJTTypeFieldNames (ProjectType, FieldName) VALUES ('GEN', 'Spec\Notes');" &
+                            "INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES ('9801', '', 'Spec\Notes', 'Bring A&B', 1)")
+            Dim html As String = New Browser(81).GetPage("/iProject/Projects/SalesListing.aspx")
+            Assert.Contains(">Tea &amp; cake</a>", html)
+            Assert.Contains("<td>Bring A&amp;B</td>", html)
+            html = New Browser(82).GetPage("/iProject/Projects/SLADownload.aspx?Type=2&Status=&LID=81&SortBy=P.ProjectID")
+            Assert.Contains(">Tea &amp; cake<", html)
+            Assert.Contains("<td>Bring A&amp;B</td>", html)
+        Finally
+            ExecSQLNonQuery(DropEvents & "DELETE FROM tblPJTProjectData WHERE ProjectID = '9801' AND FieldName = 'Spec\Notes';" &
+                            "DELETE FROM tblPJTTypeFieldNames WHERE ProjectType = 'GEN' AND FieldName = 'Spec\Notes'")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PagesAnswerInUtf8AndKeepTypedText()
         Dim b As New Browser(81)

@@ -35,6 +35,8 @@ Public Class J04_DownloadTests
         ' A sort column that is not a plain column name falls back to the project ID
         html = b.GetPage("/iProject/Projects/SLDownload.aspx?Type=2&Status=QTD&SortBy=Title%3BDROP&SortDir=+DESC")
         Assert.Equal(3, Regex.Matches(html, "<tr><td>98\d\d</td>").Count)
+        ' A status alone is enough: the type is not read then.
+        Assert.Equal(3, Regex.Matches(b.GetPage("/iProject/Projects/SLDownload.aspx?Status=QTD&Type="), "<tr><td>98\d\d</td>").Count)
     End Sub
 
     <Fact>

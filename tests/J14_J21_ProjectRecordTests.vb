@@ -106,6 +106,10 @@ Public Class ProjectRecordTests
         Assert.Equal(intLogs + 1, Count("tblPJTStatusLog WHERE ProjectID = 'I10-N' AND Status = 'PRS' AND CreatedBy = 2"))
         ' A project without a client loads too.
         Assert.Contains("value=""Zircon Bulk 9950""", New Browser(1).GetPage("/iProject/Projects/PJTMain2.aspx?PID=9950"))
+        ' A stored title with a line break stays inside the string of the title script, on both pages.
+        ExecSQLNonQuery("UPDATE tblPJTProjects SET Title = @p0 WHERE ProjectID = 'I10-N'", Params:={strTitle & vbLf & "line 2"})
+        Assert.Contains("SetPageTitle(""" & strTitle & "\nline 2"")", b.GetPage("/iProject/Projects/PJTMain2.aspx?PID=I10-N"))
+        Assert.Contains("SetPageTitle(""" & strTitle & "\nline 2"")", b.GetPage("/iProject/Projects/PJTMain.aspx?PID=I10-N"))
     End Sub
 
     <Fact>
@@ -180,6 +184,13 @@ Public Class ProjectRecordTests
         Assert.Contains("value=""$1,500.00"" name=""txtEstValue""", b.Html)
         Assert.Equal(1, Count(strSaved & " AND P.EstValue = 1500 AND P.DragOnSales = 1234.5 AND P.EstSaleClosure = '2020-03-03'" &
                               " AND P.Source = 'Fair' AND P.EstSaleConfidence = 75", strRemarks))
+
+        ' Revert shows the stored values again, empty ones too.
+        ExecSQLNonQuery("UPDATE tblPJTProjects SET Source = NULL, DragOnSales = NULL WHERE ProjectID = 'I10-S'")
+        b.PostBack("__EVENTTARGET", "lbnRevert", "txtDragOn", "5", "txtSource", "Typed", "txtRemarks", "Typed")
+        Assert.DoesNotContain("value=""5"" name=""txtDragOn""", b.Html)
+        Assert.DoesNotContain("Typed", b.Html)
+        Assert.Contains(strRemarks, b.Html)
     End Sub
 
     <Fact>

@@ -142,6 +142,13 @@ Public Class NotifyTests
                           b.GetPage("/iProject/Projects/PJTNotifyMsg_I.aspx?PID=9001&CurStatusTxt=Quoted"))
         Assert.StartsWith("You do not have permission to access this page for ProjectID 9401",
                           b.GetPage("/iProject/Projects/PJTNotifyMsg_C.aspx?PID=9401&CurStatusTxt=Quoted"))
+        ' The right is checked on a postback too: a page the consultant opened, posted back by this login.
+        Dim c As New Browser(41)
+        For Each strPage As String In {"PJTNotifyMsg", "PJTNotifyMsg_C", "PJTNotifyMsg_I"}
+            c.GetPage("/iProject/Projects/" & strPage & ".aspx?PID=9401&CurStatus=QTD&CurStatusTxt=Quoted")
+            b.Html = c.Html : b.Url = c.Url
+            Assert.StartsWith("You do not have permission to access this page for ProjectID 9401", b.PostBack("btnEmailMe", "Send to me only"))
+        Next
     End Sub
 
 End Class

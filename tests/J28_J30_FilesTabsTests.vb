@@ -47,15 +47,21 @@ Public Class FilesTabsTests
         Assert.False(IO.File.Exists(strStored))
     End Sub
 
-    ' The first upload ties the new nugget to the project only with Edit rights; the overdue notice needs an overdue invoice.
+    ' The files need the View right on the project; the first upload ties the new nugget to the project only with
+    ' Edit rights; the overdue notice needs an overdue invoice.
     <Fact>
-    Public Sub J28_FirstUploadNeedsEditRightsAndNoticeNeedsAnOverdueInvoice()
+    Public Sub J28_FilesNeedViewRightsFirstUploadNeedsEditAndNoticeNeedsAnOverdueInvoice()
+        Dim strHtml As String = New Browser(4).GetPage("/iProject/Projects/PJTFiles2.aspx?PID=9401")
+        Assert.Contains("You do not have permission to view this record.", strHtml)
+        Assert.DoesNotContain("outstanding invoices", strHtml)
+        Assert.DoesNotContain("qafAdd", strHtml)
+
         Dim b As New Browser(3)
-        b.GetPage("/iProject/Projects/PJTFiles.aspx?PID=9402")
+        b.GetPage("/iProject/Projects/PJTFiles.aspx?PID=9001")
         b.PostFile("qafAdd$fuFile", "viewer.txt", "not mine", "qafAdd$btnUpload", "Upload")
         Assert.Contains("You do not have sufficient permission to edit the record.", b.Html)
-        Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = '9402' AND InfoID IS NULL"))
-        Assert.DoesNotContain("viewer.txt", b.GetPage("/iProject/Projects/PJTFiles.aspx?PID=9402"))
+        Assert.Equal(1, Count("tblPJTProjects WHERE ProjectID = '9001' AND InfoID IS NULL"))
+        Assert.DoesNotContain("viewer.txt", b.GetPage("/iProject/Projects/PJTFiles.aspx?PID=9001"))
 
         Assert.DoesNotContain("outstanding invoices", New Browser(41).GetPage("/iProject/Projects/PJTFiles2.aspx?PID=9402"))
     End Sub

@@ -64,8 +64,8 @@ Public Class PickerTests
     Private Const Popup As String = "/iProject/Pickers/Search.aspx?tid=t&hid=h&disp=0&cid=c&Phase=All"
 
     ' The two frame addresses Search.aspx builds (search bar, result list).
-    Private Shared Function Frames(ByVal b As Browser) As String()
-        Return Regex.Matches(b.GetPage(Popup), "<iframe[^>]*src=""([^""]+)""").Cast(Of Match)().Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToArray()
+    Private Shared Function Frames(ByVal b As Browser, Optional ByVal Path As String = Popup) As String()
+        Return Regex.Matches(b.GetPage(Path), "<iframe[^>]*src=""([^""]+)""").Cast(Of Match)().Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToArray()
     End Function
 
     <Fact>
@@ -76,6 +76,10 @@ Public Class PickerTests
             Dim strFrames() As String = Frames(b)
             Assert.Equal("GeneralCRM_LSPicker.aspx?bp=LSResult.aspx&tid=t&hid=h&disp=0&cid=c&Phase=All", strFrames(0))
             Assert.Equal("LSResult.aspx?tp=GeneralCRM_LSPicker.aspx&tid=t&hid=h&disp=0&cid=c&Phase=All", strFrames(1))
+            ' A frame address with its own query string stays whole, in its frame and in the other's; another site's is not framed.
+            Dim strGiven() As String = Frames(b, "/iProject/Pickers/Search.aspx?tid=t&tp=" & WebUtility.UrlEncode("GeneralCRM_LSPicker.aspx?gsid=0&sid=2") & "&bp=" & WebUtility.UrlEncode("http://example.test/list.aspx"))
+            Assert.Equal("GeneralCRM_LSPicker.aspx?gsid=0&sid=2&bp=LSResult.aspx&tid=t", strGiven(0))
+            Assert.Equal("LSResult.aspx?tp=GeneralCRM_LSPicker.aspx%3fgsid%3d0%26sid%3d2&tid=t", strGiven(1))
 
             b.GetPage("/iProject/Pickers/" & strFrames(0))
             Assert.Contains("alert('Please select a search criteria to perform search')", b.PostBack("btnSearch", "Search"))
@@ -191,7 +195,7 @@ Public Class PickerTests
             ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET TagName = NULL WHERE ProjectID LIKE 'T12%'")
             Dim b As New Browser(PK)
             Const Suggest As String = "/iProject/Pickers/TestPicker.aspx?__ACTB=test%24actb&__ACTBQ="
-            Assert.Equal("[{""Txt"":""Kappa One, Kite Co"",""Val"":""T12A""},{""Txt"":""Kappa Two, Kite Co"",""Val"":""T12B""}]", b.GetPage(Suggest & "Kappa"))
+            Assert.Equal("[{""Txt"":""Kappa One, Kite Co (T12A)"",""Val"":""T12A""},{""Txt"":""Kappa Two, Kite Co (T12B)"",""Val"":""T12B""}]", b.GetPage(Suggest & "Kappa"))
             Assert.Equal("[]", b.GetPage(Suggest & "Zzz"))
             Assert.Equal("[]", New Browser(3).GetPage(Suggest & "Kappa"))
 
@@ -258,7 +262,7 @@ Public Class PickerTests
             Assert.Contains("{""Text"":""T12A Kappa One - Kite Co"",""Value"":""T12A""}", fnList("GetCurActiveSales", "Kappa", 0))
             Assert.Equal("T12A", T12In(fnList("GetCurActiveSales", "Kappa", 0)))
             Assert.Equal("T12B", T12In(fnList("GetCurActiveProjects", "Kappa", 0)))
-            Assert.Equal("T12A,T12B,T12C,T12D", T12Set(fnList("GetCurActiveSalesProjects", "Kappa", 0)))
+            Assert.Equal("T12A,T12B", T12Set(fnList("GetCurActiveSalesProjects", "Kappa", 0)))
             Assert.Equal("T12C,T12D", T12In(fnList("GetAllSalesProjects", "Kappa T12", 2)))
             Assert.Equal("T12B", T12In(fnList("GetAllSalesProjects", "Kite Two", 0)))
             Assert.Equal("{""d"":[]}", fnList("GetAllSalesProjects", " ", 0))

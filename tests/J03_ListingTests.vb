@@ -119,12 +119,13 @@ Public Class J03_ListingTests
             ExecSQLNonQuery(AddEvents & "UPDATE tblPJTEvents SET Event = 'Tea & cake' WHERE ContactID = 98002;" &
                             "INSERT INTO tblPJTTypeFieldNames (ProjectType, FieldName) VALUES ('GEN', 'Spec\Notes');" &
                             "INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES ('9801', '', 'Spec\Notes', 'Bring A&B', 1)")
-            Dim html As String = New Browser(81).GetPage("/iProject/Projects/SalesListing.aspx")
-            Assert.Contains(">Tea &amp; cake</a>", html)
-            Assert.Contains("<td>Bring A&amp;B</td>", html)
-            html = New Browser(82).GetPage("/iProject/Projects/SLADownload.aspx?Type=2&Status=&LID=81&SortBy=P.ProjectID")
-            Assert.Contains(">Tea &amp; cake<", html)
-            Assert.Contains("<td>Bring A&amp;B</td>", html)
+            For Each strPage As String In {"81 SalesListing.aspx", "81 PJTListing.aspx?Type=Sales", "81 PLDownload.aspx?Type=2&Status=",
+                                           "82 SalesListing(Admin).aspx?Type=Sales&LID=81", "82 PJTListing(Admin).aspx?Type=Sales&LID=81",
+                                           "82 SLADownload.aspx?Type=2&Status=&LID=81", "82 PLADownload.aspx?Type=2&Status=&LID=81"}
+                Dim html As String = New Browser(CInt(strPage.Split(" "c)(0))).GetPage("/iProject/Projects/" & strPage.Split(" "c)(1))
+                Assert.Contains(">Tea &amp; cake<", html)
+                Assert.Contains("<td>Bring A&amp;B</td>", html)
+            Next
         Finally
             ExecSQLNonQuery(DropEvents & "DELETE FROM tblPJTProjectData WHERE ProjectID = '9801' AND FieldName = 'Spec\Notes';" &
                             "DELETE FROM tblPJTTypeFieldNames WHERE ProjectType = 'GEN' AND FieldName = 'Spec\Notes'")

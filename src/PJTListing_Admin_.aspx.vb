@@ -77,7 +77,7 @@ Partial Class PJTListing_Admin
 
         Dim drNew As DataRow
         Dim dt As DataTable
-        Dim strSQL, strMyROle As String
+        Dim strSQL, strMyRoles As String
 
         Dim strJoin As String = String.Empty
         If NZInt(ViewState("LID")) > 0 Then strJoin = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND " + GenerateRolecipientString2(ViewState("LID"), "R.RoleID")
@@ -85,9 +85,9 @@ Partial Class PJTListing_Admin
         If NZInt(ViewState("LID")) <> GetCurrentLoginID() Then
             strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " + SQLQuotes("iProject", DBType.DBStringN) + " AND Permission = " & CInt(Permission.View) & " AND " + GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target") & _
                 " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND " + GetRolecipientString2("MyRole.RoleID")
-            strMyROle = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
+            strMyRoles = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
         Else
-            strMyROle = ""
+            strMyRoles = ""
         End If
 
         strSQL = "SELECT Count(DISTINCT P.ProjectID) AS ProjectCount, L.LookupKey as StatusKey, L.Description as Status, L.DispOrder" & _
@@ -96,7 +96,7 @@ Partial Class PJTListing_Admin
                 IIf(Len(txtFilter.Text) > 0, " INNER JOIN tblPJTLookup LKPT ON J.Type = LKPT.LookupKey AND LKPT.LookupCat = N'ProjectType' AND LKPT.Description LIKE " + SQLQuotes(txtFilter.Text & "%", DBType.DBStringN), "")) & _
             strJoin & _
             ") RIGHT OUTER JOIN tblPJTLookup L ON P.Status = L.LookupKey" & _
-             strMyROle & _
+             strMyRoles & _
             " WHERE L.LookupCat = 'Status'" & _
              getTypeCond(ViewState("Type"), "L") & _
             " GROUP BY L.LookupKey, L.Description, L.DispOrder" & _
@@ -375,14 +375,14 @@ Partial Class PJTListing_Admin
                     End With
                 End If
 
-                Dim drODItem As DataRow
+                Dim drODHeader As DataRow
                 Dim strODAlign, strODData As String
                 For i As Integer = 0 To dtODHeader.Rows.Count - 1
-                    drODItem = dtODHeader.Rows(i)
+                    drODHeader = dtODHeader.Rows(i)
                     drODArray = dtODItem.Select("ProjectID = " & SQLQuotes(e.Item.DataItem("ProjectID"), DBType.DBString) & _
-                                                    " AND FieldName = " + SQLQuotes(drODItem("FieldName"), DBType.DBString))
+                                                    " AND FieldName = " + SQLQuotes(drODHeader("FieldName"), DBType.DBString))
                     If drODArray.Length > 0 Then
-                        Select Case NZInt(drODItem.Item("FieldType"), 0)
+                        Select Case NZInt(drODHeader.Item("FieldType"), 0)
                             Case iProject.FieldType.FTDate
                                 strODAlign = "right"
                                 If IsDate(drODArray(0)("FieldData")) Then

@@ -53,15 +53,15 @@ Public Class SalesFunnel_Admin
     End Sub
     Private Sub LoadData()
         Dim strSQL As String, strJobTypeCond As String, strInnerJoinTblAlternative As String, strSecurityCond As String, strRoleTypeCond As String
-        Dim strStaffsFilter As String, strFilterName As String = String.Empty
+        Dim strStaffsFilter As String, strModNameCond As String = String.Empty
         strJobTypeCond = getTypeCond(CType(ViewState("Type"), FunnelType), "L", False)
         ' Non-Productions funnels count only sales-person roles and check security under the Sales
         ' module. Productions checks it under iProject.
         If CInt(ViewState("Type")) <> FunnelType.Productions Then
             strRoleTypeCond = " AND R.RoleType LIKE 'SalesP%'"
-            strFilterName = " AND ModName = " & SQLQuotes("Sales", DBType.DBStringN)
+            strModNameCond = " AND ModName = " & SQLQuotes("Sales", DBType.DBStringN)
         Else
-            strFilterName = " AND ModName = " & SQLQuotes("iProject", DBType.DBStringN)
+            strModNameCond = " AND ModName = " & SQLQuotes("iProject", DBType.DBStringN)
         End If
         If Len(ddlStaffs.SelectedValue) > 0 Then _
             strStaffsFilter = iContact.iContact.GenerateRolecipientString2(CInt(ddlStaffs.SelectedValue), "RoleID", -1, Nothing)
@@ -76,7 +76,7 @@ Public Class SalesFunnel_Admin
         If modData.NZInt(ddlStaffs.SelectedValue, 0) <> IGWebAppSecure.Main.GetCurrentLoginID() Then
             ' The role-type condition is retargeted to the MyRole alias. It is empty for
             ' Productions.
-            strInnerJoinTblAlternative = strInnerJoinTblAlternative & " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID" & strFilterName & " AND Permission = " & IGWebAppSecure.Permission.RW & " AND " & IGWebAppSecure.Main.GenerateRecipientQueryStringForLoginID(IGWebAppSecure.Main.GetCurrentLoginID, "Target") & " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job" & Replace(strRoleTypeCond, "R.RoleType", "MyRole.RoleType") & " AND " & iContact.iContact.GetRolecipientString2("MyRole.RoleID", -1)
+            strInnerJoinTblAlternative = strInnerJoinTblAlternative & " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID" & strModNameCond & " AND Permission = " & IGWebAppSecure.Permission.RW & " AND " & IGWebAppSecure.Main.GenerateRecipientQueryStringForLoginID(IGWebAppSecure.Main.GetCurrentLoginID, "Target") & " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job" & Replace(strRoleTypeCond, "R.RoleType", "MyRole.RoleType") & " AND " & iContact.iContact.GetRolecipientString2("MyRole.RoleID", -1)
             strSecurityCond = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
         End If
         ' The MaxCount subquery repeats the outer query's joins and filters, so bars are scaled

@@ -270,7 +270,7 @@ Partial Public Class SalesListing_Admin_2
     Private Sub fpsProjects_UpdateCommand(ByVal sender As Object, _
                                        ByVal e As FarPoint.Web.Spread.SpreadCommandEventArgs) _
                                        Handles fpsProjects.UpdateCommand
-        Dim intSpreadRow As Integer = 0, intDBRow As Integer = 0
+        Dim intSpreadRow As Integer = 0, intLastColumn As Integer = 0
         Dim strSQL As String = String.Empty, strDBCol As String = String.Empty, strKeyID As String = String.Empty
         Dim strDBVal As String = String.Empty
         Dim alDBCols As New ArrayList, alUpdateSPs As New ArrayList
@@ -284,9 +284,9 @@ Partial Public Class SalesListing_Admin_2
             ' The command argument is the spread row being saved.
             intSpreadRow = e.CommandArgument
 
-            intDBRow = e.EditValues.Count - 1
+            intLastColumn = e.EditValues.Count - 1
 
-            For intCurrentColumn As Integer = 0 To intDBRow
+            For intCurrentColumn As Integer = 0 To intLastColumn
                 ' Only cells the user changed are saved. Each one runs its own column's procedure,
                 ' so one row edit can execute several procedures.
                 If Not e.EditValues(intCurrentColumn) Is FpSpread.Unchanged Then

@@ -143,14 +143,11 @@ Public Class TemplateSecurity
 
     Private Function UpdateSecurity(ByVal ModName As String, ByVal CurPermission As Permission, ByVal NewTarget As String) As Integer
         Dim strSQL As String
-        Dim intRet As Integer
         strSQL = "UPDATE tblPJTTemplateSecurity SET Target = " & SQLQuotes(NewTarget, DBType.DBStringN) & " " & _
                "WHERE TemplateID = " & SQLQuotes(ddlSecTemplate.SelectedValue, DBType.DBStringN) & _
                " AND ModName = " & SQLQuotes(ModName, DBType.DBStringN) & _
                " AND Permission = " & CurPermission
-        intRet = ExecSQLNonQuery(strSQL, 240, False, "")
-
-        Return intRet
+        Return ExecSQLNonQuery(strSQL, 240, False, "")
     End Function
 
     Private Function InsertDgSecurity(ByVal dg As DataGrid, ByVal ModName As String) As Boolean
@@ -183,7 +180,6 @@ Public Class TemplateSecurity
 
     Private Function InsertSecurity(ByVal ModName As String, ByVal CurPermission As Permission, ByVal NewTarget As String) As Integer
         Dim strSQL As String
-        Dim intRet As Integer
 
         ' The new rows use the Save As name as their TemplateID, not the selected template.
         strSQL = "INSERT INTO tblPJTTemplateSecurity (TemplateID, ModName, Permission, Target) " &
@@ -192,14 +188,12 @@ Public Class TemplateSecurity
                ", " & CurPermission & _
                ", " & SQLQuotes(NewTarget, DBType.DBStringN) & _
                ")"
-        intRet = ExecSQLNonQuery(strSQL, 240, False, "")
-
-        Return intRet
+        Return ExecSQLNonQuery(strSQL, 240, False, "")
     End Function
 
     Private Sub TemplateInsertUpdate()
         Dim dgModName As DataGridItem
-        Dim dgModPermission As DataGridItem
+        Dim dgModRow As DataGridItem
         Dim blnRetVal As Boolean
 
         ' A name longer than 20 characters is rejected before any row is written.
@@ -224,9 +218,9 @@ Public Class TemplateSecurity
                     ddlSecTemplate.SelectedValue = ddlSecTemplate.Items.FindByValue(hNewTemplateName.Value).Value
                     hNewTemplateName.Value = ""
                 End If
-                For Each dgModPermission In dgProjectSec.Items
-                    If Not UpdateDgSecurity(CType(dgModPermission.FindControl("dgModPermission"), DataGrid), _
-                                            dgProjectSec.DataKeys(dgModPermission.ItemIndex)) Then
+                For Each dgModRow In dgProjectSec.Items
+                    If Not UpdateDgSecurity(CType(dgModRow.FindControl("dgModPermission"), DataGrid), _
+                                            dgProjectSec.DataKeys(dgModRow.ItemIndex)) Then
                         blnRetVal = False
                     End If
                 Next

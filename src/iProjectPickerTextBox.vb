@@ -706,7 +706,7 @@ Public Class iProjectPickerTextBox
         Dim str As String = String.Empty
         Dim i As Integer
         Dim strFLD As String
-        Dim ret As String
+        Dim strSQL As String
         ' Field is pipe-delimited. Each part goes through MakeFieldNameSafe and is rejoined, so
         ' "Title|Client" stays in that form for GetStrWhere and the GROUP BY.
         Dim fld() As String = Split(Field, "|")
@@ -746,8 +746,8 @@ Public Class iProjectPickerTextBox
             ExecSQLNonQuery("DELETE FROM tblPJTShortlist WHERE LoginID = " & GetCurrentLoginID() & " AND (SearchID > 0 OR SearchID = -1)", 240, False, "")
             ' Only projects this login can see get inserted: either a ViewPJTDetl security row or
             ' a project role must join (PR or PS not null). Each insert is tagged with SearchID 1.
-            ret = "INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) SELECT " & GetCurrentLoginID() & ", vwPJTProjects.ProjectID, 1 FROM vwPJTProjects LEFT OUTER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = vwPJTProjects.ProjectID AND ModName = 'iProject' AND Permission = " & skPJTPermission.ViewPJTDetl & " AND " & HttpContext.Current.Session("recipientstring") & " LEFT OUTER JOIN tblPJTProjectRoles PR ON PR.ProjectID = vwPJTProjects.ProjectID AND " & iContact.iContact.GetRolecipientString2("PR.RoleID", -1) & " WHERE (PR.ProjectID IS NOT NULL OR PS.ProjectID IS NOT NULL) AND " & str
-            i = ExecSQLNonQuery(ret, 240, False, "")
+            strSQL = "INSERT INTO tblPJTShortlist (LoginID, ProjectID, SearchID) SELECT " & GetCurrentLoginID() & ", vwPJTProjects.ProjectID, 1 FROM vwPJTProjects LEFT OUTER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = vwPJTProjects.ProjectID AND ModName = 'iProject' AND Permission = " & skPJTPermission.ViewPJTDetl & " AND " & HttpContext.Current.Session("recipientstring") & " LEFT OUTER JOIN tblPJTProjectRoles PR ON PR.ProjectID = vwPJTProjects.ProjectID AND " & iContact.iContact.GetRolecipientString2("PR.RoleID", -1) & " WHERE (PR.ProjectID IS NOT NULL OR PS.ProjectID IS NOT NULL) AND " & str
+            i = ExecSQLNonQuery(strSQL, 240, False, "")
             ' Exactly one match selects it directly. Setting ProjectID refreshes the display and
             ' the linked textbox, and the login's shortlist rows are then removed. Zero or several
             ' matches open the search window instead, with gsid=1.

@@ -36,14 +36,10 @@ Public Class PJTFiles
     End Sub
 
     Private Sub LoadData()
-        Dim qaf As QuickAttachFile
-        Dim LinkFileID As Integer
         Dim sSecurity As String
 
-        qaf = qafAdd
-        qaf.InfoID = NZInt(ExecSQLScalar("SELECT InfoID FROM tblPJTProjects WHERE ProjectID = " & SQLQuotes(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), DBType.DBStringN)), 0)
-        LinkFileID = qafAdd.InfoID
-        sSecurity = "SELECT InfoID FROM tblKBNuggetSecurity WHERE (" & HttpContext.Current.Session("RecipientString") & ") AND (Permission = 4) AND InfoID =" & LinkFileID
+        qafAdd.InfoID = NZInt(ExecSQLScalar("SELECT InfoID FROM tblPJTProjects WHERE ProjectID = " & SQLQuotes(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), DBType.DBStringN)), 0)
+        sSecurity = "SELECT InfoID FROM tblKBNuggetSecurity WHERE (" & HttpContext.Current.Session("RecipientString") & ") AND (Permission = 4) AND InfoID =" & qafAdd.InfoID
         LoadFIDG()
     End Sub
 

@@ -37,8 +37,7 @@ Public Class PJTFiles2
 
     Private Sub LoadData()
         qafAdd.InfoID = NZInt(ExecSQLScalar("SELECT InfoID FROM tblPJTProjects WHERE ProjectID = " & SQLQuotes(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), DBType.DBStringN), 240, False, ""), 0)
-        Dim Rec As Int32 = qafAdd.InfoID
-        Dim sSQL As String = ("SELECT InfoID FROM tblKBNuggetSecurity WHERE (" & HttpContext.Current.Session("RecipientString") & ") AND (Permission = 4) AND InfoID =" & Rec)
+        Dim sSQL As String = ("SELECT InfoID FROM tblKBNuggetSecurity WHERE (" & HttpContext.Current.Session("RecipientString") & ") AND (Permission = 4) AND InfoID =" & qafAdd.InfoID)
         If InStr(NZStr(HttpContext.Current.Session("RecipientString"), ""), "Customer") < 1 Then
             dgFiles.Columns(5).Visible = True
             dgFiles.Columns(6).Visible = True
@@ -67,15 +66,15 @@ Public Class PJTFiles2
             dgFiles.DataSource = dtFiles
             dgFiles.DataBind()
             If IsPostBack Then
-                Dim catoutput As String = String.Empty
+                Dim sSummary As String = String.Empty
                 For Each drFile As DataRow In dtFiles.Rows
-                    catoutput &= ", " & drFile("FileName")
+                    sSummary &= ", " & drFile("FileName")
                     If Len(NZStr(drFile("Details"), "")) > 0 Then
-                        catoutput &= " (" & NZStr(drFile("Details"), "") & ")"
+                        sSummary &= " (" & NZStr(drFile("Details"), "") & ")"
                     End If
                 Next
                 Dim ProjTitle As String = NZStr(ExecSQLScalar("SELECT CASE WHEN LEN(Title) > 87 - LEN(ProjectID) THEN LEFT(Title,84 - LEN(ProjectID)) + '...' ELSE Title END + ' (' + ProjectID + ')' FROM tblPJTProjects WHERE ProjectID = " & SQLQuotes(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), DBType.DBStringN), 240, False, ""), "")
-                UpdateNugget(qafAdd.InfoID, "Files for " & ProjTitle, ProjTitle, Mid(catoutput, 3, 1500), lblError.Text)
+                UpdateNugget(qafAdd.InfoID, "Files for " & ProjTitle, ProjTitle, Mid(sSummary, 3, 1500), lblError.Text)
             End If
         End If
     End Sub
@@ -89,12 +88,12 @@ Public Class PJTFiles2
     Private Sub dgFiles_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles dgFiles.ItemCommand
         Select Case e.CommandName
             Case "Download"
-                Dim FileID As Integer = CInt(NZInt(e.CommandArgument, 0))
+                Dim FileID As Integer = NZInt(e.CommandArgument, 0)
                 DownloadFile(FileID, False, "")
             Case "Delete"
                 Dim FileDetails As String() = Split(NZStr(e.CommandArgument, ""), "|")
-                Dim Rec As Integer = CType(FileDetails(0), Integer)
-                DelNuggetFile(Rec, CType(FileDetails(1), Integer), "")
+                Dim InfoID As Integer = CType(FileDetails(0), Integer)
+                DelNuggetFile(InfoID, CType(FileDetails(1), Integer), "")
                 LoadFIDG()
         End Select
     End Sub

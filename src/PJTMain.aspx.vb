@@ -136,8 +136,7 @@ Partial Class PJTMain
 
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
         Dim NewType As String = IIf(hTypeChanged.Value <> ddlType.SelectedIndex, ddlType.SelectedValue, "")
-        Dim Retval As Integer = UpdateProject5(PID, txtTitle.Text, ddlType.SelectedValue, lblCustName.Text, hfCRoleID.Value, Nothing, txtRemarks.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, lblError.Text)
-        If Retval > 0 Then
+        If UpdateProject5(PID, txtTitle.Text, ddlType.SelectedValue, lblCustName.Text, hfCRoleID.Value, Nothing, txtRemarks.Text, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, lblError.Text) > 0 Then
             If hScript.Value <> "" Then
                 '++Inform users involved for reassigning of tasks
                 Me.ClientScript.RegisterClientScriptBlock(Me.GetType, "doscript", "<script>" & hScript.Value & "</script>")
@@ -158,8 +157,8 @@ Partial Class PJTMain
         Dim SQL As String = "DECLARE @Tags TABLE (TagName nvarchar(50) PRIMARY KEY); INSERT INTO @Tags (TagName) SELECT DISTINCT TagName FROM tblCtcRoleTags T INNER JOIN tblCtcRoles R ON T.RoleID=R.RoleID INNER JOIN tblCtcPersons P ON R.PersonID=P.PersonID WHERE P.LoginID=" & GetCurrentLoginID() & "; " &
         "SELECT DISTINCT CHARINDEX('\',PD.FieldName) AS SlashPos, PD.FieldName, PD.FieldData, FN.FieldType, ISNULL(FN.DefaultValueURL,'') AS DefaultValueURL, ISNULL(FNSE.FieldName,'') AS CanEdit, PD.FieldName AS FullFieldName, FN.DispOrder FROM tblPJTProjectData PD" & _
         " INNER JOIN tblPJTFieldNames FN ON PD.FieldName = FN.FieldName" & _
-          " INNER JOIN tblPJTFieldNamesSecurity FNSV ON FN.FieldName = FNSV.FieldName AND FNSV.Permission = " & 4 & " AND FNSV.TagName IN (SELECT TagName FROM @Tags)" & _
-        " LEFT OUTER JOIN tblPJTFieldNamesSecurity FNSE ON FN.FieldName = FNSE.FieldName AND FNSE.Permission = " & 2 & " AND FNSE.TagName IN (SELECT TagName FROM @Tags)" & _
+          " INNER JOIN tblPJTFieldNamesSecurity FNSV ON FN.FieldName = FNSV.FieldName AND FNSV.Permission = " & Permission.View & " AND FNSV.TagName IN (SELECT TagName FROM @Tags)" & _
+        " LEFT OUTER JOIN tblPJTFieldNamesSecurity FNSE ON FN.FieldName = FNSE.FieldName AND FNSE.Permission = " & Permission.Edit & " AND FNSE.TagName IN (SELECT TagName FROM @Tags)" & _
         " WHERE PD.ProjectID = " & SQLQuotes(PID, DBType.DBStringN) & _
          " AND PD.Job = ''" & _
          " ORDER BY FN.DispOrder, CHARINDEX('\',PD.FieldName) DESC, PD.FieldName"
@@ -315,7 +314,7 @@ Partial Class PJTMain
             If dgi.FindControl("lblData").Visible = False Then
                 ValidValue = True
                 tmpStr = ""
-                tmpInt = CInt(NZInt(dgi.Cells(2).Text, 0))
+                tmpInt = NZInt(dgi.Cells(2).Text, 0)
                 FieldName = NZStr(dgField.DataKeys(dgi.ItemIndex), "")
                 Select Case tmpInt
                     Case DataField.FieldType.ftDate

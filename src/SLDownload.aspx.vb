@@ -190,7 +190,7 @@ Partial Public Class SLDownload
                 Dim litEventDate As Literal = CType(e.Item.FindControl("litEventDate"), Literal)
                 Dim litOD As Literal = CType(e.Item.FindControl("litOD"), Literal)
                 ' If several rows match, only the first one is shown.
-                Dim drcETItem() As DataRow = dtETItem.Select("ProjectID = " & SQLQuotes(NZStr(CType(e.Item.DataItem, Object)("ProjectID"), ""), DBType.DBString))
+                Dim drcETItem() As DataRow = dtETItem.Select("ProjectID = " & SQLQuotes(NZStr(e.Item.DataItem("ProjectID"), ""), DBType.DBString))
                 Dim intR As Integer
 
                 '   Peeps
@@ -215,26 +215,26 @@ Partial Public Class SLDownload
                 For intR = 0 To dtODHeader.Rows.Count - 1
                     With dtODHeader.Rows(intR)
                         Dim strAlign, strData As String
-                        Dim drcODItem() As DataRow = dtODItem.Select("ProjectID = " & SQLQuotes(CType(e.Item.DataItem, Object)("ProjectID"), DBType.DBString) & " AND FieldName = " & SQLQuotes(CType(.Item("FieldName"), Object), DBType.DBString))
+                        Dim drcODItem() As DataRow = dtODItem.Select("ProjectID = " & SQLQuotes(e.Item.DataItem("ProjectID"), DBType.DBString) & " AND FieldName = " & SQLQuotes(.Item("FieldName"), DBType.DBString))
                         If drcODItem.Length > 0 Then
                             ' A date or number that does not parse gives a blank cell rather than
                             ' an error.
                             Select Case NZInt(.Item("FieldType"), 0)
-                                Case 1  '   Date
+                                Case iProject.FieldType.FTDate  '   Date
                                     strAlign = "right"
                                     If IsDate(drcODItem(0)("FieldData")) Then
                                         strData = Format(CDate(drcODItem(0)("FieldData")), "d MMM yyyy")
                                     Else
                                         strData = "&nbsp;"
                                     End If
-                                Case 2  '   #
+                                Case iProject.FieldType.FTNumber  '   #
                                     strAlign = "right"
                                     If IsNumeric(drcODItem(0)("FieldData")) Then
                                         strData = CStr(drcODItem(0)("FieldData"))
                                     Else
                                         strData = "&nbsp;"
                                     End If
-                                Case 3  '   $
+                                Case iProject.FieldType.FTCurrency  '   $
                                     strAlign = "right"
                                     If IsNumeric(drcODItem(0)("FieldData")) Then
                                         ' A value of 1234.5 shows as "$1,234.50".
@@ -265,7 +265,7 @@ Partial Public Class SLDownload
                 Dim litMyRole As Literal = CType(e.Item.FindControl("litMyRole"), Literal)
                 ' If the user holds several roles on the project, only the first one returned is
                 ' shown.
-                Dim drcMyRoles() As DataRow = dtMyRoles.Select("ProjectID = " & SQLQuotes(CType(e.Item.DataItem, Object)("ProjectID"), DBType.DBString))
+                Dim drcMyRoles() As DataRow = dtMyRoles.Select("ProjectID = " & SQLQuotes(e.Item.DataItem("ProjectID"), DBType.DBString))
                 If drcMyRoles.Length > 0 Then
                     Dim strMyRole As String = NZStr(drcMyRoles(0)("RoleType"), "")
                     litMyRole.Text = IIf(Len(strMyRole) > 0, System.Web.HttpUtility.HtmlEncode(strMyRole), "&nbsp;")

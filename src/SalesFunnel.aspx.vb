@@ -94,9 +94,9 @@ Public Class SalesFunnel
             Dim litFunnelRow As Literal = e.Item.FindControl("litFunnelRow")
             ' Opens PJTListing.aspx for project funnels and SalesListing.aspx otherwise. It passes
             ' the same type, filter and status so the listing matches the bar.
-            litFunnelRow.Text = "<a href=""#"" class=""FunnelRow"" style=""width:100%"" onclick=""" & IGWebAppSecure.Main.JSPopupWindowCall(CType(CType(IIf(CType(ViewState("Type"), FunnelType) = FunnelType.Productions, "PJT", "Sales"), String) & "Listing.aspx?Type=" & ViewState("Type") & "&PJType=" & ScriptQuotes(Server.UrlEncode(ddlProjectType.SelectedValue)) & _
+            litFunnelRow.Text = "<a href=""#"" class=""FunnelRow"" style=""width:100%"" onclick=""" & IGWebAppSecure.Main.JSPopupWindowCall(IIf(CType(ViewState("Type"), FunnelType) = FunnelType.Productions, "PJT", "Sales") & "Listing.aspx?Type=" & ViewState("Type") & "&PJType=" & ScriptQuotes(Server.UrlEncode(ddlProjectType.SelectedValue)) & _
                                                                                                 "&PJTypeF=" & ScriptQuotes(Server.UrlEncode(txtFilter.Text)) & _
-                                                                                                "&Status=" & ScriptQuotes(Server.UrlEncode(e.Item.DataItem("StatusKey"))), String), "_parent", 0, 0, True, True, True, True) & "return false;"">" & _
+                                                                                                "&Status=" & ScriptQuotes(Server.UrlEncode(e.Item.DataItem("StatusKey"))), "_parent", 0, 0, True, True, True, True) & "return false;"">" & _
                                 "<div style=""Width:" & percent & "%;"">" & NZInt(e.Item.DataItem("ProjectCount"), 0) & "</div></a>"
         End If
     End Sub

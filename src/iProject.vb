@@ -88,13 +88,11 @@ ErrHandler:
     End Function
 
     Friend Function GetLookupDesc(ByVal Category As String, ByVal Key As String) As String
-        Dim strResult As String
         Dim sql As String
         sql = "SELECT TOP 1 Description FROM tblPJTLookup" & _
                     " WHERE (LookupCat=" & SQLQuotes(Category, DBType.DBStringN) & ")" & _
                     " AND (LookupKey=" & SQLQuotes(Key, DBType.DBStringN) & ")"
-        strResult = NZStr(ExecSQLScalar(sql))
-        Return strResult
+        Return NZStr(ExecSQLScalar(sql))
     End Function
 
     '##Function HavePermission(pjID, ModName, PermissionType) Check if current user have the right permission to a project

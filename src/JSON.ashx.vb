@@ -206,9 +206,9 @@ ErrHandler:
         ''------------------------------------------
         ' The scopes are those GetProjectOverview offers: All (1) to admins only, Team (2) with the
         ' team setting and the default template's View right. Any other request is narrowed as My (3).
-        If Not IsProjectAdmin(GetCurrentLoginID()) AndAlso Not (Scope = 2 AndAlso CheckTeamPermission AndAlso HaveTemplatePermission("Tmpl:DefaultPJT", Permission.View)) Then Scope = 3
+        If Not IsProjectAdmin(GetCurrentLoginID()) AndAlso Not (Scope = ListingType.ProjectTeam AndAlso CheckTeamPermission AndAlso HaveTemplatePermission("Tmpl:DefaultPJT", Permission.View)) Then Scope = ListingType.MyProjects
         Select Case Scope
-            Case 3
+            Case ListingType.MyProjects
                 ' Only Scope 3 narrows the rows, to projects fnPJT_IsMyProject reports for the
                 ' current role. The scopes left to admins and team users add no condition.
                 SQLWhere = SQLWhere & IIf(Len(SQLWhere) > 0, " AND ", "") & "dbo.fnPJT_IsMyProject(ProjectID, " & MyCRoleID & ", '') = 1"
@@ -303,7 +303,7 @@ ErrHandler:
         Dim DefaultModName As String = NZStr(ExecSQLScalar("SELECT TOP 1 LookupKey, Description FROM tblPJTLookup WHERE LookupCat = 'ModName' ORDER BY DispOrder ASC"), "")
 
         'GetTabs(DS1, Module as string, ModuleID as string, DataID as string, ForMSTR as boolean) 
-        GetTabs(DS1, "PJ", NZstr(DefaultModName), PID, False)
+        GetTabs(DS1, "PJ", DefaultModName, PID, False)
 
         If DS1.Rows.Count > 0 Then
             Dim arow As DataRow

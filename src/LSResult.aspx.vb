@@ -194,10 +194,10 @@ Public Class LSResult
             strSQL = "DELETE FROM tblPJTShortlist WHERE (SearchID > 0 or SearchID = -1) AND LoginID = " & GetCurrentLoginID
             ExecSQLNonQuery(strSQL)
 
-            If CInt(Me.ViewState("DISP")) < 2 Then
+            If CInt(Me.ViewState("DISP")) < iProjectPickerTextBox.DisplayType.ProjectID Then
                 ' The cell holds the title as HTML ("&amp;" for "&", "&nbsp;" for an empty title), so it is decoded.
                 strValueToPick = Trim(Replace(HttpUtility.HtmlDecode(dgResult.Items(dgIndex).Cells(3).Text), ChrW(160), " ")) &
-                                    IIf(CInt(Me.ViewState("DISP")) = 0, " (" & dgResult.DataKeys(dgIndex) & ")", "")
+                                    IIf(CInt(Me.ViewState("DISP")) = iProjectPickerTextBox.DisplayType.Both, " (" & dgResult.DataKeys(dgIndex) & ")", "")
             Else
                 strValueToPick = dgResult.DataKeys(dgIndex)
             End If

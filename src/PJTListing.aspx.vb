@@ -360,21 +360,21 @@ Partial Public Class PJTListing
                                 ' for example 1234.5 becomes "$1,234.50". Any other type is shown
                                 ' as text. Non-matching values become a blank cell.
                                 Select Case modData.NZInt(dtODHeader.Rows(i).Item("FieldType"), 0)
-                                    Case 1 'Date
+                                    Case iProject.FieldType.FTDate 'Date
                                         sAlign = "right"
                                         If IsDate(.Item("FieldData")) Then
                                             sText = Format(CDate(.Item("FieldData")), "d MMM yyyy")
                                         Else
                                             sText = "&nbsp;"
                                         End If
-                                    Case 2 'Integer
+                                    Case iProject.FieldType.FTNumber 'Integer
                                         sAlign = "right"
                                         If IsNumeric(.Item("FieldData")) Then
                                             sText = CStr(.Item("FieldData"))
                                         Else
                                             sText = "&nbsp;"
                                         End If
-                                    Case 3 'Decimal
+                                    Case iProject.FieldType.FTCurrency 'Decimal
                                         sAlign = "right"
                                         If IsNumeric(.Item("FieldData")) Then
                                             sText = Format(modData.NZDec(.Item("FieldData"), 0), "$#,##0.00")
@@ -418,17 +418,17 @@ Partial Public Class PJTListing
     End Sub
 
     Private Sub rptProjects_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.RepeaterCommandEventArgs) Handles rptProjects.ItemCommand
-        Dim JScript As String
+        Dim strProjectID As String
         Select Case UCase(e.CommandName)
             Case "DUPLICATE"
                 ' A non-empty result means the duplicate succeeded. It is used as both the PID of
                 ' the viewer URL and the popup window name.
-                JScript = DuplicateProject(e.CommandArgument, lblError.Text)
-                If Len(JScript) > 0 Then
+                strProjectID = DuplicateProject(e.CommandArgument, lblError.Text)
+                If Len(strProjectID) > 0 Then
                     LoadSideBar()
                     LoadData(DGPaging2.Paging.RegenPagingAndGrid)
                     ClientScript.RegisterStartupScript(Me.GetType, "ShowProject", "<script>" & _
-                        IGWebAppSecure.Main.JSPopupWindowCall("PJTViewer.htm?PID=" & Server.UrlEncode(JScript), JScript, 800, 650, True, True, True, True) & "</script>")
+                        IGWebAppSecure.Main.JSPopupWindowCall("PJTViewer.htm?PID=" & Server.UrlEncode(strProjectID), strProjectID, 800, 650, True, True, True, True) & "</script>")
                 End If
             Case "DELETE"
                 ' The list and sidebar are refreshed only when the delete reports a positive

@@ -42,7 +42,7 @@ Public Class PJTSecurity
         Dim strSQL As String = "SELECT ModName FROM tblPJTProjectSecurity PS" & _
             " INNER JOIN tblPJTLookup LK ON PS.ModName = LK.LookupKey AND LK.LookupCat = 'ModName'" & _
             " WHERE ProjectID = " & SQLQuotes(HttpUtility.UrlDecode(NZStr(Request.QueryString("PID"), "")), DBType.DBStringN) & _
-            " AND Permission = " & 1 & _
+            " AND Permission = " & Permission.Security & _
             " AND " & Session("recipientstring") & _
             " GROUP BY ModName, DispOrder" & _
             " ORDER BY DispOrder DESC"

@@ -95,7 +95,7 @@ Public Class PLADownload
         ' When LID is not the current login, a project must also be shared with the current login
         ' through permission 4 or hold one of its roles; see strQueueCond.
         If NZInt(Request.QueryString("LID"), 0) <> GetCurrentLoginID() Then
-            strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " & SQLQuotes("iProject", DBType.DBStringN) & " AND Permission = " & 4
+            strJoin &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " & SQLQuotes("iProject", DBType.DBStringN) & " AND Permission = " & Permission.View
             strJoin &= " AND " & GenerateRecipientQueryStringForLoginID(GetCurrentLoginID(), "Target")
             strJoin &= " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND " & iContact.iContact.GetRolecipientString2("MyRole.RoleID", -1)
             strQueueCond = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
@@ -238,13 +238,11 @@ Public Class PLADownload
                 rptODHeader.DataBind()
 
             Case ListItemType.AlternatingItem, ListItemType.Item
-                Dim litOD = CType(e.Item.FindControl("litODT"), Literal)
+                Dim litODT = CType(e.Item.FindControl("litODT"), Literal)
                 Dim litAT = CType(e.Item.FindControl("litAT"), Literal)
                 Dim litEvent = CType(e.Item.FindControl("litEvent"), Literal)
                 Dim litEventDate = CType(e.Item.FindControl("litEventDate"), Literal)
-                ' The names cross over: litOD holds the litODT control (overdue count), and
-                ' litODItems holds litOD (custom field cells).
-                Dim dr As DataRow(), litODItems = CType(e.Item.FindControl("litOD"), Literal)
+                Dim dr As DataRow(), litOD = CType(e.Item.FindControl("litOD"), Literal)
 
                 ' Getting next event, task data
                 dr = dtETItem.Select("ProjectID = " & SQLQuotes(NZStr(e.Item.DataItem("ProjectID"), ""), DBType.DBString))
@@ -252,7 +250,7 @@ Public Class PLADownload
                 If dr.Length > 0 Then
                     ' Only the first matching row is used.
                     With dr(0)
-                        litOD.Text = NZInt(.Item("OD"), 0)
+                        litODT.Text = NZInt(.Item("OD"), 0)
                         litAT.Text = "/" & NZInt(.Item("AT"), 0)
                         If IsDate(.Item("EventStartDate")) Then
                             ' This style keeps the line break inside one Excel cell rather than
@@ -278,7 +276,7 @@ Public Class PLADownload
                             ' FieldType 1 is date, 2 number and 3 currency, all right-aligned;
                             ' other types print the stored text.
                             Select Case NZInt(.Item("FieldType"), 0)
-                                Case 1 'Date
+                                Case iProject.FieldType.FTDate 'Date
                                     strAlign = "right"
                                     If IsDate(dr(0).Item("FieldData")) Then
                                         strText = Format(CDate(dr(0).Item("FieldData")), "d MMM yyyy")
@@ -286,7 +284,7 @@ Public Class PLADownload
                                         strText = "&nbsp;"
                                     End If
 
-                                Case 2 'Number
+                                Case iProject.FieldType.FTNumber 'Number
                                     strAlign = "right"
                                     If IsNumeric(dr(0).Item("FieldData")) Then
                                         strText = dr(0).Item("FieldData")
@@ -294,7 +292,7 @@ Public Class PLADownload
                                         strText = "&nbsp;"
                                     End If
 
-                                Case 3 'Currency
+                                Case iProject.FieldType.FTCurrency 'Currency
                                     strAlign = "right"
                                     If IsNumeric(dr(0).Item("FieldData")) Then
                                         ' For example, 1234.5 becomes $1,234.50.
@@ -313,7 +311,7 @@ Public Class PLADownload
                             strText = "&nbsp;"
                         End If
                     End With
-                    litODItems.Text &= "<td" & IIf(Len(strAlign) > 0, " align=""" & strAlign & """", "") & ">" & strText & "</td>"
+                    litOD.Text &= "<td" & IIf(Len(strAlign) > 0, " align=""" & strAlign & """", "") & ">" & strText & "</td>"
 
                 Next
 

@@ -231,21 +231,21 @@ Partial Public Class PLDownload
                         r = dtODItem.Select("ProjectID = " & SQLQuotes(e.Item.DataItem("ProjectID"), DBType.DBString) & " AND FieldName = " & SQLQuotes(.Item("FieldName"), DBType.DBString))
                         If r.Length > 0 Then
                             Select Case NZInt(.Item("FieldType"), 0)
-                                Case 1
+                                Case iProject.FieldType.FTDate
                                     strAlign = "right"
                                     If IsDate(r(0).Item("FieldData")) Then
                                         strData = Format(CDate(r(0).Item("FieldData")), "d MMM yyyy")
                                     Else
                                         strData = "&nbsp;"
                                     End If
-                                Case 2
+                                Case iProject.FieldType.FTNumber
                                     strAlign = "right"
                                     If IsNumeric(r(0).Item("FieldData")) Then
                                         strData = r(0).Item("FieldData")
                                     Else
                                         strData = "&nbsp;"
                                     End If
-                                Case 3
+                                Case iProject.FieldType.FTCurrency
                                     strAlign = "right"
                                     If IsNumeric(r(0).Item("FieldData")) Then
                                         strData = Format(NZDec(r(0).Item("FieldData"), 0), "$#,##0.00")

@@ -66,18 +66,18 @@ Public Class SLADownload
 
         Dim CondFilter As String = "" 'Will be used by query for Event, Survey & Task
         Dim RoleRecipient As String = ""
-        Dim Role As String = "", FromRoleTables As String = ""
+        Dim RoleJoins As String = "", FromRoleTables As String = ""
         ' A positive LID limits projects to those where that login holds a SalesP role. CondFilter
         ' is reused below so events and tasks are limited to the same recipient.
         If NZInt(Request.QueryString("LID"), 0) > 0 Then
             CondFilter = " AND " & GenerateRolecipientString2(NZInt(Request.QueryString("LID"), 0), "RoleID", -1, Nothing)
-            Role = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND R.RoleType LIKE N'SalesP%'" & CondFilter
+            RoleJoins = " INNER JOIN tblPJTProjectRoles R ON P.ProjectID = R.ProjectID AND R.Job = J.Job AND R.RoleType LIKE N'SalesP%'" & CondFilter
         End If
         ' Applies when the viewer is looking at someone else's list or at no LID. A project then
         ' needs either Sales permission 4 for the current login or a SalesP role held by the
         ' current login.
         If NZInt(Request.QueryString("LID"), 0) <> Main.GetCurrentLoginID() Then
-            Role &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " & SQLQuotes("Sales", DBType.DBStringN) & " AND Permission = 4 AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID(), "Target") & _
+            RoleJoins &= " LEFT OUTER JOIN tblPJTProjectSecurity S ON P.ProjectID = S.ProjectID AND ModName = " & SQLQuotes("Sales", DBType.DBStringN) & " AND Permission = 4 AND " & Main.GenerateRecipientQueryStringForLoginID(Main.GetCurrentLoginID(), "Target") & _
                      " LEFT OUTER JOIN tblPJTProjectRoles MyRole ON P.ProjectID = MyRole.ProjectID AND MyRole.Job = J.Job AND MyRole.RoleType LIKE N'SalesP%' AND " & GetRolecipientString2("MyRole.RoleID", -1)
             RoleRecipient = " AND (S.ProjectID IS NOT NULL OR MyRole.ProjectID IS NOT NULL)"
         End If
@@ -91,7 +91,7 @@ Public Class SLADownload
         " INNER JOIN tblPJTLookup LKPS ON P.Status = LKPS.LookupKey AND LKPS.LookupCat = 'Status'" & _
         If(Len(Request.QueryString("Status")) > 0, " AND Status = " & SQLQuotes(Web.HttpUtility.UrlDecode(Request.QueryString("Status")), DBType.DBStringN), getTypeCond(CType(CInt(Web.HttpUtility.UrlDecode(Request.QueryString("Type"))), FunnelType), "LKPS", False)) & _
         " LEFT OUTER JOIN tblPJTLookup L ON P.EstSaleConfidence = L.LookupKey AND L.LookupCat = 'Confidence')" & _
-        Role & IIf(Len(ProjectCond) > 0, " WHERE " & ProjectCond, "")
+        RoleJoins & IIf(Len(ProjectCond) > 0, " WHERE " & ProjectCond, "")
 
         ' The project keys are fetched once, and every detail query below is limited to this same
         ' set.
@@ -222,21 +222,21 @@ Public Class SLADownload
                     drArr = dtODItem.Select("ProjectID = " & SQLQuotes(e.Item.DataItem("ProjectID"), DBType.DBString) & " AND FieldName = " & SQLQuotes(drODHead("FieldName"), DBType.DBString))
                     If drArr.Length > 0 Then
                         Select Case NZInt(drODHead("FieldType"), 0)
-                            Case 1
+                            Case iProject.FieldType.FTDate
                                 sAlign = "right" ' Right for Date
                                 If IsDate(drArr(0)("FieldData")) Then
                                     sValue = Format(CDate(drArr(0)("FieldData")), "d MMM yyyy")
                                 Else
                                     sValue = "&nbsp;"
                                 End If
-                            Case 2
+                            Case iProject.FieldType.FTNumber
                                 sAlign = "right" ' Right for Numeric
                                 If IsNumeric(drArr(0)("FieldData")) Then
                                     sValue = drArr(0)("FieldData")
                                 Else
                                     sValue = "&nbsp;"
                                 End If
-                            Case 3
+                            Case iProject.FieldType.FTCurrency
                                 sAlign = "right" ' Right for Currency
                                 If IsNumeric(drArr(0)("FieldData")) Then
                                     sValue = Format(NZDec(drArr(0)("FieldData"), 0D), "$#,##0.00")

@@ -80,7 +80,7 @@ Public Class SalesHome
         ' ViewAll setting applies to the login.
         Dim strSQL As String = "SELECT DISTINCT Top 5 P.ProjectID, tblPJTLookup.Description as Status FROM tblPJTProjects P " & _
             "INNER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = P.ProjectID " & _
-            "And ModName = 'iProject' AND Permission = " & 4 & " AND " & Session.Item("recipientstring") & _
+            "And ModName = 'iProject' AND Permission = " & Permission.View & " AND " & Session.Item("recipientstring") & _
             " LEFT OUTER JOIN tblPJTProjectRoles PR ON P.ProjectID = PR.ProjectID " & _
             "INNER JOIN tblPJTLookup ON P.Status = tblPJTLookup.LookupKey AND tblPJTLookup.LookupCat = 'Status' " & _
             "WHERE (" & GetRolecipientString2("RoleID", -1) & _
@@ -99,7 +99,7 @@ Public Class SalesHome
         ' Sales module and sales-person roles.
         strSQL = "SELECT DISTINCT Top 5 P.ProjectID, tblPJTLookup.Description as Status FROM tblPJTProjects P " & _
             "INNER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = P.ProjectID " & _
-            "And ModName = 'Sales' AND Permission = " & 4 & " AND " & Session.Item("recipientstring") & _
+            "And ModName = 'Sales' AND Permission = " & Permission.View & " AND " & Session.Item("recipientstring") & _
             " LEFT OUTER JOIN tblPJTProjectRoles PR ON P.ProjectID = PR.ProjectID " & _
             "INNER JOIN tblPJTLookup ON P.Status = tblPJTLookup.LookupKey AND tblPJTLookup.LookupCat = 'Status' " & _
             "WHERE ((" & GetRolecipientString2("RoleID", -1) & " AND RoleType LIKE N'SalesP%')" & _
@@ -138,7 +138,7 @@ Public Class SalesHome
         End If
         strSQL = "SELECT Count(Distinct P.ProjectID) FROM tblPJTProjects P " & _
         "INNER JOIN tblPJTProjectSecurity PS ON PS.ProjectID = P.ProjectID And ModName = " & SQLQuotes(app, DBType.DBStringN) & _
-                " AND Permission = " & 4 & " AND " & Session.Item("recipientstring") & _
+                " AND Permission = " & Permission.View & " AND " & Session.Item("recipientstring") & _
        " INNER JOIN tblPJTLookup ON P.Status = tblPJTLookup.LookupKey AND tblPJTLookup.LookupCat = 'Status' " & _
         "LEFT OUTER JOIN tblPJTProjectRoles PR ON P.ProjectID = PR.ProjectID " & _
         "WHERE ((" & GetRolecipientString2("RoleID", -1) & roleType & ")" & _
@@ -188,7 +188,7 @@ Public Class SalesHome
         strSQL = "SELECT COUNT(DISTINCT tblPJTProjects.ProjectID) FROM tblPJTProjects " & _
                 "INNER JOIN tblPJTProjectSecurity ON tblPJTProjects.ProjectID = tblPJTProjectSecurity.ProjectID " & _
                     "WHERE tblPJTProjectSecurity.ModName = 'iProject' " _
-                    & "AND tblPJTProjectSecurity.Permission = " & 4 & " AND " & Session.Item("recipientstring")
+                    & "AND tblPJTProjectSecurity.Permission = " & Permission.View & " AND " & Session.Item("recipientstring")
 
         Return NZInt(ExecSQLScalar(strSQL, cache, False, strError), 0)
     End Function

@@ -286,11 +286,11 @@ Partial Public Class SalesListing
                     drDT = dtODItem.Select("ProjectID = " & SQLQuotes(e.Item.DataItem("ProjectID"), DBType.DBString) & " AND FieldName = " & SQLQuotes(dr("FieldName"), DBType.DBString))
                     If drDT.Length > 0 Then
                         Select Case NZInt(dr("FieldType"), 0)
-                            Case 1 'Date
+                            Case iProject.FieldType.FTDate 'Date
                                 strAlign = "right" : strData = If(IsDate(drDT(0)("FieldData")), Format(CDate(drDT(0)("FieldData")), "d MMM yyyy"), "&nbsp;")
-                            Case 2 'Number
+                            Case iProject.FieldType.FTNumber 'Number
                                 strAlign = "right" : strData = If(IsNumeric(drDT(0)("FieldData")), drDT(0)("FieldData"), "&nbsp;")
-                            Case 3 'Currency
+                            Case iProject.FieldType.FTCurrency 'Currency
                                 strAlign = "right" : strData = If(IsNumeric(drDT(0)("FieldData")), Format(NZDec(drDT(0)("FieldData"), 0), "$#,##0.00"), "&nbsp;")
                             Case Else '0/Text
                                 strAlign = "" : strData = If(IsDBNull(drDT(0)("FieldData")), "&nbsp;", HttpUtility.HtmlEncode(CStr(drDT(0)("FieldData"))))

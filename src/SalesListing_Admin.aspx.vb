@@ -337,14 +337,14 @@ Public Class SalesListing_Admin
                 dr = dtETItem.Select("ProjectID = " & SQLQuotes(NZStr(e.Item.DataItem("ProjectID"), ""), DBType.DBString))
                 If dr.Length > 0 Then
                     With dr(0)
-                        CType(lbnOD, LinkButton).Text = NZInt(.Item("OD"), 0)
-                        CType(lbnAT, LinkButton).Text = "/" & NZInt(.Item("AT"), 0)
+                        lbnOD.Text = NZInt(.Item("OD"), 0)
+                        lbnAT.Text = "/" & NZInt(.Item("AT"), 0)
 
                         If IsDate(.Item("EventStartDate")) Then
                             litEventDate.Text = "<br>" & Format(.Item("EventStartDate"), "d MMM yyyy")
-                            CType(lbnEvent, LinkButton).Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
+                            lbnEvent.Text = HttpUtility.HtmlEncode(NZStr(.Item("Event"), ""))
                         Else
-                            CType(lbnEvent, LinkButton).Text = "(nil)"
+                            lbnEvent.Text = "(nil)"
                         End If
                     End With
                 End If
@@ -359,7 +359,7 @@ Public Class SalesListing_Admin
                                 ' FieldType 1 is shown as a date, 2 as a plain number, and 3 as
                                 ' currency. For example, 1234.5 becomes $1,234.50. Any other type
                                 ' is shown as text.
-                                Case 1
+                                Case iProject.FieldType.FTDate
                                     strColDirection = "right"
 
                                     If IsDate(dr(0).Item("FieldData")) Then
@@ -368,7 +368,7 @@ Public Class SalesListing_Admin
                                         strColData = "&nbsp;"
                                     End If
 
-                                Case 2
+                                Case iProject.FieldType.FTNumber
                                     strColDirection = "right"
                                     If IsNumeric(dr(0).Item("FieldData")) Then
                                         strColData = dr(0).Item("FieldData")
@@ -376,7 +376,7 @@ Public Class SalesListing_Admin
                                         strColData = "&nbsp;"
                                     End If
 
-                                Case 3
+                                Case iProject.FieldType.FTCurrency
                                     strColDirection = "right"
                                     If IsNumeric(dr(0).Item("FieldData")) Then
                                         strColData = Format(NZDec(dr(0).Item("FieldData"), 0), "$#,##0.00")

@@ -101,7 +101,7 @@ Public Class NewProject
         Dim intSlashPos, I As Integer
         strSQLQuery = "DECLARE @Fields TABLE (FieldName nvarchar(50) PRIMARY KEY); " & _
                       "INSERT INTO @Fields (FieldName) SELECT DISTINCT FNS.FieldName FROM tblPJTFieldNamesSecurity FNS INNER JOIN tblCtcRoleTags T ON FNS.TagName=T.TagName AND FNS.Permission=" & _
-                      2 & " INNER JOIN tblCtcRoles R ON T.RoleID=R.RoleID INNER JOIN tblCtcPersons P ON R.PersonID=P.PersonID WHERE P.LoginID=" & GetCurrentLoginID() & "; " & _
+                      Permission.Edit & " INNER JOIN tblCtcRoles R ON T.RoleID=R.RoleID INNER JOIN tblCtcPersons P ON R.PersonID=P.PersonID WHERE P.LoginID=" & GetCurrentLoginID() & "; " & _
                       "SELECT CHARINDEX('\',FN.FieldName) AS SlashPos, FN.FieldName, FieldType, FN.FieldName AS FullFieldName " & _
                       "FROM tblPJTFieldNames FN INNER JOIN tblPJTTypeFieldNames TFN ON TFN.FieldName = FN.FieldName AND TFN.ProjectType = " & SQLQuotes(ddlType.SelectedValue, DBType.DBStringN) & _
                       " AND TFN.Fieldname IN (SELECT FieldName FROM @Fields) ORDER BY FN.DispOrder, CHARINDEX('\',FN.FieldName) DESC, FN.FieldName;"
@@ -269,7 +269,7 @@ Public Class NewProject
                 If Request.QueryString("tid") <> "" And Request.QueryString("hid") <> "" Then
                     Dim lvDisp As iProjectPickerTextBox.DisplayType = CType(System.Web.HttpUtility.UrlDecode(Request.QueryString("disp")), iProjectPickerTextBox.DisplayType)
                     Dim lvReturnStr As String
-                    If lvDisp < 2 Then
+                    If lvDisp < iProjectPickerTextBox.DisplayType.ProjectID Then
                         lvReturnStr = txtTitle.Text & IIf(lvDisp = iProjectPickerTextBox.DisplayType.Both, " (" & lvProjectID & ")", "")
                     Else
                         lvReturnStr = lvProjectID

@@ -77,7 +77,7 @@ Public Class PJTNotifyMsg
     End Sub
 
     Private Sub LoadData()
-        On Error GoTo L0
+        On Error GoTo ErrHandler
 
         ' The subject and message name the project and the stage it is now at.
         Dim Title As String = NZStr(ExecSQLScalar("SELECT Title FROM tblPJTProjects WHERE ProjectID=@p0", 240, False, "", {ProjectID}), "")
@@ -86,7 +86,7 @@ Public Class PJTNotifyMsg
         txtMsg.Text = "Project " & Title & " (" & ProjectID & ") is now at stage " & StatusTxt & "."
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTNotifyMsg.aspx LoadData() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 
@@ -100,7 +100,7 @@ L0:
     End Sub
 
     Private Sub SendEmail(ToMeOnly As Boolean)
-        On Error GoTo L0
+        On Error GoTo ErrHandler
         lblStatus.Text = ""
 
         If Len(txtSubject.Text) <= 0 Then
@@ -137,7 +137,7 @@ L0:
         End If
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTNotifyMsg.aspx SendEmail() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 

@@ -12,8 +12,6 @@ Public Class PJTNotifyMsg_I_Quotient
     Private IssuedInvRecIDs As String
     Private Const PrimaryCtcRT As String = " --PrimaryContact--"
 
-    ' Validated for HandleErr
-
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         lblStatus.Text = ""
 
@@ -45,7 +43,6 @@ Public Class PJTNotifyMsg_I_Quotient
         End If
     End Sub
 
-    ' Validated for HandleErr
     Private Function GetIssuedInvRecIDs() As String
         ' Joins the RecIDs of non-cancelled invoices with "|" and no leading separator, e.g. rows
         ' A1 and A2 give "A1|A2". With no rows the result is NULL, which NZStr turns into "".
@@ -56,20 +53,19 @@ Public Class PJTNotifyMsg_I_Quotient
     Private Sub PopulatePage()
         ' Any error is logged and the rest of the page is skipped, so the title or back link can
         ' be left unset.
-        On Error GoTo L0
+        On Error GoTo ErrHandler
 
         lblTitle.Text = "Notification for <b>" & HttpUtility.HtmlEncode(NZStr(Request.QueryString("CurStatusTxt"), "")) & "</b> project"
         hlBack.NavigateUrl = "PJTStatus.aspx?PID=" & HttpUtility.UrlEncode(ProjectID)
 
         Exit Sub
 
-L0:
+ErrHandler:
         ModuleLog("ZensaTo.PJTNotifyMsg_C.aspx PopulatePage() Err " & Err.Number & ": " & Err.Description, modLogging.SeverityLvl.ErrorNotify, False, False)
     End Sub
 
-    ' Validated for HandleErr
     Private Sub LoadData()
-        On Error GoTo L0
+        On Error GoTo ErrHandler
 
         txtSubject.Text = "Invoice for booking confirmation " & ProjectID
 
@@ -89,7 +85,7 @@ L0:
         txtPayAmt.Text = CStr(NZDbl(ExecSQLScalar("SELECT SUM(Remainder) FROM tblBPRecMain M INNER JOIN vwBPRecMainAmtCalcInvoice I ON M.RecID=I.RecID WHERE M.ProjectID=" & SQLQuotes(ProjectID, DBType.DBStringN) & " AND M.Status<>'Cancelled' AND RecType='I'", 240, False, ""), 0))
 
         Exit Sub
-L0:
+ErrHandler:
         ModuleLog("ZensaTo.PJTNotifyMsg_C.aspx LoadData() Err " & Err.Number & ": " & Err.Description, modLogging.SeverityLvl.ErrorNotify, False, False)
     End Sub
 
@@ -101,7 +97,6 @@ L0:
         SendEmail(True)
     End Sub
 
-    ' Validated for HandleErr
     Private Sub SendEmail(ToMeOnly As Boolean)
         lblStatus.Text = ""
 
@@ -235,14 +230,12 @@ L0:
         End If
     End Sub
 
-    ' Validated for HandleErr
     Private Function GetQuotientHASH_B64UE(Input As String) As String
         ' Gives the path segment placed before each invoice file name in the download link. It is
         ' the Base64 of the UTF-8 bytes of the MD5 string.
         Return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(cHASH.GetHASH_MD5(Input, "YOUR_HASH_SALT")))
     End Function
 
-    ' Validated for HandleErr
     Private Sub CheckUpdateEmail()
         If chkUpdEmail.Checked Then
             Dim dt As DataTable = Nothing
@@ -261,7 +254,6 @@ L0:
         End If
     End Sub
 
-    ' Validated for HandleErr
     Private Function GetTCInfo(ByRef TCName As String, ByRef TCEmail As String, ByRef TCTel As String) As Boolean
         ' Tel2 or Email2 is taken when the first value is NULL or empty. Only roles of the current
         ' login with no Organisation match.
@@ -285,7 +277,6 @@ L0:
     ''' <param name="Amount">The amount.</param>
     ''' <param name="RetURL">[Optional] A return URL.</param>
     ''' <returns>Generated link.</returns>
-    ' Validated for HandleErr
     Private Function GetQuotientPaymentLinkCS(PayType As String, RefProjectID As String, Amount As Decimal, Optional RetURL As String = "") As String
         Dim Link As String = Main.GetReqFullAppPath() & "/ZensaTo/OnlinePayment.aspx?GW=CyberSource"
         Dim ConfigRefID As String = "&PID=" & HttpUtility.UrlEncode(RefProjectID)
@@ -313,7 +304,6 @@ L0:
     ''' <param name="Amount">The amount.</param>
     ''' <param name="RetURL">[Optional] A return URL.</param>
     ''' <returns>Generated link.</returns>
-    ' Validated for HandleErr
     Private Function GetQuotientPaymentLinkStripe(PayType As String, RefProjectID As String, Amount As Decimal, Optional RetURL As String = "") As String
         Dim Link As String = Main.GetReqFullAppPath() & "/ZensaTo/OnlinePayment.aspx?GW=Stripe"
         Dim ConfigRefID As String = "&PID=" & HttpUtility.UrlEncode(RefProjectID)

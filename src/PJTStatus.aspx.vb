@@ -86,7 +86,7 @@ Public Class PJTStatus
 
     Private Sub PopulatePage()
         ' Errors are only logged; the page still renders with whatever was filled.
-        On Error GoTo L0
+        On Error GoTo ErrHandler
         With ddlPJTStatus
             .ConnectionString = ConnStr
             .Populate(True, "-Select-", "")
@@ -100,22 +100,22 @@ Public Class PJTStatus
         End With
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTStatus.aspx PopulatePage() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 
     Private Sub LoadData()
-        On Error GoTo L0
+        On Error GoTo ErrHandler
         _LoadStatusHistory()
         _LoadStatusRelRecords()
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTStatus.aspx LoadData() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 
     Private Sub _LoadStatusHistory()
-        On Error GoTo L0
+        On Error GoTo ErrHandler
         Dim dtData As DataTable = Nothing
         Dim sSQL As String
         Dim sError As String = ""
@@ -144,12 +144,12 @@ L0:
         dgStatusHistory.DataBind()
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTStatus.aspx _LoadStatusHistory() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 
     Private Sub _LoadStatusRelRecords()
-        On Error GoTo L0
+        On Error GoTo ErrHandler
         lblRelRecords.Visible = False
         GridViewRelRecords.Visible = False
         lblNotifySaveFirst.Visible = False
@@ -254,7 +254,7 @@ L0:
         End If
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTStatus.aspx _LoadStatusRelRecords() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 
@@ -263,7 +263,7 @@ L0:
     ''' the stage change.
     ''' </summary>
     Private Sub UpdatedStatus(Optional ByRef strError As String = "")
-        On Error GoTo L0
+        On Error GoTo ErrHandler
         lblErrMsg.Text = ""
 
         'Update related records
@@ -317,7 +317,7 @@ L0:
         Call LoadData()
 
         Exit Sub
-L0:
+ErrHandler:
         ModuleLog("PJTStatus.aspx UpdatedStatus() Err " & Err.Number & ": " & Err.Description, modLogging.SeverityLvl.ErrorNotify, False, False)
     End Sub
 
@@ -340,7 +340,7 @@ L0:
 
     Private Sub DoConvert(RecID As String, FinCenter As String, ToRecType As String)
         If Len(ToRecType) > 0 Then
-            Dim sSQL As String
+            Dim sScript As String
             ' An empty result means the user cannot access the target type's templates. Otherwise
             ' the returned finance center is used for the conversion.
             Dim sFinCenter As String = modData.NZStr(modData.ExecSQLScalar("SELECT dbo.fnBP_CanAccessRecType(" & modData.SQLQuotes(ToRecType, modData.DBType.DBStringN) & ", " & modData.SQLQuotes(FinCenter, modData.DBType.DBStringN) & ", 2, " & IGWebAppSecure.Main.GetCurrentLoginID() & ")", 240, False, ""), "")
@@ -349,8 +349,8 @@ L0:
                 ' so two conversions in one response do not overwrite each other.
                 Dim iTempID As Integer = iCtcFinance.modBPFinance.CheckOutAndConvertRecord(RecID, sFinCenter, lblErrMsg.Text)
                 If iTempID > 0 Then
-                    sSQL = IGWebAppSecure.Main.JSPopupWindowCall("../../iBiz/BPEditMain.aspx?TempID=" & iTempID, "Edit" & iTempID, DefaultEditWidth, DefaultEditHeight, True, True, True, True)
-                    ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "Edit" & iTempID, sSQL, True)
+                    sScript = IGWebAppSecure.Main.JSPopupWindowCall("../../iBiz/BPEditMain.aspx?TempID=" & iTempID, "Edit" & iTempID, DefaultEditWidth, DefaultEditHeight, True, True, True, True)
+                    ScriptManager.RegisterClientScriptBlock(Me, Me.GetType(), "Edit" & iTempID, sScript, True)
                 End If
             Else
                 lblErrMsg.Text = "Cannot generate " & ToRecType & " record as you do not have access to its templates. Please check with your security administrator."
@@ -363,7 +363,7 @@ L0:
     ''' row before that row's controls are set.
     ''' </summary>
     Private Sub GridViewRelRecords_RowDataBound(sender As Object, e As GridViewRowEventArgs) Handles GridViewRelRecords.RowDataBound
-        On Error GoTo L0
+        On Error GoTo ErrHandler
 
         Select Case e.Row.RowType
             Case DataControlRowType.DataRow
@@ -515,7 +515,7 @@ L0:
         End Select
 
         Exit Sub
-L0:
+ErrHandler:
         FileLog2("PJTStatus.aspx GridViewRelRecords.RowDataBound() Err " & Err.Number & ": " & Err.Description, 0)
     End Sub
 

@@ -30,8 +30,6 @@ Public Class ContactProjects
 
     Private Sub LoadData(Optional ByVal PagingFunc As DGPaging2.Paging = DGPaging2.Paging.RegenPagingAndGrid, Optional ByVal RefreshDG As Boolean = True)
         Dim myPaging As New DGPaging2(dgProjects, pnlPaging, lblError)
-        Dim strSQL As String = String.Empty
-        Dim rowCount As Integer = 0
 
         Try
             myPaging.strFields = "SP.[ProjectID],SP.[Title],SP.[Client],SP.[Status]"

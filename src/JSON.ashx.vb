@@ -279,7 +279,6 @@ ErrHandler:
     ''' </summary>
     Private Sub GetProjectTabs(PID As String)
         Dim Title As String = ""
-        Dim ModName As String = ""
         Dim DS1 As DataTable, DS2 As DataTable
         Dim CRoleCond As String, Msg As String
         Dim PjtCRoleID As String

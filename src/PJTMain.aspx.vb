@@ -108,10 +108,10 @@ Partial Class PJTMain
 
         Try
             Dim ThisUserID As String = GetCurrentLoginID()
-            Dim Salutation As String = "", DearName As String = ""
+            Dim Salutation As String = ""
             Dim Initial As String = "", FamilyName As String = "", ContactDate As String = Now, LastAttemptDate As String = ""
             Dim Subject As String = "Communication via " & rblPJTComType.SelectedItem.Text, Remarks As String = txtPJTComms.Text, ComType As String = rblPJTComType.SelectedValue
-            Dim ActionID As String = "", ReservedFor As String = "", Status As String = "O", GroupCode As String = "", givenTargetID As Integer = 1, givenProjectID As String = PID, givenRefType As String = "P", givenCommentType As String = "Default"
+            Dim ActionID As String = "", ReservedFor As String = "", Status As String = "O", givenTargetID As Integer = 1, givenProjectID As String = PID, givenRefType As String = "P", givenCommentType As String = "Default"
 
             newCommId = iContact.iContact.CreateContact2(ThisUserID, Salutation, Initial, FamilyName, ContactDate, LastAttemptDate, Subject, Remarks, ComType, roleID, ActionID, Status, ReservedFor, givenTargetID, Nothing, Nothing, Nothing, Nothing, givenProjectID, givenRefType, givenCommentType, lblError.Text)
 

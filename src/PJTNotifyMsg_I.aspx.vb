@@ -162,7 +162,6 @@ ErrHandler:
         Dim PayLinkCitiBank As String = "<a href=""" & GetQuotientPaymentLinkCS("D", ProjectID, CDec(PayAmt), "") & """>here</a>"
         Dim PayLinkStripe As String = "<a href=""" & GetQuotientPaymentLinkStripe("D", ProjectID, CDec(PayAmt), "") & """>here</a>"
 
-        Dim HasFullyPaid As Boolean = False
         For Each itm As ListItem In chkPayOptions.Items
             If itm.Selected Then
                 ' Each option reads its own file named after the item value, e.g. value X reads

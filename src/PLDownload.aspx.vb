@@ -47,7 +47,7 @@ Partial Public Class PLDownload
     End Sub
 
     Private Function LoadPL() As String
-        Dim strSQL, strOrderBy, strWhere As String
+        Dim strSQL, strWhere As String
         Dim strCond As String = ""
 
         strSQL = "SELECT FN.FieldName, FN.FieldType FROM tblPJTFieldNames FN" & _

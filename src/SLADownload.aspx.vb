@@ -66,7 +66,7 @@ Public Class SLADownload
 
         Dim CondFilter As String = "" 'Will be used by query for Event, Survey & Task
         Dim RoleRecipient As String = ""
-        Dim RoleJoins As String = "", FromRoleTables As String = ""
+        Dim RoleJoins As String = ""
         ' A positive LID limits projects to those where that login holds a SalesP role. CondFilter
         ' is reused below so events and tasks are limited to the same recipient.
         If NZInt(Request.QueryString("LID"), 0) > 0 Then

@@ -91,7 +91,7 @@ Partial Public Class SalesListing
 #Region " Report Grid "
 
     Private Sub LoadData(Optional PagingOpt As DGPaging2.Paging = DGPaging2.Paging.RegenPagingAndGrid)
-        Dim strSQL As String, sdr As DataTable
+        Dim strSQL As String
         'Retrieve ODFields
         strSQL = "SELECT FN.FieldName, FN.FieldType" &
                  " FROM tblPJTFieldNames FN" &

@@ -123,10 +123,8 @@ Partial Public Class SalesListing_Admin_2
                            ByVal AddNewSheet As Boolean, _
                            Optional ByVal PagingFunc As DGPaging2.Paging = DGPaging2.Paging.RegenPagingAndGrid, _
                            Optional RefreshDG As Boolean = True)
-        Dim strExcel2 As String = String.Empty
         Dim Msg As String = vbNullString, strCols As String = vbNullString, strWhere As String = vbNullString
         Dim dtDG As DataTable = Nothing, dtTblCols As DataTable = Nothing
-        Dim strDBColName As String = String.Empty, strOtherdata1 As String = String.Empty
         Dim objDG2 As DGPaging2
         Dim alDBCols As New ArrayList, alUpdateSPs As New ArrayList
         Dim intUserID As Integer = 0, intRoleID As Integer = 0
@@ -271,7 +269,7 @@ Partial Public Class SalesListing_Admin_2
                                        ByVal e As FarPoint.Web.Spread.SpreadCommandEventArgs) _
                                        Handles fpsProjects.UpdateCommand
         Dim intSpreadRow As Integer = 0, intLastColumn As Integer = 0
-        Dim strSQL As String = String.Empty, strDBCol As String = String.Empty, strKeyID As String = String.Empty
+        Dim strSQL As String = String.Empty, strKeyID As String = String.Empty
         Dim strDBVal As String = String.Empty
         Dim alDBCols As New ArrayList, alUpdateSPs As New ArrayList
         Dim strColName As String = String.Empty, strUpdateSP As String = String.Empty

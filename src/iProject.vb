@@ -1035,7 +1035,6 @@ ErrHandler:
     End Sub
 
     Public Function GetOverviewRoleTypeKey() As DataTable
-        GetOverviewRoleTypeKey = New DataTable
         GetOverviewRoleTypeKey = _GetOverviewRoleTypeKey()
     End Function
 

@@ -86,7 +86,7 @@ Public Module InProcess
     End Function
 End Module
 
-' ---- Issue 11 addition: posting the last page's form as multipart/form-data with one file, as a browser does
+' ---- Posting the last page's form as multipart/form-data with one file, as a browser does
 ' for a file upload control. Same fields as PostBack (inputs only; the pages it serves have no lists).
 Partial Public Class Browser
     Public Function PostFile(ByVal FileField As String, ByVal FileName As String, ByVal Content As String, ByVal ParamArray Fields() As String) As String

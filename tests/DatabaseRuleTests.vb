@@ -1,4 +1,4 @@
-' Issue: the database's own functions and procedures, each with its branches, run through modData in the batch
+' The database's own functions and procedures, each with its branches, run through modData in the batch
 ' shapes the module sends them (iProject.vb), with the login given as the module would pass it.
 Public Class DatabaseRuleTests
 

@@ -1,5 +1,5 @@
-' Issue: the site starts, InitModule runs at start-up through modData and the SQL Server stand-in, a first page is served.
-' Issue 19: the sign-in module refuses pages to nobody signed in and to logins the page's access rows leave out.
+' The site starts, InitModule runs at start-up through modData and the SQL Server stand-in, a first page is served.
+' The sign-in module refuses pages to nobody signed in and to logins the page's access rows leave out.
 Imports System.Net
 Public Class StartupTests
 

@@ -27,7 +27,7 @@ INSERT INTO tblPJTTypeFieldNames (ProjectType, FieldName) VALUES ('GEN', 'Info\B
 INSERT INTO tblPJTFieldNamesSecurity (FieldName, TagName, Permission) VALUES ('Info\Budget', 'Sales', 2), ('Info\Budget', 'Sales', 4);
 INSERT INTO tblPJTProjectData (ProjectID, Job, FieldName, FieldData, CreatedBy) VALUES ('9001', '', 'Info\Budget', '$1,500.00', 1);
 
--- Issue 11 (stage notifications, roles, security, files, other modules' tabs): login 41 tc4 "Tina Consultant"
+-- Stage notifications, roles, security, files, other modules' tabs: login 41 tc4 "Tina Consultant"
 -- (personal role 4101 with email and tel) has Security, Edit and View on project 9401 Delta (GEN, quoted; primary
 -- client Mary Lim of Lim Holdings, a second client Ken Lim, sales person Tina). 9401 has a confirmed quote Q9401 and
 -- an issued invoice I9401 (1200 due, 200 paid, overdue). Template A11:Tours (iProject; first in the list)
@@ -63,11 +63,11 @@ INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES
     ('PJ.iTask4.9411', 1, 'Open', '/iTask/TaskList.aspx?Open=1', 1), ('PJ.iTask4.9411', 2, 'All', '/iTask/TaskList.aspx', 2);
 INSERT INTO tblMainTabAC (Module, TagName) VALUES ('PJ.iTask4.9411', 'Sales4');
 INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES ('RTypeModule', 'iTask4', 'SalesPerson', 1);
--- Issue 17: module tab PJ.iDoc4 (tab key 9412) has a single sub-tab, Mine, for tag Sales4.
+-- Module tab PJ.iDoc4 (tab key 9412) has a single sub-tab, Mine, for tag Sales4.
 INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES ('PJ.iDoc4', 9412, 'Docs', '/iDoc/Docs.aspx', 2), ('PJ.iDoc4.9412', 1, 'Mine', '/iDoc/DocList.aspx', 1);
 INSERT INTO tblMainTabAC (Module, TagName) VALUES ('PJ.iDoc4.9412', 'Sales4');
 INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description, DispOrder) VALUES ('RTypeModule', 'iDoc4', 'SalesPerson', 2);
--- Issue 9 (stage-tree grid, sales outlook, sales/project report, a contact's projects): login 941 zoe (person
+-- Stage-tree grid, sales outlook, sales/project report, a contact's projects: login 941 zoe (person
 -- Zoe Zircon, role 941, no tags) is the sales person on 9941 and 9943; contact Zack Quartz (person 942, role 942 of
 -- Zircon Ltd) is the client on 9941-9946. Sales closures fall in 2091 (Jan: 9941 + 9942, Mar 31: 9943, Apr: 9945)
 -- and 9944 is in production; 9946 is closed; 9950-9957 are bare prospects, so "Zircon" in Sales has 12 rows.
@@ -88,7 +88,7 @@ INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type)
 INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType)
     SELECT ProjectID, '', 942, 'Client' FROM tblPJTProjects WHERE ProjectID ~ '^994[1-6]$';
 INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('9941', '', 941, 'SalesPerson'), ('9943', '', 941, 'SalesPerson');
--- Issue 8 (dashboards, funnels, listings, downloads, duplicate and delete): login 81 sam8 "Sam Seller" is the sales
+-- Dashboards, funnels, listings, downloads, duplicate and delete: login 81 sam8 "Sam Seller" is the sales
 -- person on 11 sales 9801-9811 (9801-9803 quoted, 9802 an event, the rest prospects); login 82 tess8 "Tess Lead"
 -- (tag Team8, which the admin listings and funnels let in) views them all and is herself the sales person on 9812 (quoted); login 83 pat8 "Pat Producer" is the
 -- project manager of 9821 (in progress) and 9822 (completed), which tag Team8 views too. 4 no sees none.
@@ -113,7 +113,7 @@ INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType)
 INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target)
     SELECT ProjectID, M, Pm, CASE WHEN ProjectID = '9812' THEN 'c{tess8}' WHEN ProjectID < '9812' THEN 'c{sam8};t{Team8}' ELSE 'c{pat8};t{Team8}' END
     FROM tblPJTProjects, (VALUES ('iProject', 4), ('Sales', 4)) AS S (M, Pm) WHERE ProjectID BETWEEN '9801' AND '9822';
--- Issue 10 (jobs J14-J21: new project, viewer, header, custom fields, comms, estimates, stage).
+-- New project, viewer, header, custom fields, comms, estimates, stage.
 -- Type T10 with one field of each type (category Spec), editable by tag Sales, viewable by Sales and Viewers;
 -- the admin's tag may edit Spec\Price and Spec\Code (new-project form). Person 1010 without login for roles.
 -- Projects (ed edits and views, vw views, no roles for them): I10-M PJTMain, I10-N PJTMain2, I10-S SalesInfo (quotes
@@ -165,8 +165,8 @@ INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder, CustomData1, C
     ('BPView.Q', 1, 'View', 'BPView.aspx', 1, NULL, NULL), ('BPPrint.Q', 1, 'Print', 'BPPrint.aspx', 1, NULL, NULL),
     ('BPConv.Q', 1010, 'To X10', NULL, 1010, 'X10', NULL), ('BPConv.Q', 1011, NULL, NULL, 1011, 'Y10', 'spBP_GetConvButton')
 ON CONFLICT DO NOTHING;
--- Issue 12 (pickers, ProjectPicker.asmx, JSON.ashx, the module's public calls): login 1201 pk12 (person and role 1201,
--- tag Pick12), who sees only the projects the issue's tests make and remove themselves (IDs T12...).
+-- Pickers, ProjectPicker.asmx, JSON.ashx, the module's public calls: login 1201 pk12 (person and role 1201,
+-- tag Pick12), who sees only the projects these tests make and remove themselves (IDs T12...).
 INSERT INTO tblSecLogins (LoginID, UserName, DispName) VALUES (1201, 'pk12', 'Pia Picker');
 INSERT INTO tblCtcPersons (PersonID, LoginID, EntityType, DisplayName) VALUES (1201, 1201, 'I', 'Pia Picker');
 INSERT INTO tblCtcRoles (RoleID, PersonID, Organisation, Email1) VALUES (1201, 1201, NULL, 'pia@example.test');

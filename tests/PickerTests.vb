@@ -1,12 +1,12 @@
-' Issue 12, J31-J34: the search-and-pick popup (Search.aspx, GeneralCRM_LSPicker.aspx, LSResult.aspx), the two picker
+' The search-and-pick popup (Search.aspx, GeneralCRM_LSPicker.aspx, LSResult.aspx), the two picker
 ' controls on TestPicker.aspx and ProjectPicker.asmx, as a browser drives them; the picker's phase predicates.
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-' The issue's own projects, made by its tests and removed after each: T12A sale (PRS), T12B production (WIP, type EVT),
-' T12C completed (DONE), T12D cancelled (CX), seen by login 1201 (tag Pick12) only; 1201 is sales person on T12A and
-' project manager on T12B; T12B's Info\Budget is $7,125.00.
-Friend Module Issue12
+' The picker, JSON and module-call tests' own projects, made by each test and removed after it: T12A sale (PRS),
+' T12B production (WIP, type EVT), T12C completed (DONE), T12D cancelled (CX), seen by login 1201 (tag Pick12) only;
+' 1201 is sales person on T12A and project manager on T12B; T12B's Info\Budget is $7,125.00.
+Friend Module PickerProjects
     Public Const PK As Integer = 1201
 
     Public Sub MakeProjects()
@@ -69,7 +69,7 @@ Public Class PickerTests
     End Function
 
     <Fact>
-    Public Sub J31_PopupSearchReturnsTheSingleMatchAndAsksForACriterion()
+    Public Sub PopupSearchReturnsTheSingleMatchAndAsksForACriterion()
         MakeProjects()
         Try
             Dim b As New Browser(PK)
@@ -188,7 +188,7 @@ Public Class PickerTests
     End Sub
 
     <Fact>
-    Public Sub J32_AutocompleteSuggestsVisibleActiveProjectsAndShowsTheViewButton()
+    Public Sub AutocompleteSuggestsVisibleActiveProjectsAndShowsTheViewButton()
         MakeProjects()
         Try
             ' The module writes a project's security as Target only.
@@ -216,7 +216,7 @@ Public Class PickerTests
     End Sub
 
     <Fact>
-    Public Sub J33_PickerTextBoxSearchesFromTheLinkedBoxPopsUpOnManyAndClears()
+    Public Sub PickerTextBoxSearchesFromTheLinkedBoxPopsUpOnManyAndClears()
         MakeProjects()
         Try
             Dim b As New Browser(PK)
@@ -254,7 +254,7 @@ Public Class PickerTests
     End Sub
 
     <Fact>
-    Public Sub J34_ComboServiceListsByStageBandAndEveryWord()
+    Public Sub ComboServiceListsByStageBandAndEveryWord()
         MakeProjects()
         Try
             Dim fnList = Function(strMethod As String, strText As String, iSkip As Integer) _

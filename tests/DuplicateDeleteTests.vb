@@ -1,6 +1,6 @@
-' Issue 8, J05 and J06: a listing row's Duplicate copies the project (Edit right) at the first status; its Delete
+' A listing row's Duplicate copies the project (Edit right) at the first status; its Delete
 ' removes it (Security right). Each test makes its own project for login 84 dan8 and removes what it made.
-Public Class J05_J06_DuplicateDeleteTests
+Public Class DuplicateDeleteTests
 
     Private Shared Sub MakeProject(ByVal PID As String, ByVal Title As String, ByVal Targets As String)
         ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, EstValue, CreatedBy) VALUES (@p0, @p1, 'QTD', '2090-01-01', 10, 84);" & _
@@ -24,8 +24,8 @@ Public Class J05_J06_DuplicateDeleteTests
             MakeProject("98D1", "Dupe Me", "(@p0, 'iProject', 2, 'c{dan8}'), (@p0, 'iProject', 4, 'c{dan8}'), (@p0, 'Sales', 4, 'c{dan8}')")
             Dim b As New Browser(84)
             Dim html As String = b.GetPage("/iProject/Projects/SalesListing.aspx?Type=Sales")
-            Assert.Equal("", J03_ListingTests.RowTarget(html, "98D1", "lbnDelete"))   ' no Security right, no Delete
-            html = b.PostBack("__EVENTTARGET", J03_ListingTests.RowTarget(html, "98D1", "lbnDuplicate"))
+            Assert.Equal("", ListingTests.RowTarget(html, "98D1", "lbnDelete"))   ' no Security right, no Delete
+            html = b.PostBack("__EVENTTARGET", ListingTests.RowTarget(html, "98D1", "lbnDuplicate"))
 
             Dim NewID As String = NZStr(ExecSQLScalar("SELECT ProjectID FROM tblPJTProjects WHERE Title = N'Dupe Me' AND ProjectID <> N'98D1'"))
             Dim strWhere As String = " WHERE ProjectID = @p0"
@@ -36,11 +36,11 @@ Public Class J05_J06_DuplicateDeleteTests
             Assert.Equal(1, Count("tblPJTProjectRoles" & strWhere & " AND RoleID = 8104", NewID))
             Assert.Equal(3, Count("tblPJTProjectSecurity" & strWhere, NewID))
             Assert.Equal(1, Count("tblPJTStatusLog" & strWhere & " AND Status = 'PRS'", NewID))
-            Assert.Equal(NewID & ",98D1", J03_ListingTests.Rows(New Browser(84).GetPage("/iProject/Projects/SalesListing.aspx")))   ' still a sale
+            Assert.Equal(NewID & ",98D1", ListingTests.Rows(New Browser(84).GetPage("/iProject/Projects/SalesListing.aspx")))   ' still a sale
 
             ' The Edit right is withdrawn while the page is open: the duplicate is refused
             ExecSQLNonQuery("DELETE FROM tblPJTProjectSecurity WHERE ProjectID = N'98D1' AND Permission = 2")
-            html = b.PostBack("__EVENTTARGET", J03_ListingTests.RowTarget(html, "98D1", "lbnDuplicate"))
+            html = b.PostBack("__EVENTTARGET", ListingTests.RowTarget(html, "98D1", "lbnDuplicate"))
             Assert.Contains("You do not have sufficient permission to duplicate this project.", html)
             Assert.Equal(2, Count("tblPJTProjects WHERE Title = N'Dupe Me'"))
         Finally
@@ -55,7 +55,7 @@ Public Class J05_J06_DuplicateDeleteTests
                         "(@p0, 'iProject', 1, 't{PJTAdmin}'), (@p0, 'Sales', 4, 't{PJTAdmin}')")
             Dim b As New Browser(84)
             Dim html As String = b.GetPage("/iProject/Projects/SalesListing.aspx?Type=Sales")
-            Dim target As String = J03_ListingTests.RowTarget(html, "98E1", "lbnDelete")
+            Dim target As String = ListingTests.RowTarget(html, "98E1", "lbnDelete")
             Assert.NotEqual("", target)
             ExecSQLNonQuery("DELETE FROM tblPJTProjectSecurity WHERE ProjectID = N'98E1' AND Permission = 1 AND Target = N'c{dan8}'")
             html = b.PostBack("__EVENTTARGET", target)
@@ -66,8 +66,8 @@ Public Class J05_J06_DuplicateDeleteTests
             Dim Logged As Integer = Count(strLog)
             b = New Browser(1)      ' the admin deletes it from the team listing, filtered to dan8
             html = b.GetPage("/iProject/Projects/SalesListing(Admin).aspx?Type=Sales&LID=84")
-            Assert.Equal("98E1", J03_ListingTests.Rows(html))
-            html = b.PostBack("__EVENTTARGET", J03_ListingTests.RowTarget(html, "98E1", "lbnDelete"))
+            Assert.Equal("98E1", ListingTests.Rows(html))
+            html = b.PostBack("__EVENTTARGET", ListingTests.RowTarget(html, "98E1", "lbnDelete"))
             Assert.Contains("No projects found.", html)
             Assert.Equal(0, Count("tblPJTProjects WHERE ProjectID = N'98E1'"))
             Assert.Equal(0, Count("tblPJTProjectRoles WHERE ProjectID = N'98E1'"))

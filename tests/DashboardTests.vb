@@ -1,5 +1,5 @@
-' Issue 8, J01: the home dashboards count and list a login's projects by band and show admins the team shortcuts.
-Public Class J01_DashboardTests
+' The home dashboards count and list a login's projects by band and show admins the team shortcuts.
+Public Class DashboardTests
 
     <Fact>
     Public Sub HomeCountsAndListsOwnProjectsByBand()

@@ -1,8 +1,8 @@
-' Issue 8, J04: each listing's Excel link downloads its rows (all pages, same filter and sort) as an .xls sheet.
+' Each listing's Excel link downloads its rows (all pages, same filter and sort) as an .xls sheet.
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-Public Class J04_DownloadTests
+Public Class DownloadTests
 
     ' The Excel link of a listing page, as its onclick opens it.
     Private Shared Function ExcelLink(ByVal Html As String) As String
@@ -64,7 +64,7 @@ Public Class J04_DownloadTests
     Public Sub SheetsComeWholeWithNonAsciiTitlesMixedIDsAndEachRowsOwnEvent()
         Try
             ' DG-98 "Crème 東京": a quoted sale with a manual ID; sam8 is its sales person, pat8 its project manager
-            ExecSQLNonQuery(J03_ListingTests.AddEvents & "INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, CreatedBy) VALUES ('DG-98', N'Crème 東京', 'QTD', '2090-01-01', 81);" & _
+            ExecSQLNonQuery(ListingTests.AddEvents & "INSERT INTO tblPJTProjects (ProjectID, Title, Status, StatusDate, CreatedBy) VALUES ('DG-98', N'Crème 東京', 'QTD', '2090-01-01', 81);" & _
                 "INSERT INTO tblPJTProjectJobs (ProjectID, Job, Type) VALUES ('DG-98', '', 'GEN');" & _
                 "INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES ('DG-98', '', 8101, 'SalesPerson'), ('DG-98', '', 8103, 'PM')")
             Dim html As String = New Browser(81).GetPage("/iProject/Projects/SLDownload.aspx?Type=2&Status=QTD&SortBy=P.ProjectID")
@@ -78,7 +78,7 @@ Public Class J04_DownloadTests
             Assert.Contains("<tr><td>DG-98</td><td>Cr&#232;me 東京</td>", html)
             Assert.EndsWith("</table></body></html>", html)
         Finally
-            ExecSQLNonQuery(J03_ListingTests.DropEvents & "EXECUTE spPJT_DeleteProject 'DG-98'")
+            ExecSQLNonQuery(ListingTests.DropEvents & "EXECUTE spPJT_DeleteProject 'DG-98'")
         End Try
     End Sub
 

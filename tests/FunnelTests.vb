@@ -1,8 +1,8 @@
-' Issue 8, J02: the status funnels draw one bar per status of the band, own or a chosen staff member's, each
+' The status funnels draw one bar per status of the band, own or a chosen staff member's, each
 ' bar opening its listing.
 Imports System.Text.RegularExpressions
 
-Public Class J02_FunnelTests
+Public Class FunnelTests
 
     ' "width% count" of the bar whose link opens status Status.
     Friend Shared Function Bar(ByVal Html As String, ByVal Status As String) As String

@@ -1,25 +1,25 @@
-' Issue 11: stage notifications to the project's roles (J22), booking confirmation with deposit payment links (J23) and
-' invoice notice with payment links (J24); the mail lands in the pickup folder web/App_Data/Mail.
+' Stage notifications to the project's roles, booking confirmation with deposit payment links and
+' invoice notice with payment links; the mail lands in the pickup folder web/App_Data/Mail.
 Imports System.Text.RegularExpressions
 
 Public Class NotifyTests
 
     <Fact>
-    Public Sub J22_StageNotificationGoesToTheTickedRoles()
+    Public Sub StageNotificationGoesToTheTickedRoles()
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTNotifyMsg.aspx?PID=9401&CurStatus=QTD&CurStatusTxt=Quoted")
         Assert.Contains("Notification for <b>Quoted</b> project", b.Html)
         Assert.Matches("checked=""checked"" value="" --PrimaryContact--"" /><label[^>]*>Mary Lim \(mary@example.test\)", b.Html)
         Assert.Contains(">Client (2)<", b.Html)
-        Assert.Equal("Notification for Delta (9401) - Quoted", Issue11.Value(b.Html, "txtSubject"))
+        Assert.Equal("Notification for Delta (9401) - Quoted", NotifyHelpers.Value(b.Html, "txtSubject"))
 
         b.PostBack("__EVENTTARGET", "cfmEmailClient", "txtSubject", "")
         Assert.Contains("Please specify a subject before sending.", b.Html)
 
-        Dim strSubject As String = "Delta news " & Issue11.Mark()
+        Dim strSubject As String = "Delta news " & NotifyHelpers.Mark()
         b.PostBack("__EVENTTARGET", "cfmEmailClient", "txtSubject", strSubject, "chkPjtRolesCc$2", "SalesPerson", "txtCc", "boss@example.test")
         Assert.Contains("Email sent! (Bcc to tina@example.test)", b.Html)
-        Dim strMail As String = Issue11.MailWith(strSubject)
+        Dim strMail As String = NotifyHelpers.MailWith(strSubject)
         Assert.Matches("(?m)^From: tina@example\.test\r?$", strMail)
         Assert.Matches("(?m)^To: mary@example\.test\r?$", strMail)
         Assert.Matches("(?m)^Cc: tina@example\.test, boss@example\.test\r?$", strMail)
@@ -29,20 +29,20 @@ Public Class NotifyTests
 
     ' Who is on To and Cc: a role type row names every role of that type; "email me" sends to the sender only.
     <Fact>
-    Public Sub J22_RoleRowsPickTheAddressesAndEmailMeSendsToMeOnly()
+    Public Sub RoleRowsPickTheAddressesAndEmailMeSendsToMeOnly()
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTNotifyMsg.aspx?PID=9401&CurStatus=QTD&CurStatusTxt=Quoted")
-        Dim strSubject As String = "Delta clients " & Issue11.Mark()
+        Dim strSubject As String = "Delta clients " & NotifyHelpers.Mark()
         b.PostBack("__EVENTTARGET", "cfmEmailClient", "txtSubject", strSubject, "chkPjtRolesTo$0", Nothing, "chkPjtRolesTo$1", "Client")
-        Assert.Matches("(?m)^To: (mary@example\.test, ken@example\.test|ken@example\.test, mary@example\.test)\r?$", Issue11.MailWith(strSubject))
+        Assert.Matches("(?m)^To: (mary@example\.test, ken@example\.test|ken@example\.test, mary@example\.test)\r?$", NotifyHelpers.MailWith(strSubject))
 
         b.PostBack("__EVENTTARGET", "cfmEmailClient", "chkPjtRolesTo$0", Nothing, "chkPjtRolesTo$1", Nothing)
         Assert.Contains("Please tick at least 1 role with an email address to send to.", b.Html)
 
-        strSubject = "Delta to me " & Issue11.Mark()
+        strSubject = "Delta to me " & NotifyHelpers.Mark()
         b.PostBack("btnEmailMe", "Send to me only", "txtSubject", strSubject, "chkPjtRolesTo$1", "Client", "chkPjtRolesCc$2", "SalesPerson")
         Assert.Contains("Email sent to you only.", b.Html)
-        Dim strMail As String = Issue11.MailWith(strSubject)
+        Dim strMail As String = NotifyHelpers.MailWith(strSubject)
         Assert.Matches("(?m)^To: tina@example\.test\r?$", strMail)
         Assert.DoesNotMatch("(?m)^Cc:", strMail)
 
@@ -51,21 +51,21 @@ Public Class NotifyTests
     End Sub
 
     <Fact>
-    Public Sub J23_BookingConfirmationCarriesDepositLinks()
+    Public Sub BookingConfirmationCarriesDepositLinks()
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTNotifyMsg_C.aspx?PID=9401&CurStatus=QTD&CurStatusTxt=Quoted")
-        Assert.Equal("Holiday Booking Confirmation for 9401", Issue11.Value(b.Html, "txtSubject"))
-        Assert.Equal("mary@example.test", Issue11.Value(b.Html, "txtTo"))
-        Assert.Equal("ken@example.test", Issue11.Value(b.Html, "txtCc"))
+        Assert.Equal("Holiday Booking Confirmation for 9401", NotifyHelpers.Value(b.Html, "txtSubject"))
+        Assert.Equal("mary@example.test", NotifyHelpers.Value(b.Html, "txtTo"))
+        Assert.Equal("ken@example.test", NotifyHelpers.Value(b.Html, "txtCc"))
         Assert.Contains("Dear Mary Lim,", b.Html)
 
         b.PostBack("__EVENTTARGET", "cfmEmailClient")
         Assert.Contains("Deposit amount is required.", b.Html)
 
-        Dim strSubject As String = "Holiday Booking Confirmation for 9401 " & Issue11.Mark()
+        Dim strSubject As String = "Holiday Booking Confirmation for 9401 " & NotifyHelpers.Mark()
         b.PostBack("__EVENTTARGET", "cfmEmailClient", "txtSubject", strSubject, "txtDepositAmt", "300", "chkPayOptions$0", "Card", "chkPayOptions$2", "Bank")
         Assert.Contains("Email sent! (Bcc to tina@example.test)", b.Html)
-        Dim strMail As String = Issue11.MailWith(strSubject)
+        Dim strMail As String = NotifyHelpers.MailWith(strSubject)
         Assert.Matches("(?m)^To: mary@example\.test\r?$", strMail)
         Assert.Matches("(?m)^Cc: ken@example\.test\r?$", strMail)
         Assert.Contains("Dear Mary Lim,", strMail)
@@ -80,19 +80,19 @@ Public Class NotifyTests
     End Sub
 
     <Fact>
-    Public Sub J24_InvoiceNoticeToMeCarriesTheAmountDue()
+    Public Sub InvoiceNoticeToMeCarriesTheAmountDue()
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTNotifyMsg_I.aspx?PID=9401&CurStatus=QTD&CurStatusTxt=Quoted")
-        Assert.Equal("Invoice for booking confirmation 9401", Issue11.Value(b.Html, "txtSubject"))
-        Assert.Equal("1200", Issue11.Value(b.Html, "txtPayAmt"))
+        Assert.Equal("Invoice for booking confirmation 9401", NotifyHelpers.Value(b.Html, "txtSubject"))
+        Assert.Equal("1200", NotifyHelpers.Value(b.Html, "txtPayAmt"))
 
         b.PostBack("__EVENTTARGET", "cfmEmailClient")
         Assert.Contains("At least 1 payment option is required.", b.Html)
 
-        Dim strSubject As String = "Invoice for booking confirmation 9401 " & Issue11.Mark()
+        Dim strSubject As String = "Invoice for booking confirmation 9401 " & NotifyHelpers.Mark()
         b.PostBack("btnEmailMe", "Send to me only", "txtSubject", strSubject, "chkPayOptions$1", "Citi")
         Assert.Contains("Email sent to TC only - please remember to contact the client!", b.Html)
-        Dim strMail As String = Issue11.MailWith(strSubject)
+        Dim strMail As String = NotifyHelpers.MailWith(strSubject)
         Assert.Matches("(?m)^To: tina@example\.test\r?$", strMail)
         Assert.Contains("The amount of S$ 1,200.00 is now due.", strMail)
         Assert.Matches("1\. By credit card through Citibank: click <a href=""http://[^""]*/ZensaTo/OnlinePayment\.aspx\?GW=CyberSource&PID=9401&Type=D&Amt=1200\.00"">here</a>", strMail)
@@ -101,10 +101,10 @@ Public Class NotifyTests
         Assert.Equal(0, Count("tblCtcContacts WHERE Subject = @p0", strSubject))
     End Sub
 
-    ' Issue 17: "Email me" takes the consultant's Tel2/Email2 where Tel1/Email1 are empty, URL-encodes the IDs in the
+    ' "Email me" takes the consultant's Tel2/Email2 where Tel1/Email1 are empty, URL-encodes the IDs in the
     ' links and leaves the client's stored address alone though "save this address" is ticked.
     <Fact>
-    Public Sub J23_J24_EmailMeFallsBackToTel2AndEmail2AndKeepsTheClientsAddress()
+    Public Sub EmailMeFallsBackToTel2AndEmail2AndKeepsTheClientsAddress()
         ExecSQLNonQuery("INSERT INTO tblPJTProjects (ProjectID, Title, CRoleID, Status, CreatedBy) VALUES ('T17 A&B', 'Zeta', 4110, 'QTD', 41)")
         ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target) VALUES ('T17 A&B', 'iProject', 2, 'c{tc4}')")
         ExecSQLNonQuery("INSERT INTO tblBPRecMain (RecID, RecType, ProjectID, Status) VALUES ('Q17 A', 'Q', 'T17 A&B', 'Confirmed'), ('I17 A', 'I', 'T17 A&B', 'Issued')")
@@ -114,11 +114,11 @@ Public Class NotifyTests
             For Each strPage As String In {"PJTNotifyMsg_C", "PJTNotifyMsg_I"}
                 Dim b As New Browser(41)
                 b.GetPage("/iProject/Projects/" & strPage & ".aspx?PID=T17%20A%26B&CurStatusTxt=Quoted")
-                Dim strSubject As String = "Zeta " & Issue11.Mark()
+                Dim strSubject As String = "Zeta " & NotifyHelpers.Mark()
                 b.PostBack("btnEmailMe", "Send to me only", "txtSubject", strSubject, "txtDepositAmt", "300", "txtPayAmt", "300", "chkPayOptions$0", "Card",
                            "chkUpdEmail", "on", "txtTo", "new@example.test")
                 Assert.Contains("Email sent to TC only - please remember to contact the client!", b.Html)
-                strMails &= Issue11.MailWith(strSubject)
+                strMails &= NotifyHelpers.MailWith(strSubject)
             Next
         Finally
             ExecSQLNonQuery("UPDATE tblCtcRoles SET Tel1 = Tel2, Tel2 = NULL, Email1 = Email2, Email2 = NULL WHERE RoleID = 4101")
@@ -134,7 +134,7 @@ Public Class NotifyTests
 
     ' The pages open only with Edit rights and a confirmed quote (C) or an issued invoice (I).
     <Fact>
-    Public Sub J23_J24_NeedEditRightsAndARecordToSendAbout()
+    Public Sub NeedEditRightsAndARecordToSendAbout()
         Dim b As New Browser(2)
         Assert.StartsWith("To send the confirmation notification, you need to have at least 1 confirmed quote.",
                           b.GetPage("/iProject/Projects/PJTNotifyMsg_C.aspx?PID=9001&CurStatusTxt=Quoted"))
@@ -153,8 +153,8 @@ Public Class NotifyTests
 
 End Class
 
-' Helpers of the issue 11 tests.
-Friend Module Issue11
+' Helpers of the notify tests.
+Friend Module NotifyHelpers
 
     ' The value attribute of the text box named Name.
     Public Function Value(ByVal Html As String, ByVal Name As String) As String

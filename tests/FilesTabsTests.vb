@@ -1,5 +1,5 @@
-' Issue 11: a project's files through the knowledge base (J28), its folder in the file manager (J29) and the other
-' modules' tabs for a project (J30).
+' A project's files through the knowledge base, its folder in the file manager and the other
+' modules' tabs for a project.
 Imports System.Text.RegularExpressions
 
 Public Class FilesTabsTests
@@ -10,7 +10,7 @@ Public Class FilesTabsTests
     End Function
 
     <Fact>
-    Public Sub J28_FilesAreAttachedReplacedDownloadedAndDeleted()
+    Public Sub FilesAreAttachedReplacedDownloadedAndDeleted()
         Dim b As New Browser(41)
         Dim strPage As String = "/iProject/Projects/PJTFiles2.aspx?PID=9401"
         b.GetPage(strPage)
@@ -50,7 +50,7 @@ Public Class FilesTabsTests
     ' The files need the View right on the project; the first upload ties the new nugget to the project only with
     ' Edit rights; the overdue notice needs an overdue invoice.
     <Fact>
-    Public Sub J28_FilesNeedViewRightsFirstUploadNeedsEditAndNoticeNeedsAnOverdueInvoice()
+    Public Sub FilesNeedViewRightsFirstUploadNeedsEditAndNoticeNeedsAnOverdueInvoice()
         Dim strHtml As String = New Browser(4).GetPage("/iProject/Projects/PJTFiles2.aspx?PID=9401")
         Assert.Contains("You do not have permission to view this record.", strHtml)
         Assert.DoesNotContain("outstanding invoices", strHtml)
@@ -67,7 +67,7 @@ Public Class FilesTabsTests
     End Sub
 
     <Fact>
-    Public Sub J29_FileManagerOpensTheProjectFolderForViewers()
+    Public Sub FileManagerOpensTheProjectFolderForViewers()
         Assert.Contains("src=""../../iFM/file_manager_embed.htm?RootID=1&amp;Path=%5cProjects%5c9001&amp;Embed=1&amp;BuildPath=1""",
                         New Browser(3).GetPage("/iProject/Projects/PJTFilesMgmt.aspx?PID=9001"))
         Dim strHtml As String = New Browser(4).GetPage("/iProject/Projects/PJTFilesMgmt.aspx?PID=9001")
@@ -76,7 +76,7 @@ Public Class FilesTabsTests
     End Sub
 
     <Fact>
-    Public Sub J30_OtherModulesTabsOpenInTheFrame()
+    Public Sub OtherModulesTabsOpenInTheFrame()
         Dim b As New Browser(41)
         Dim strPage As String = "/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9411"
         b.GetPage(strPage)
@@ -90,11 +90,11 @@ Public Class FilesTabsTests
 
     ' The tabs follow the signed-in login's role tags; RID is the project's role of the module's role type (0 if none).
     <Fact>
-    Public Sub J30_TabsFollowTheLoginsTags()
+    Public Sub TabsFollowTheLoginsTags()
         Assert.Contains("src=""../../iProject/NoPermission.htm""", New Browser(2).GetPage("/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9411"))
         Assert.Contains("src=""../../iProject/NoPermission.htm""", New Browser(1).GetPage("/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9411"))
         Assert.Matches("PJID=9402&amp;RID=0""", New Browser(41).GetPage("/iProject/Projects/OtherModules.aspx?PID=9402&%C2%ABpnTabKey%C2%BB=9411"))
-        ' Issue 17: a module with a single tab gets the role too.
+        ' A module with a single tab gets the role too.
         Assert.Matches("/iDoc/DocList\.aspx\?PJID=9401&amp;RID=4101""", New Browser(41).GetPage("/iProject/Projects/OtherModules.aspx?PID=9401&%C2%ABpnTabKey%C2%BB=9412"))
     End Sub
 

@@ -1,4 +1,4 @@
-' Issue 12, J35-J38: Projects/JSON.ashx (GenProjectTabs, GetProjectOverview, GetProjectList, ExportProjectList) as a
+' Projects/JSON.ashx (GenProjectTabs, GetProjectOverview, GetProjectList, ExportProjectList) as a
 ' browser's script posts to it; the scope, stage, type and text filters of GetProjectList.
 Imports System.Net
 Imports System.Runtime.Serialization.Json
@@ -28,7 +28,7 @@ Public Class JsonHandlerTests
     End Function
 
     <Fact>
-    Public Sub J35_ProjectTabsCarryThePIDAndTheTitleOnlyWithViewRight()
+    Public Sub ProjectTabsCarryThePIDAndTheTitleOnlyWithViewRight()
         ExecSQLNonQuery("DELETE FROM tblMainTabs WHERE Module = 'PJ.iProject' AND TabKey IN (1201, 1202)")
         ExecSQLNonQuery("INSERT INTO tblMainTabs (Module, TabKey, TabName, Url, DispOrder) VALUES ('PJ.iProject', 1201, 'Main12', '~/iProject/Projects/PJTMain.aspx', 1201), " &
                         "('PJ.iProject', 1202, 'Ext12', 'http://127.0.0.1/x.aspx?a=1', 1202)")
@@ -43,7 +43,7 @@ Public Class JsonHandlerTests
             ' The seeded tabs of a first start.
             Assert.Contains(tabs, Function(r) r.StartsWith("PJ.iProject|1|Main|") And r.EndsWith("|/iProject/Projects/PJTMain.aspx?PID=9001"))
 
-            ' J41 through its caller: without the View right the tabs come, the title does not.
+            ' GetProjectDetails4's View check through its caller: without the View right the tabs come, the title does not.
             a = Ask(4, "GenProjectTabs", "{""PID"":""9001""}")
             Assert.Equal("0", Val(a, "code"))
             Assert.Equal("", Val(a, "data/Title"))
@@ -57,7 +57,7 @@ Public Class JsonHandlerTests
     End Sub
 
     <Fact>
-    Public Sub J36_OverviewListsTypesStagesWithCountsAndTheScopesOfTheLogin()
+    Public Sub OverviewListsTypesStagesWithCountsAndTheScopesOfTheLogin()
         ' A type named before "- All -" and a stage numbered past 9.
         ExecSQLNonQuery("INSERT INTO tblPJTLookup (LookupCat, LookupKey, Description) VALUES ('ProjectType', 'T18', '(Abc)')")
         ExecSQLNonQuery("INSERT INTO tblPJTProjectStages (ItemID, ItemKey, Description) VALUES (1801, 'T18S', 'Stage 18')")
@@ -85,7 +85,7 @@ Public Class JsonHandlerTests
     End Sub
 
     <Fact>
-    Public Sub J37_ProjectListGivesMyStageAndRejectsAnUnknownAggregate()
+    Public Sub ProjectListGivesMyStageAndRejectsAnUnknownAggregate()
         Dim a As XElement = Ask(2, "GetProjectList", "{""Scope"":3,""PjtStatus"":""Sales""}")
         Assert.Equal("0", Val(a, "code"))
         Assert.Equal("ProjectID", a.Element("data").Element("Tbl").Element("columns").Elements("item").First().Value)
@@ -125,7 +125,7 @@ Public Class JsonHandlerTests
     End Sub
 
     <Fact>
-    Public Sub J38_ExportSendsTheFilteredListAsAnXlsxFile()
+    Public Sub ExportSendsTheFilteredListAsAnXlsxFile()
         Dim h As WebHeaderCollection = Nothing
         Dim bytes As Byte() = PostJson(2, "/iProject/Projects/JSON.ashx?Action=ExportProjectList", "{""Scope"":3,""PjtStatus"":""Sales""}", h)
         Assert.StartsWith("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", h("Content-Type"))

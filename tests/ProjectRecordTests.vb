@@ -1,6 +1,6 @@
-' Issue 10: create a project or sale, open the viewer, edit the header, custom fields and estimates, log a note,
-' change the stage and work its business records (J14-J21) on the running site; then the rules beneath them
-' (rights and field rights, the stage's notification only for the saved stage). Data: tests/fixture.sql, issue 10.
+' Create a project or sale, open the viewer, edit the header, custom fields and estimates, log a note,
+' change the stage and work its business records on the running site; then the rules beneath them
+' (rights and field rights, the stage's notification only for the saved stage). Data: tests/fixture.sql.
 Imports System.Net
 Imports System.Text.RegularExpressions
 
@@ -15,7 +15,7 @@ Public Class ProjectRecordTests
     End Function
 
     <Fact>
-    Public Sub J14_SaleIsCreatedWithRolesAndFields()
+    Public Sub SaleIsCreatedWithRolesAndFields()
         Dim strTitle As String = NewText("Gamma")
         Dim b As New Browser(1)
         b.GetPage("/iProject/Projects/NewProject.aspx?PType=Sales")
@@ -62,7 +62,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J15_ViewerOpensTheProjectTabs()
+    Public Sub ViewerOpensTheProjectTabs()
         Assert.Contains("'PJTViewer.aspx' + window.location.search", New Browser(2).GetPage("/iProject/Projects/PJTViewer.htm?PID=9001"))
         For Each strQuery As String In {"?PID=9001", "", "?PID=A%26B"}
             Dim req As HttpWebRequest = CType(WebRequest.Create(Browser.BaseUrl & "/iProject/Projects/PJTViewer.aspx" & strQuery), HttpWebRequest)
@@ -76,7 +76,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J16_HeaderIsSavedByEditorsOnly()
+    Public Sub HeaderIsSavedByEditorsOnly()
         Dim strTitle As String = NewText("Main")
         Dim b As New Browser(3)
         b.GetPage("/iProject/Projects/PJTMain.aspx?PID=I10-M")
@@ -113,7 +113,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J17_CustomFieldsAreCheckedByTypeAndFormatted()
+    Public Sub CustomFieldsAreCheckedByTypeAndFormatted()
         Dim Data As Func(Of String, String) = Function(Name) Value("SELECT FieldData FROM tblPJTProjectData WHERE ProjectID = 'I10-M' AND Job = '' AND FieldName = @p0", "Spec\" & Name)
         Dim strColour As String = If(Data("Colour") = "Red", "Blue", "Red")
         Dim b As New Browser(2)
@@ -142,7 +142,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J18_NoteIsLoggedAndListedFirst()
+    Public Sub NoteIsLoggedAndListedFirst()
         Dim strNote As String = NewText("Called client")
         Dim intNotes As Integer = Count("tblCtcContacts WHERE ProjectID = 'I10-M'")
         Dim b As New Browser(2)
@@ -159,7 +159,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J19_EstimatesAreSavedAndFilledFromQuotes()
+    Public Sub EstimatesAreSavedAndFilledFromQuotes()
         Dim strRemarks As String = NewText("Estimate")
         Dim strSaved As String = "tblPJTProjects P INNER JOIN tblPJTProjectJobs J ON J.ProjectID = P.ProjectID AND J.Job = '' WHERE P.ProjectID = 'I10-S'" &
                                  " AND J.Remarks = @p0"
@@ -194,7 +194,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J20_StageIsChangedWithDateAndRemarks()
+    Public Sub StageIsChangedWithDateAndRemarks()
         For Each LoginID As Integer In {3, 4}
             Assert.Equal("You do not have permission to access this page for ProjectID I10-U", New Browser(LoginID).GetPage("/iProject/Projects/PJTStatus.aspx?PID=I10-U"))
         Next
@@ -215,7 +215,7 @@ Public Class ProjectRecordTests
     End Sub
 
     <Fact>
-    Public Sub J21_StageRecordsAreCreatedConvertedAndUpdated()
+    Public Sub StageRecordsAreCreatedConvertedAndUpdated()
         Dim TempID As Func(Of String, String) = Function(Html) Regex.Match(Html, "'\.\./\.\./iBiz/BPEditMain\.aspx\?TempID=(\d+)'").Groups(1).Value
         Dim b As New Browser(2)
         b.GetPage("/iProject/Projects/PJTStatus.aspx?PID=I10-T")

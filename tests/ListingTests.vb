@@ -1,8 +1,8 @@
-' Issue 8, J03: the pipeline listings filter by type and status, sort and page; the (Admin) listings add the
+' The pipeline listings filter by type and status, sort and page; the (Admin) listings add the
 ' staff filter over what the login may see.
 Imports System.Text.RegularExpressions
 
-Public Class J03_ListingTests
+Public Class ListingTests
 
     ' The project IDs of the grid's rows, in order.
     Friend Shared Function Rows(ByVal Html As String) As String

@@ -1,4 +1,4 @@
-' Issue 11: a project's people (J25), its security targets (J26) and the security templates (J27). Project 9402 and
+' A project's people, its security targets and the security templates. Project 9402 and
 ' template A11:Tours are put back to their fixture state first, as these pages change them.
 Imports System.Text.RegularExpressions
 
@@ -12,7 +12,7 @@ Public Class RolesSecurityTests
     End Function
 
     <Fact>
-    Public Sub J25_PeopleAreAddedMadePrimaryAndRemoved()
+    Public Sub PeopleAreAddedMadePrimaryAndRemoved()
         ExecSQLNonQuery("DELETE FROM tblPJTProjectRoles WHERE ProjectID = '9402'")
         ExecSQLNonQuery("INSERT INTO tblPJTProjectRoles (ProjectID, Job, RoleID, RoleType) VALUES (N'9402', N'', 4110, N'Client')")
         ExecSQLNonQuery("UPDATE tblPJTProjects SET Client = N'Lim Holdings', CRoleID = 4110 WHERE ProjectID = '9402'")
@@ -39,7 +39,7 @@ Public Class RolesSecurityTests
 
     ' Adding a person and setting the primary contact need Edit rights.
     <Fact>
-    Public Sub J25_ViewerCannotChangeThePeople()
+    Public Sub ViewerCannotChangeThePeople()
         Dim b As New Browser(3)
         b.GetPage("/iProject/Projects/PJTRoles.aspx?PID=9001")
         b.PostBack("__EVENTTARGET", "btnNewClient", "txtRoleID$txt", "Sam Ong", "ddlRoleType", "PM")
@@ -51,8 +51,8 @@ Public Class RolesSecurityTests
     End Sub
 
     <Fact>
-    Public Sub J26_ModuleSecurityIsSavedEachLevelWithTheOneAbove()
-        ' Issue 17: rows stored View first are still shown and saved in permission order.
+    Public Sub ModuleSecurityIsSavedEachLevelWithTheOneAbove()
+        ' Rows stored View first are still shown and saved in permission order.
         ExecSQLNonQuery("DELETE FROM " & Sec9402 & "ModName = 'iProject'")
         ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission) VALUES ('9402', 'iProject', 4), ('9402', 'iProject', 2), ('9402', 'iProject', 1)")
         ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET Target = N'c{tc4}' WHERE ProjectID = '9402'")
@@ -73,7 +73,7 @@ Public Class RolesSecurityTests
 
     ' "Update all" saves every module's rows.
     <Fact>
-    Public Sub J26_UpdateAllSavesEveryModule()
+    Public Sub UpdateAllSavesEveryModule()
         ExecSQLNonQuery("UPDATE tblPJTProjectSecurity SET Target = N'c{tc4}' WHERE ProjectID = '9402'")
         Dim b As New Browser(41)
         b.GetPage("/iProject/Projects/PJTSecurity.aspx?PID=9402")
@@ -85,7 +85,7 @@ Public Class RolesSecurityTests
     End Sub
 
     <Fact>
-    Public Sub J27_TemplateIsSavedAndSavedAs()
+    Public Sub TemplateIsSavedAndSavedAs()
         ExecSQLNonQuery("DELETE FROM tblPJTTemplateSecurity WHERE TemplateID = 'A11:Tours2'")
         ExecSQLNonQuery("UPDATE tblPJTTemplateSecurity SET Target = N'c{tc4}' WHERE TemplateID = 'A11:Tours'")
         Dim b As New Browser(41)
@@ -107,9 +107,9 @@ Public Class RolesSecurityTests
         ExecSQLNonQuery("DELETE FROM tblPJTTemplateSecurity WHERE TemplateID = 'A11:Tours2'")
     End Sub
 
-    ' Issue 17: choosing another template shows its own targets, and Save writes them back to it, each to its permission.
+    ' Choosing another template shows its own targets, and Save writes them back to it, each to its permission.
     <Fact>
-    Public Sub J27_ChosenTemplateShowsAndSavesItsOwnTargets()
+    Public Sub ChosenTemplateShowsAndSavesItsOwnTargets()
         ExecSQLNonQuery("DELETE FROM tblPJTTemplateSecurity WHERE TemplateID = 'A17:Cruise'")
         ExecSQLNonQuery("INSERT INTO tblPJTTemplateSecurity (TemplateID, ModName, Permission, Target) VALUES ('A17:Cruise', 'iProject', 4, 'c{no}'), " &
                         "('A17:Cruise', 'iProject', 3, 'c{vw}'), ('A17:Cruise', 'iProject', 2, 'c{ed}'), ('A17:Cruise', 'iProject', 1, 'c{tc4}')")
@@ -127,7 +127,7 @@ Public Class RolesSecurityTests
 
     ' Without Security on the template the grid is read-only and there is nothing to save with.
     <Fact>
-    Public Sub J27_TemplateIsLockedWithoutSecurityOnIt()
+    Public Sub TemplateIsLockedWithoutSecurityOnIt()
         Dim strHtml As String = New Browser(2).GetPage("/iProject/Projects/TemplateSecurity.aspx")
         Assert.Contains("value=""c{tc4}"" readonly=""ReadOnly""", strHtml)
         Assert.DoesNotContain("btnSaveTemplate", strHtml)

@@ -1,6 +1,6 @@
-' Issue 9 (J07-J13): the stage tree and spread of SalesListing(Admin)2 (filters, inline edit, CSV), the sales
+' The stage tree and spread of SalesListing(Admin)2 (filters, inline edit, CSV), the sales
 ' outlook per closure month, the sales/project report on screen and as SPExport.xls, and a contact's projects.
-' Rows: the "Issue 9" block of fixture.sql (login 941 zoe, contact person 942, projects 9941-9946 and 9950-9957).
+' Rows: the stage-tree block of fixture.sql (login 941 zoe, contact person 942, projects 9941-9946 and 9950-9957).
 Imports System.Text.RegularExpressions
 
 Public Class SalesGridOutlookReportTests
@@ -26,7 +26,7 @@ Public Class SalesGridOutlookReportTests
     End Function
 
     <Fact>
-    Public Sub J07_StageTreeFiltersSortsAndPagesTheGrid()
+    Public Sub StageTreeFiltersSortsAndPagesTheGrid()
         Dim b As New Browser(1)
         Dim html As String = b.GetPage(Grid)
         Assert.Matches("value=""1"" checked=""checked""", html)
@@ -41,7 +41,7 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
-    Public Sub J08_EditedCellsAreSavedByTheirColumnProcedures()
+    Public Sub EditedCellsAreSavedByTheirColumnProcedures()
         Dim b As New Browser(1)
         Dim strTitle As String = "Zircon Six " & Guid.NewGuid().ToString("N").Substring(0, 6)
         Dim strWhere As String = " FROM vwPJTSales_Projects WHERE ProjectID = '9946'"
@@ -65,7 +65,7 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
-    Public Sub J09_ExportHoldsEveryFilteredRowNotOnlyThePage()
+    Public Sub ExportHoldsEveryFilteredRowNotOnlyThePage()
         Dim b As New Browser(1)
         b.GetPage(Grid)
         Assert.Equal(10, GridIDs(b.PostBack("txtPjtDetails", "Zircon", "ddlDgSortDir", " DESC", "__EVENTTARGET", "btnRefresh2")).Split(","c).Length)
@@ -138,7 +138,7 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
-    Public Sub J10_OutlookShowsForecastAndDragOnPerClosureMonth()
+    Public Sub OutlookShowsForecastAndDragOnPerClosureMonth()
         Dim b As New Browser(2)
         Dim html As String = b.GetPage(Outlook)
         Dim months = Regex.Matches(html, "<th class=""cellOutLine"">(\w{3} \d{4})</th>")
@@ -169,7 +169,7 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
-    Public Sub J11_ReportListsProjectsOfTheFilters()
+    Public Sub ReportListsProjectsOfTheFilters()
         Dim b As New Browser(2)
         b.GetPage(Report)
         Assert.Equal("9941,9942,9943,9944,9945,9946", ReportIDs(b.PostBack("txtID", "994", "btnGenerate", "Generate")))
@@ -180,7 +180,7 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
-    Public Sub J12_ReportExcelHoldsTheSameRows()
+    Public Sub ReportExcelHoldsTheSameRows()
         Dim b As New Browser(2)
         b.GetPage(Report)
         Assert.Equal("9943,9945", ReportIDs(b.PostBack("txtID", "994", "chkProjects", Nothing, "dteFrom", "1 Dec 2090", "btnGenerate", "Generate")))
@@ -197,7 +197,7 @@ Public Class SalesGridOutlookReportTests
     End Sub
 
     <Fact>
-    Public Sub J13_ContactProjectsListsThePersonsProjects()
+    Public Sub ContactProjectsListsThePersonsProjects()
         Dim b As New Browser(2)
         Dim html As String = b.GetPage("/iProject/Projects/ContactProjects.aspx?PID=942")
         Assert.Equal("9946,9945,9944,9943,9942,9941", String.Join(",", Regex.Matches(html, "PID=(\d+)"" target").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))

@@ -1,4 +1,4 @@
-' Issue 12, J39-J45: iProject.vb's public calls as another module makes them (in-process, through App.config's ConnStr),
+' iProject.vb's public calls as another module makes them (in-process, through App.config's ConnStr),
 ' and through the site's pages where a call needs the signed-in login; GetStrWhere's matching modes.
 ' In-process there is no signed-in login (Mono can't fake one), so calls that check the current login's right are
 ' refused here; where no page of the site makes such a call (CreateJob, DeleteJob, SetStatusCurrent, DeleteStatus),
@@ -13,7 +13,7 @@ Public Class ModuleCallTests
     End Function
 
     <Fact>
-    Public Sub J39_InitModuleRestoresMissingFileSettingsOnce()
+    Public Sub InitModuleRestoresMissingFileSettingsOnce()
         Const Cfg As String = "tblPJTLookup WHERE LookupCat = 'PJTConfig' AND "
         Try
             ExecSQLNonQuery("DELETE FROM tblPJTLookup WHERE LookupCat = 'PJTConfig'")
@@ -30,7 +30,7 @@ Public Class ModuleCallTests
     End Sub
 
     <Fact>
-    Public Sub J40_RightsOfAGivenLoginComeFromItsTagsAndTheAdminRole()
+    Public Sub RightsOfAGivenLoginComeFromItsTagsAndTheAdminRole()
         Assert.True(iProject.HaveFieldPermission("Info\Budget", 2, iProject.Permission.Edit))
         Assert.False(iProject.HaveFieldPermission("Info\Budget", 3, iProject.Permission.Edit))
         ExecSQLNonQuery("INSERT INTO tblPJTProjectSecurity (ProjectID, ModName, Permission, Target, TagName) VALUES ('Tmpl:T12', 'iProject', 4, 't{Pick12}', 'Pick12')")
@@ -51,7 +51,7 @@ Public Class ModuleCallTests
     End Sub
 
     <Fact>
-    Public Sub J41_ProjectReadsNeedTheViewRight()
+    Public Sub ProjectReadsNeedTheViewRight()
         Dim strError As String = ""
         Assert.Null(iProject.GetProjectRoles2("9001", "iProject", strError))
         Assert.Equal("", iProject.GetProjectRolesRoleType("9001", "iProject", 2, strError))
@@ -69,7 +69,7 @@ Public Class ModuleCallTests
     End Sub
 
     <Fact>
-    Public Sub J42_SubJobCallsNeedEditAndGuardTheirRows()
+    Public Sub SubJobCallsNeedEditAndGuardTheirRows()
         MakeProjects()
         Try
             Dim strError As String = ""
@@ -115,7 +115,7 @@ Public Class ModuleCallTests
     End Sub
 
     <Fact>
-    Public Sub J43_StatusLogKeepsItsCurrentEntry()
+    Public Sub StatusLogKeepsItsCurrentEntry()
         MakeProjects()
         Try
             ExecSQLNonQuery("INSERT INTO tblPJTStatusLog (ProjectID, Status, DateEffFrom, CreatedBy) SELECT 'T12A', 'QTD', @p0, 1201", Params:={Today.AddDays(-3)})
@@ -143,7 +143,7 @@ Public Class ModuleCallTests
     End Sub
 
     <Fact>
-    Public Sub J44_RoleTypeLookupsRefuseDuplicatesAndTypesInUse()
+    Public Sub RoleTypeLookupsRefuseDuplicatesAndTypesInUse()
         ExecSQLNonQuery("DELETE FROM tblPJTLookup WHERE LookupCat IN ('RType', 'RTypeModule') AND LookupKey IN ('T12Tester', 'T12Mod')")
         Try
             Dim strError As String = ""
@@ -165,7 +165,7 @@ Public Class ModuleCallTests
     End Sub
 
     <Fact>
-    Public Sub J45_ScriptQuotesAndTheLoopGuard()
+    Public Sub ScriptQuotesAndTheLoopGuard()
         Assert.Equal("O\'Neil\\x", iProject.ScriptQuotes("O'Neil\x"))
         Dim iCounter As Integer, strError As String = ""
         For i As Integer = 1 To 9
